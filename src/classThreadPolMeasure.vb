@@ -858,15 +858,6 @@ Partial Public Module modpolarimeter
         Public reply As String = ""
         Public fulltest As Boolean = False
 
-        Public Enum STATUSES As Byte
-            idle
-            changefilter
-            started
-            aborted
-            failed
-            finished
-        End Enum
-
         Sub New()
             status = STATUSES.idle
         End Sub
@@ -875,9 +866,9 @@ Partial Public Module modpolarimeter
             Dim newthread As New System.Threading.Thread(AddressOf ThreadTaskDiagnotics)
             fulltest = _fulltest
 
-            ' Only idle, failed or finished allow a new run. Status is set to started before the
-            ' thread runs, so a second call made straight away returns False.
-            If status = STATUSES.idle Or status >= STATUSES.failed Then
+            ' Only idle or an ended run (finished to failed) allow a new run. Status is set to started
+            ' before the thread runs, so a second call made straight away returns False.
+            If status = STATUSES.idle Or status >= STATUSES.finished Then
                 status = STATUSES.started
                 newthread.IsBackground = True
                 newthread.Start()

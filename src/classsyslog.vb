@@ -15,6 +15,15 @@ Public Class classsyslog
         LOGENTRY_INFO
         LOGENTRY_SECURITY
         LOGENTRY_FILESAVED
+        ' The names the callers use for the same stored types.
+        Calibration = LOGENTRY_CALIB
+        Method = LOGENTRY_CONFIG
+        analysiserror = LOGENTRY_ERROR
+        diagnostics = LOGENTRY_ERROR
+        information = LOGENTRY_INFO
+        audittrail = LOGENTRY_INFO
+        incidents = LOGENTRY_SECURITY
+        usaction = LOGENTRY_SECURITY
     End Enum
 
     ''' <summary>
@@ -904,7 +913,7 @@ Public Class classsyslog
         Dim fulldisplayed As Boolean = False
 
         ' noevents hands the unfiltered count back to the caller.
-        noevents = globals.syslog.count(Nothing, False)
+        noevents = globals.syslog.count("", False)
 
         ' Each message shown also adds an INFO entry, so every check at or above WARNEVENTS grows
         ' the log by one.

@@ -295,22 +295,6 @@ Partial Public Module modpolarimeter
 
 #Region "Class declarations"
 
-        ' Class enumerations
-        Enum statuses As Byte
-            ''' <summary>
-            ''' busy is 0, so a default statuses value means busy; New sets notready explicitly.
-            ''' </summary>
-            busy
-            idle
-            error_readingstopped
-            error_lampfail
-            error_polariserendofrange
-            error_polariserpositionendofrange
-            error_unrecognised
-            serialnumber
-            notready
-        End Enum
-
 
         ' Class variables
         Public filters As New classDigiFilters

@@ -41,7 +41,7 @@ Partial Module modpolarimeter
             Public Sub New(ByVal sourceresult As classresult, parameter As stat_paramters)
                 Dim datain() As Double = {}
 
-                For i = 0 To sourceresult.source.Count - 1
+                For i As Integer = 0 To sourceresult.source.Count - 1
                     ReDim Preserve datain(datain.Length)
                     If parameter = stat_paramters.reading Then
                         ' Each value is formatted to the displayed resolution and parsed back, so
@@ -63,7 +63,7 @@ Partial Module modpolarimeter
             Public Sub calcstats(ByRef datain() As Double)
                 Dim sum As Double = 0
                 'Count the sum of the x's squared
-                For i = 0 To datain.Count - 1
+                For i As Integer = 0 To datain.Count - 1
                     sum = sum + datain(i) ^ 2
                 Next
                 'calculate min, max, mean values
@@ -170,7 +170,7 @@ Partial Module modpolarimeter
             End Sub
             Public Function save(Optional ByVal createnew As Boolean = False) As Integer
                 Dim allpointsstrings As String = ""
-                For count = 0 To points.Count - 1
+                For count As Integer = 0 To points.Count - 1
                     ' Fixed-width text per point. Example: angle 12.5 and correction -0.25 give
                     ' "+012.5000,-000.2500". Each point takes 20 characters with its separator, so
                     ' 12 points (239 characters) fit the nvarchar(244) column.

@@ -698,7 +698,7 @@ Partial Public Module modpolarimeter
                 digipolDiagnotic.start(False)
                 Do
                     Thread.Sleep(100)
-                Loop While CInt(digipolDiagnotic.status) <= classThreadPolDiagnostics.STATUSES.running
+                Loop While CInt(digipolDiagnotic.status) <= classThreadPolDiagnostics.STATUSES.receivingdata
                 Thread.Sleep(500)
                 If digipolDiagnotic.status = classThreadPolDiagnostics.STATUSES.failed Then
                     digipol.CheckVitalSigns()

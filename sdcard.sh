@@ -1,0 +1,9 @@
+# Sourced by start.sh and test.sh: makes $SDCARD (default ./sdcard) play the instrument's SD card.
+# /SDMemory points at it, and it holds the folders and the board library files that the start-up
+# looks for (copies of the board stand-in, which App.config maps the library names to).
+SDCARD=$(realpath -m "${SDCARD:-sdcard}")
+mkdir -p "$SDCARD/ADP600/Databases"
+ln -sfn "$SDCARD" /SDMemory
+for board in tx25 tx53 txul; do
+    cp src/bin/Release/net48/libwince.so "$SDCARD/ADP600/${board}_rfm340-dll.dll"
+done

@@ -1,0 +1,13 @@
+#!/usr/bin/env bash
+# Builds and starts the program under Mono with the stand-ins, on the stand-in SD card ./sdcard
+# (or $SDCARD). Without a display it runs under Xvfb on a 480 x 800 screen.
+set -e
+cd "$(dirname "$0")"
+dotnet build src -c Release -nologo -v q
+. ./sdcard.sh
+export MONO_IOMAP=all
+if [ -n "$DISPLAY" ]; then
+    exec mono src/bin/Release/net48/ADP600.exe "$@"
+else
+    exec xvfb-run -a -s "-screen 0 480x800x24" mono src/bin/Release/net48/ADP600.exe "$@"
+fi
