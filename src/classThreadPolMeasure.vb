@@ -146,7 +146,7 @@ Partial Public Module modpolarimeter
                 ' sent.
                 If laststep < (-85 / digipol.degreesperstep) Or laststep > (85 / digipol.degreesperstep) Then
                     'Get a reset on the reply of polariser error
-                    digipol.Rest()
+                    digipol.Rest("")
                 End If
                 System.Threading.Thread.Sleep(250)
 
@@ -637,7 +637,7 @@ Partial Public Module modpolarimeter
 
         End Function
 
-        Function findlowestvalue(ByVal array As VariantType(,,), ByVal scan As Integer, ByVal count As Integer) As Integer
+        Function findlowestvalue(ByVal array As Integer(,,), ByVal scan As Integer, ByVal count As Integer) As Integer
             Dim i, lowindex, lowestvalue As Integer
             For i = 0 To count - 1
                 ' The strict < keeps the first index when the minimum value appears more than

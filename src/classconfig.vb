@@ -3,6 +3,14 @@ Imports System.Reflection
 Imports Microsoft.Win32
 
 ''' <summary>
+''' The values of config.read.recurrence.
+''' </summary>
+Public Enum RECURRENCES
+    once = 0
+    repeat = 1
+End Enum
+
+''' <summary>
 ''' The instrument settings, in option groups. Each public field of a group is one setting, kept
 ''' in the config table (lookup, value) of the default database as "group_field" (for example
 ''' service_autocalib); the value a field starts with is what a new instrument has. load reads them

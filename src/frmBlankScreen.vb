@@ -93,7 +93,7 @@ Public Class frmBlankScreen
         Dim p As New Pen(Color.Black, 3)
         Dim i As Integer
         For i = 0 To bubbles.Count - 1
-            g.DrawEllipse(p, bubbles(i).x - bubbles(i).size / 2, bubbles(i).y - bubbles(i).size / 2, bubbles(i).size, bubbles(i).size)
+            g.DrawEllipse(p, bubbles(i).x - bubbles(i).size \ 2, bubbles(i).y - bubbles(i).size \ 2, bubbles(i).size, bubbles(i).size)
         Next i
     End Sub
 
@@ -103,7 +103,7 @@ Public Class frmBlankScreen
         For i = 0 To bubbles.Count - 1
             ' Green fades from 255 at size 0 to 0 at size 50. The 50 must match BUBBLEMAXSIZE.
             c = Color.FromArgb(0, 255 - ((bubbles(i).size / 50) * 255), 0)
-            g.DrawEllipse(New Pen(c), bubbles(i).x - bubbles(i).size / 2, bubbles(i).y - bubbles(i).size / 2, bubbles(i).size, bubbles(i).size)
+            g.DrawEllipse(New Pen(c), bubbles(i).x - bubbles(i).size \ 2, bubbles(i).y - bubbles(i).size \ 2, bubbles(i).size, bubbles(i).size)
         Next i
     End Sub
 
@@ -288,7 +288,7 @@ Public Class frmBlankScreen
         If maintinfodisplayed > 0 Then
             ' Centred vertically. bmmaint is 448 px wide, leaving 16 px each side of the 480 px
             ' screen.
-            g.DrawImage(bmmaint, 16, (screenheight - bmmaint.Height) / 2)
+            g.DrawImage(bmmaint, 16, (screenheight - bmmaint.Height) \ 2)
         End If
 
     End Sub
@@ -416,8 +416,8 @@ Public Class frmBlankScreen
             ftmenuvalue = CreateFont("Tahoma", stdfontsize, LogFontWeight.Regular, LogFontQuality.ClearType)
             ftsmallnarrowfont = CreateFont("Arial Narrow", stdfontsize, LogFontWeight.Bold, LogFontQuality.ClearType)
 
-            ftboldarial = CreateFont("Arial", 26, FontStyle.Bold, LogFontQuality.ClearType)
-            ftregulararial = CreateFont("Arial", 26, FontStyle.Regular, LogFontQuality.ClearType)
+            ftboldarial = CreateFont("Arial", 26, LogFontWeight.Bold, LogFontQuality.ClearType)
+            ftregulararial = CreateFont("Arial", 26, LogFontWeight.Regular, LogFontQuality.ClearType)
 
             ' Keeps the start-up fonts so later code can tell whether the button font has been
             ' replaced.

@@ -87,7 +87,7 @@ Public Class frmMenuServiceToolsMeasureTest
 
         ' The tick polls the read thread. A run is stored once the stage reaches finished, or at
         ' once when test data is on.
-        If (modpolarimeter.digipolfullread.stage >= classThreadFullRead.stagenames.finished) Or testdata Then
+        If (modpolarimeter.digipolfullread.stage >= classThreadFullRead.stages.finished) Or testdata Then
 
             ' Polling stops while the run is stored. It resumes only if another run is needed.
             timerUpdateData.Enabled = False
@@ -167,7 +167,7 @@ Public Class frmMenuServiceToolsMeasureTest
         ' Blocks the UI thread until the read stage reaches finished. The timers are stopped only
         ' after that.
         Do
-        Loop While modpolarimeter.digipolfullread.stage < classThreadFullRead.stagenames.finished
+        Loop While modpolarimeter.digipolfullread.stage < classThreadFullRead.stages.finished
         timerUpdateData.Enabled = False
         timerUpdateHeader.Enabled = False
         Me.DialogResult = Windows.Forms.DialogResult.Abort
@@ -182,7 +182,7 @@ Public Class frmMenuServiceToolsMeasureTest
         digipolfullread.cancel = True
         ' Same wait as Quit. Home also sets forcenomeasdisplay, which Quit does not.
         Do
-        Loop While modpolarimeter.digipolfullread.stage < classThreadFullRead.stagenames.finished
+        Loop While modpolarimeter.digipolfullread.stage < classThreadFullRead.stages.finished
         timerUpdateData.Enabled = False
         timerUpdateHeader.Enabled = False
         Me.DialogResult = Windows.Forms.DialogResult.Abort

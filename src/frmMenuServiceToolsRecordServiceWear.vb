@@ -84,6 +84,18 @@ Public Class frmMenuServiceToolsRecordserviceWear
         drawiconbutton(b, buttonstate, lang.keyrefs(35), 14, True, buttoncolouropt)
         picHome.Image = b
     End Sub
+
+    Private Sub updateResetUsage(ByVal buttonstate As Integer)
+        Dim b As New Bitmap(picResetUsage.Width, picResetUsage.Height)
+        drawiconbutton(b, buttonstate, "Reset Usage", 6, True, buttoncolouropt)
+        picResetUsage.Image = b
+    End Sub
+
+    Private Sub updateExportToUSB(ByVal buttonstate As Integer)
+        Dim b As New Bitmap(picExportToUSB.Width, picExportToUSB.Height)
+        drawiconbutton(b, buttonstate, "Export to USB", 0, True, buttoncolouropt)
+        picExportToUSB.Image = b
+    End Sub
     Private Sub picQuit_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picQuit.MouseDown
         updateQuit(2, picQuit)
     End Sub

@@ -435,6 +435,49 @@ Public Class frmMenuSetupMethodItem
         picHome.Image = buttonright
     End Sub
 
+    ' The list choices of the items that left/right also step; the span method keeps to the
+    ' first two scales and three compensations there too.
+    Private Sub selectscale()
+        Dim index As Integer = scales.findindex(methodtoedit.scale, True)
+        Dim names As New List(Of String)
+        For Each item As scales.classscaleitem In scales.items
+            names.Add(item.name)
+        Next
+        If methodtoedit.name = "span" Then names.RemoveRange(2, names.Count - 2)
+        alist.autolistfromarray(index, lang.names(50), names.ToArray, False, True, False)
+        If alist.action = classalist.actionresult.selected Then methodtoedit.scale = names(index)
+    End Sub
+
+    Private Sub selecttc()
+        Dim index As Integer = tcs.findindex(methodtoedit.tc)
+        Dim names As New List(Of String)
+        For Each item As tcs.classtcitem In tcs.items
+            names.Add(item.name)
+        Next
+        If methodtoedit.name = "span" Then names.RemoveRange(3, names.Count - 3)
+        alist.autolistfromarray(index, lang.names(51), names.ToArray, False, True, False)
+        If alist.action = classalist.actionresult.selected Then methodtoedit.tc = names(index)
+    End Sub
+
+    Private Sub selectsettemp()
+        numin.showdialoglimitedrange(lang.names(52) & " (°C)", lang.names(52), methodtoedit.settemp, 34, "", True, True, False, config.service.mincontroltemp, config.service.maxcontroltemp, True)
+        If numin.action = classnumin.actionresults.entered Then methodtoedit.settemp = CSng(numin.value)
+    End Sub
+
+    Private Sub selectfilter()
+        Dim filters() As String = digipol.filters.available
+        Dim index As Integer
+        If Not digipol.filters.searchwavelength(methodtoedit.wavelength, index) Then index = 0
+        alist.autolistfromarray(index, lang.names(234), filters, False, True, False)
+        If alist.action = classalist.actionresult.selected Then methodtoedit.wavelength = filters(index)
+    End Sub
+
+    Private Sub selectscans()
+        Dim index As Integer = methodtoedit.scans - 1
+        alist.autolistfromarray(index, lang.names(235), New String() {"1", "2", "3", "4", "5", "6", "7", "8", "9", "10"}, False, True, False)
+        If alist.action = classalist.actionresult.selected Then methodtoedit.scans = index + 1
+    End Sub
+
     ' picture box down, mouse, touch or stylus movement
     Private Sub picMenuItems_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picMenu0.MouseDown, picMenu1.MouseDown, picMenu2.MouseDown, picMenu3.MouseDown, picMenu4.MouseDown, picMenu5.MouseDown, picMenu6.MouseDown, picQuit.MouseDown, picHome.MouseDown
         Dim id As Integer = menus.buttonid(sender)

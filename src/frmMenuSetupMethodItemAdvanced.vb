@@ -462,6 +462,18 @@ Public Class frmMenuSetupMethodItemAdvanced
         drawiconbutton(bmHome, buttonstate, lang.keyrefs(35), 14, True, buttoncolouropt)
         picHome.Image = bmHome
     End Sub
+
+    Private Sub updateUp(ByVal buttonstate As Integer)
+        drawmenuarrow(picButUp, True, buttonstate)
+    End Sub
+
+    Private Sub updateDown(ByVal buttonstate As Integer)
+        drawmenuarrow(picButDown, False, buttonstate)
+    End Sub
+
+    Private Sub updateScrollbar(ByVal buttonstate As Integer)
+        drawmenuscrollbar(picScrollbar, bmscrollbar, menus.toppos, menus.count, buttonstate)
+    End Sub
     Private Sub picMenuItems_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picQuit.MouseDown, picMenu0.MouseDown, picMenu1.MouseDown, picMenu2.MouseDown, picMenu3.MouseDown, picMenu4.MouseDown, picMenu5.MouseDown, picMenu6.MouseDown, picHome.MouseDown
         Dim buttonid As Integer = menus.buttonid(sender)
         menus.kickIdleExit(timerIdleExit)

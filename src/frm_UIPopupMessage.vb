@@ -217,7 +217,7 @@ Public Class frm_UIPopupMessage
         If msgpopup.icon > 0 Then
             ' The icons are stacked 73 pixels apart in one bitmap, and icon 0 means none. For
             ' example, icon 3 is read from y 146.
-            e.Graphics.DrawImage(My.Resources.bm_msgboxicons, New Rectangle(17, 124, 73, 73), New Rectangle(0, 73 * (msgpopup.icon - 1), 73, 73), GraphicsUnit.World)
+            e.Graphics.DrawImage(My.Resources.bm_msgboxicons, New Rectangle(17, 124, 73, 73), New Rectangle(0, 73 * (msgpopup.icon - 1), 73, 73), GraphicsUnit.Pixel)
         End If
 
         dispmessagerect = New Rectangle(112, 132, 356, 468)

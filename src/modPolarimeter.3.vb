@@ -324,6 +324,18 @@ Partial Public Module modpolarimeter
             error_sampletoodark = 105
             error_internalcomms = 106
         End Enum
+        Public Enum LAMPSTATUSES As Byte
+            OFF = 0
+            [ON] = 1
+        End Enum
+        ''' <summary>
+        ''' A method's resol: 0.1, 0.01 and 0.001 degrees.
+        ''' </summary>
+        Public Enum RESOLUTIONS As Byte
+            low = 0
+            medium = 1
+            high = 2
+        End Enum
     End Class
     Public Class classDigiFilters
         Public selected As Integer
@@ -679,6 +691,15 @@ Partial Public Module modpolarimeter
     Partial Public Class classresult
         Public readtype As modpolarimeter.resultreadtypes
         Public saved As Byte
+        ''' <summary>
+        ''' The values of saved: 3 marks a reading that failed its analysis.
+        ''' </summary>
+        Public Enum resultsavedstates As Byte
+            notsaved = 0
+            saved = 1
+            needshistorysave = 2
+            analysiserror = 3
+        End Enum
         Public Const STATS_READING = 0
         Public Const STATS_TEMPPROBE = 1
         Public Const STATS_TEMPCHAMBER = 2

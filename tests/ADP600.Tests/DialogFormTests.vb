@@ -1,0 +1,186 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports Xunit
+
+''' <summary>
+''' The dialogs (number entry, popup, list, PIN pad, keyboard), shown under Xvfb and driven
+''' through their touch and key handlers.
+''' </summary>
+Public Class DialogFormTests
+
+    ''' <summary>
+    ''' Shows a dialog through show and, once a form of type T is open, hands it to drive (which
+    ''' presses its keys) on the dialog's own message loop. A form still open a few seconds later
+    ''' is cancelled, so a dialog that fails to close fails the test instead of hanging it.
+    ''' </summary>
+    Private Shared Sub WhileOpen(Of T As Form)(ByVal show As Action, ByVal drive As Action(Of T))
+        Dim driven As Boolean = False
+        Dim ticks As Integer = 0
+        Dim tmr As New Timer With {.Interval = 50}
+        AddHandler tmr.Tick, Sub()
+                                 Dim f As T = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(x) x.Visible)
+                                 If f Is Nothing Then Exit Sub
+                                 If Not driven Then
+                                     driven = True
+                                     drive(f)
+                                 Else
+                                     ticks += 1
+                                     If ticks > 60 Then f.DialogResult = DialogResult.Abort
+                                 End If
+                             End Sub
+        tmr.Start()
+        Try
+            show()
+        Finally
+            tmr.Stop()
+            tmr.Dispose()
+        End Try
+        Assert.True(driven, "the dialog was not shown")
+    End Sub
+
+    ''' <summary>
+    ''' A touch on a control: its MouseDown and MouseUp at (x, y), as the touch screen sends them.
+    ''' </summary>
+    Private Shared Sub Tap(ByVal form As Form, ByVal name As String, Optional ByVal x As Integer = 10, Optional ByVal y As Integer = 10)
+        Dim c As Control = form.Controls.Find(name, True)(0)
+        Dim args As New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)
+        GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, New Object() {args})
+        GetType(Control).GetMethod("OnMouseUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, New Object() {args})
+    End Sub
+
+    <Fact>
+    Public Sub NumberEntryKeepsToTheFormatAndRange()
+        Dim n As New ADP600.classnumin
+        n.flags = 34
+        n.allowpoint = True
+        ' Two digits before the point and two after; a sign only when allowed.
+        Dim s As String = ""
+        For Each c As Char In "123.456-"
+            s = n.keyentry(s, c)
+        Next
+        Assert.Equal("12.45", s)
+        n.allownegative = True
+        Assert.Equal("-12.45", n.keyentry(s, "-"c))
+        Dim v As Double
+        n.limitrange = True
+        n.min = -1000
+        n.max = 1000
+        Assert.Equal("", n.checkentry("-999.5", v))
+        Assert.Equal(-999.5, v)
+        Assert.NotEqual("", n.checkentry("1000.1", v))
+        n.refusezero = True
+        Assert.NotEqual("", n.checkentry("0", v))
+    End Sub
+
+    <Fact>
+    Public Sub NumberDialogRefusesAnOutOfRangeValueAndTakesAGoodOne()
+        Dim refusedopen As Boolean
+        WhileOpen(Of ADP600.frm_UINumberEntry)(
+            Sub() ADP600.globals.numin.showdialoglimitedrange("Tube Length (mm)", "Enter value:", 200, 3, "", False, False, False, 1, 250, False),
+            Sub(f)
+                For Each k As String In New String() {"3", "0", "0", "ok"}
+                    f.presskey(k)
+                Next
+                refusedopen = f.DialogResult = DialogResult.None
+                For Each k As String In New String() {"back", "back", "5", "ok"}
+                    f.presskey(k)
+                Next
+            End Sub)
+        Assert.True(refusedopen)
+        Assert.Equal(ADP600.classnumin.actionresults.entered, ADP600.globals.numin.action)
+        Assert.Equal(35.0, ADP600.globals.numin.value)
+
+        WhileOpen(Of ADP600.frm_UINumberEntry)(
+            Sub() Assert.Equal(DialogResult.Cancel, ADP600.globals.numin.showdialog("t", "c", 7, 128, "", False, False, False)),
+            Sub(f) Tap(f, "picQuit"))
+        Assert.Equal(ADP600.classnumin.actionresults.quit, ADP600.globals.numin.action)
+        Assert.Equal(7.0, ADP600.globals.numin.value)
+    End Sub
+
+    <Fact>
+    Public Sub PopupReturnsTheCodeOfWhatClosedIt()
+        Dim result As Integer
+        WhileOpen(Of ADP600.frm_UIPopupMessage)(
+            Sub() result = ADP600.globals.msgpopup.showdialog("Attention", "Delete?", "Yes,No", 6, False, False, False, False, False, True, False, False),
+            Sub(f) Tap(f, "picOption1"))
+        Assert.Equal(2, result)
+
+        WhileOpen(Of ADP600.frm_UIPopupMessage)(
+            Sub() result = ADP600.globals.msgpopup.showdialogicons("Error", "Devices missing", "Ignore,Retry,Reset,", 9, False, False, False, 25, 27, 6, 0, False, False),
+            Sub(f) Tap(f, "picOption2"))
+        Assert.Equal(4, result)
+
+        ADP600.globals.menus.quittomeasurementdisplay = ADP600.classmenu.enumquittomeasdisplay.none
+        WhileOpen(Of ADP600.frm_UIPopupMessage)(
+            Sub() result = ADP600.globals.msgpopup.showdialog("Attention", "Saved.", "", 2),
+            Sub(f) Tap(f, "picHome"))
+        Assert.Equal(32, result)
+        Assert.Equal(ADP600.classmenu.enumquittomeasdisplay.homepress, ADP600.globals.menus.quittomeasurementdisplay)
+        ADP600.globals.menus.quittomeasurementdisplay = ADP600.classmenu.enumquittomeasdisplay.none
+    End Sub
+
+    <Fact>
+    Public Sub ListDialogGivesTheRowTouched()
+        Dim index As Integer = 0
+        WhileOpen(Of ADP600.frm_UIListDialog)(
+            Sub() ADP600.globals.alist.autolistfromarray(index, "Tube Length", New String() {"100mm", "200mm", "Manual", "none"}, False, True, False),
+            Sub(f) Tap(f, "picItem2"))
+        Assert.Equal(ADP600.classalist.actionresult.selected, ADP600.globals.alist.action)
+        Assert.Equal(2, index)
+
+        ' Quit leaves the value as it was.
+        WhileOpen(Of ADP600.frm_UIListDialog)(
+            Sub() ADP600.globals.alist.autolistfromarray(index, "Tube Length", New String() {"100mm", "200mm"}),
+            Sub(f) Tap(f, "picQuit"))
+        Assert.Equal(ADP600.classalist.actionresult.quit, ADP600.globals.alist.action)
+        Assert.Equal(2, index)
+    End Sub
+
+    <Fact>
+    Public Sub PinPadNeedsThePinLength()
+        Dim pad As New ADP600.frm_UIPasswordEntry
+        pad.pinlen = 4
+        Dim shortrefused As Boolean
+        WhileOpen(Of ADP600.frm_UIPasswordEntry)(
+            Sub() pad.ShowDialog(),
+            Sub(f)
+                For Each k As String In New String() {"1", "2", "ok"}
+                    f.presskey(k)
+                Next
+                shortrefused = f.DialogResult = DialogResult.None
+                For Each k As String In New String() {"3", "4", "5", "ok"}
+                    f.presskey(k)
+                Next
+            End Sub)
+        Assert.True(shortrefused)
+        Assert.Equal(ADP600.classusers.enumpasswordentryresult.ENTER, pad.result)
+        Assert.Equal("1234", pad.enteredpin)
+    End Sub
+
+    <Fact>
+    Public Sub KeyboardKeepsToTheTextLengths()
+        Dim a As ADP600.classalphain = ADP600.globals.alphain
+        a.text = ""
+        a.mintextlen = 3
+        a.maxtextlen = 5
+        a.allowcase = False
+        a.lcase = False
+        Dim shortrefused As Boolean
+        WhileOpen(Of ADP600.frm_UIAlphaEntry)(
+            Sub() a.showdialog(),
+            Sub(f)
+                For Each k As String In New String() {"a", "b", "ok"}
+                    f.presskey(k)
+                Next
+                shortrefused = f.DialogResult = DialogResult.None
+                For Each k As String In New String() {"c", "space", "d", "e", "f", "ok"}
+                    f.presskey(k)
+                Next
+            End Sub)
+        a.mintextlen = -1
+        Assert.True(shortrefused)
+        Assert.Equal(ADP600.classalphain.alphainaction.enter, a.action)
+        Assert.Equal("ABC D", a.text)
+    End Sub
+
+End Class
