@@ -7,3 +7,10 @@ ln -sfn "$SDCARD" /SDMemory
 for board in tx25 tx53 txul; do
     cp src/bin/Release/net48/libwince.so "$SDCARD/ADP600/${board}_rfm340-dll.dll"
 done
+# The keys that the instrument's Windows CE registry always holds (Mono keeps the registry in
+# files): the board's platform name, and Ident, which the instrument identity is written to.
+reg=/etc/mono/registry/LocalMachine
+mkdir -p "$reg/ident" "$reg/platform"
+[ -e "$reg/platform/values.xml" ] || printf '<values>\n<value name="Name"\ntype="string">MX53 Platform</value>\n</values>\n' > "$reg/platform/values.xml"
+# Stand-ins for the Windows CE programs that the code starts (stubs/bin).
+export PATH="$PWD/stubs/bin:$PATH"

@@ -7,4 +7,4 @@ dotnet build tests/ADP600.Tests -c Release -nologo -v q
 export SDCARD=$(mktemp -d)
 . ./sdcard.sh
 runner=$(ls "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
-MONO_IOMAP=all xvfb-run -a -s "-screen 0 480x800x24" mono "$runner" tests/ADP600.Tests/bin/Release/net48/ADP600.Tests.dll -noshadow "$@"
+MONO_IOMAP=all xvfb-run -a -s "-screen 0 480x800x24" mono "$runner" tests/ADP600.Tests/bin/Release/net48/ADP600.Tests.dll -noshadow -parallel none "$@"

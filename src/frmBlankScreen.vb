@@ -49,6 +49,11 @@ Public Class frmBlankScreen
     ''' </summary>
     Private gfrm As Graphics = Me.CreateGraphics
 
+    Private Sub frmBlankScreen_Resize(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Resize
+        ' A Graphics from CreateGraphics covers the form at the size it had then.
+        gfrm = Me.CreateGraphics
+    End Sub
+
     Private Class classBubble
         Public x As Integer
         Public y As Integer
@@ -137,7 +142,7 @@ Public Class frmBlankScreen
             ' line began.
             Do
                 'this loads the string into lines that will fit nicely on screen
-                linewidth(i) = g.MeasureString(displaytext.Substring(0, i), ftmenubutton).Width - textoffsetx
+                linewidth(i) = g.MeasureString(displaytext.Substring(0, i), ftmenubutton, PointF.Empty, New StringFormat(StringFormatFlags.MeasureTrailingSpaces)).Width - textoffsetx
                 lineheight(i) = textoffsety
 
                 If displaytext.Substring(i, 1) = " " Then

@@ -125,6 +125,10 @@ Public Class frmPowerUpLoading
             SQL.DB_Open()
             addmissingrows("config", USERSETTINGROWS, "0")
             SQL.DB_Open(False)
+            ' initialise applies the low protection preset, which reads the members it then
+            ' makes again: a new list is first made at that preset's PIN length.
+            users.pinlength = 3
+            users.initialisemembers()
             users.initialise()
         End If
         Return users.member.Count > 0
