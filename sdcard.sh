@@ -2,6 +2,9 @@
 # /SDMemory points at it, and it holds the folders and the board library files that the start-up
 # looks for (copies of the board stand-in, which App.config maps the library names to).
 SDCARD=$(realpath -m "${SDCARD:-sdcard}")
+# /SDMemory is one for the whole machine: a second run waits until the first one ends.
+exec 9>/tmp/adp600-sdmemory.lock
+flock 9
 mkdir -p "$SDCARD/ADP600/Databases"
 ln -sfn "$SDCARD" /SDMemory
 for board in tx25 tx53 txul; do
