@@ -79,6 +79,7 @@ Public Class frmMenuSetupMethodItem
                             ElseIf tubearray(alist.curpos) = lang.values(76) Then
                                 ' Manual entry is limited to 1..250 mm.
                                 numin.showdialoglimitedrange(lang.names(329) & " (mm)", lang.names(101), methodtoedit.tubelength, 3, "", False, False, False, 1, 250, False)
+                                If numin.action = classnumin.actionresults.entered Then methodtoedit.tubelength = numin.value
                             End If
                         End If
                     End If
