@@ -30,7 +30,8 @@ Public Class classalist
     Public title As String = ""
     Public curpos As Integer
     ''' <summary>
-    ''' Nonzero: holding a scroll arrow keeps scrolling, one row every allowhold milliseconds.
+    ''' Nonzero would keep a held scroll arrow scrolling; the callers set 0 and the list dialog
+    ''' scrolls one row a press.
     ''' </summary>
     Public allowhold As Integer
     ''' <summary>
@@ -52,13 +53,9 @@ Public Class classalist
     Public optBkey As String = ""
     ''' <summary>
     ''' True while the dialog is to show the option buttons; each show* call sets it and it is
-    ''' cleared (with note) when the dialog returns, so a later plain list shows none.
+    ''' cleared when the dialog returns, so a later plain list shows none.
     ''' </summary>
     Public showoptions As Boolean
-    ''' <summary>
-    ''' A line shown under the rows ("" for none), set by showoptdialog.
-    ''' </summary>
-    Public note As String = ""
 
     Public Sub optAsetup(ByVal caption As String, ByVal icon As Integer, ByVal key As String, ByVal enabled As Boolean)
         optAcaption = caption
@@ -75,13 +72,11 @@ Public Class classalist
     End Sub
 
     ''' <summary>
-    ''' The list with its option buttons. A title given replaces alist.title; note is a line under
-    ''' the rows.
+    ''' The list with its option buttons. A title given replaces alist.title. The one caller gives
+    ''' no note, no held scrolling and no marked row, so only the title is used.
     ''' </summary>
     Public Function showoptdialog(ByVal title As String, ByVal note As String, ByVal allowhold As Boolean, ByVal showprevcurpos As Boolean) As DialogResult
         If title <> "" Then Me.title = title
-        Me.note = note
-        Me.allowhold = If(allowhold, 150, 0)
         Me.showprevcurpos = showprevcurpos
         Return show(True)
     End Function
@@ -100,9 +95,7 @@ Public Class classalist
         Next
         Me.title = title
         Me.curpos = selected
-        Me.allowhold = If(allowhold, 150, 0)
         Me.showprevcurpos = showprevcurpos
-        Me.note = ""
         show(withoptions)
         If action = actionresult.selected Then selected = curpos
     End Sub
@@ -126,7 +119,6 @@ Public Class classalist
             Return frm_UIListDialog.ShowDialog()
         Finally
             showoptions = False
-            note = ""
         End Try
     End Function
 

@@ -4,19 +4,15 @@
 ''' alphain.entrytype) and a keyboard: digits, letters, punctuation, Shift (with allowcase), Space,
 ''' Back, OK and, with showchange, Change. OK sets alphain.action enter (Change: change) with the
 ''' text, if the text is long enough (mintextlen) or may be empty (allownull); trailing spaces are
-''' cut when trimtrailingspaces. maxtextlen stops the typing; without allowfilerestricted the
-''' characters a file name may not hold are off. With allowrfid, a user's tag on the reader enters
-''' that user's name and sets loggedinrfid. Quit, home and the idle exit set action quit.
+''' cut when trimtrailingspaces. maxtextlen stops the typing (allowfilerestricted is left True by
+''' every caller, so no key is off for file names). With allowrfid, a user's tag on the reader
+''' enters that user's name and sets loggedinrfid. Quit, home and the idle exit set action quit.
 ''' shownetworkicon shows the network state beside the caption. The keyboard works too.
 ''' </summary>
 Public Class frm_UIAlphaEntry
     Private headerbitmap As New Bitmap(480, 78)
     Private keypics As New List(Of PictureBox)
     Private Shared ReadOnly charrows() As String = {"1234567890", "qwertyuiop", "asdfghjkl'", "zxcvbnm,.-", "_@/\:*?""()"}
-    ''' <summary>
-    ''' The characters a file name may not hold.
-    ''' </summary>
-    Public Const FILERESTRICTED As String = "\/:*?""<>|"
     Private entry As String = ""
     Private upper As Boolean
     Private presseddown As Object
@@ -98,7 +94,6 @@ Public Class frm_UIAlphaEntry
 
     Private Function keyenabled(ByVal key As String) As Boolean
         If key = "shift" Then Return alphain.allowcase
-        If key.Length = 1 AndAlso FILERESTRICTED.Contains(key) Then Return alphain.allowfilerestricted
         Return True
     End Function
 
@@ -298,7 +293,6 @@ Public Class frm_UIAlphaEntry
         If Char.IsControl(e.KeyChar) Then Exit Sub
         Dim c As String = e.KeyChar.ToString
         menus.kickIdleExit(timerIdleExit)
-        If FILERESTRICTED.Contains(c) And Not alphain.allowfilerestricted Then Exit Sub
         If Char.IsLetter(e.KeyChar) And Not alphain.allowcase Then c = casedchar(c)
         typechar(c)
         shownote("")

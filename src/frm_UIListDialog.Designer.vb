@@ -31,7 +31,6 @@ Partial Class frm_UIListDialog
         Me.picDown = New System.Windows.Forms.PictureBox
         Me.picOptA = New System.Windows.Forms.PictureBox
         Me.picOptB = New System.Windows.Forms.PictureBox
-        Me.labNote = New System.Windows.Forms.Label
         Me.picSeparator = New System.Windows.Forms.PictureBox
         Me.picQuit = New System.Windows.Forms.PictureBox
         Me.picHome = New System.Windows.Forms.PictureBox
@@ -117,12 +116,6 @@ Partial Class frm_UIListDialog
         Me.picOptB.Name = "picOptB"
         Me.picOptB.Size = New System.Drawing.Size(216, 76)
         '
-        'labNote
-        '
-        Me.labNote.Location = New System.Drawing.Point(16, 676)
-        Me.labNote.Name = "labNote"
-        Me.labNote.Size = New System.Drawing.Size(448, 18)
-        '
         'picSeparator
         '
         Me.picSeparator.BackColor = System.Drawing.Color.Black
@@ -163,7 +156,6 @@ Partial Class frm_UIListDialog
         Me.Controls.Add(Me.picDown)
         Me.Controls.Add(Me.picOptA)
         Me.Controls.Add(Me.picOptB)
-        Me.Controls.Add(Me.labNote)
         Me.Controls.Add(Me.picSeparator)
         Me.Controls.Add(Me.picQuit)
         Me.Controls.Add(Me.picHome)
@@ -188,12 +180,10 @@ Partial Class frm_UIListDialog
     Friend WithEvents picDown As System.Windows.Forms.PictureBox
     Friend WithEvents picOptA As System.Windows.Forms.PictureBox
     Friend WithEvents picOptB As System.Windows.Forms.PictureBox
-    Friend WithEvents labNote As System.Windows.Forms.Label
     Friend WithEvents picSeparator As System.Windows.Forms.PictureBox
     Friend WithEvents picQuit As System.Windows.Forms.PictureBox
     Friend WithEvents picHome As System.Windows.Forms.PictureBox
     Private WithEvents timerUpdateHeader As New System.Windows.Forms.Timer
     Private WithEvents timerIdleExit As New System.Windows.Forms.Timer
-    Private WithEvents timerScrollHeld As New System.Windows.Forms.Timer
 
 End Class

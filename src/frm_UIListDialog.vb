@@ -22,12 +22,10 @@ Public Class frm_UIListDialog
     ''' The control a press began on; a release counts only on that same control.
     ''' </summary>
     Private presseddown As Object
-    Private scrollstep As Integer
 
     Private Sub frm_UIListDialog_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         timerUpdateHeader.Enabled = False
         timerIdleExit.Enabled = False
-        timerScrollHeld.Enabled = False
     End Sub
 
     Private Sub frm_UIListDialog_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
@@ -48,10 +46,6 @@ Public Class frm_UIListDialog
         Next
         picOptA.Visible = alist.showoptions And alist.optAcaption <> ""
         picOptB.Visible = alist.showoptions And alist.optBcaption <> ""
-        labNote.Text = alist.note
-        labNote.Visible = alist.note <> ""
-        labNote.ForeColor = Color.Black
-        labNote.Font = ftmenuvalue
 
         ' The current choice is marked and scrolled into view only when asked for.
         markedrow = -1
@@ -204,33 +198,23 @@ Public Class frm_UIListDialog
     End Sub
 
     ''' <summary>
-    ''' An arrow scrolls one row; held down, it keeps scrolling when alist.allowhold asks for it.
+    ''' An arrow scrolls one row. (alist.allowhold would keep a held arrow scrolling; every caller
+    ''' asks for none.)
     ''' </summary>
     Private Sub picUpDown_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picUp.MouseDown, picDown.MouseDown
         menus.kickIdleExit(timerIdleExit)
         If sender Is picUp Then
-            scrollstep = -1
             drawbutton(picUp, 2, "▲", 0, True)
+            scrollrows(-1)
         Else
-            scrollstep = 1
             drawbutton(picDown, 2, "▼", 0, True)
-        End If
-        scrollrows(scrollstep)
-        If alist.allowhold > 0 Then
-            timerScrollHeld.Interval = alist.allowhold
-            timerScrollHeld.Enabled = True
+            scrollrows(1)
         End If
     End Sub
 
     Private Sub picUpDown_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picUp.MouseUp, picDown.MouseUp
-        timerScrollHeld.Enabled = False
         drawbutton(picUp, 1, "▲", 0, True)
         drawbutton(picDown, 1, "▼", 0, True)
-    End Sub
-
-    Private Sub timerScrollHeld_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles timerScrollHeld.Tick
-        menus.kickIdleExit(timerIdleExit)
-        scrollrows(scrollstep)
     End Sub
 
     Private Sub frm_UIListDialog_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
