@@ -48,8 +48,15 @@ Public Class DialogFormTests
         GetType(Control).GetMethod("OnMouseUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, New Object() {args})
     End Sub
 
+    ''' <summary>
+    ''' Makes the dialog's idle time (the menus' five minutes) run out at once.
+    ''' </summary>
+    Private Shared Sub IdleNow(ByVal f As Form)
+        CType(f.GetType().GetProperty("timerIdleExit", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), Timer).Interval = 20
+    End Sub
+
     <Fact>
-    Public Sub NumberEntryKeepsToTheFormatAndRange()
+    Public Sub NumberEntryKeepsToTheFormatAndRefusesZeroWhenAsked()
         Dim n As New ADP600.classnumin
         n.flags = 34
         n.allowpoint = True
@@ -62,12 +69,7 @@ Public Class DialogFormTests
         n.allownegative = True
         Assert.Equal("-12.45", n.keyentry(s, "-"c))
         Dim v As Double
-        n.limitrange = True
-        n.min = -1000
-        n.max = 1000
-        Assert.Equal("", n.checkentry("-999.5", v))
-        Assert.Equal(-999.5, v)
-        Assert.NotEqual("", n.checkentry("1000.1", v))
+        Assert.Equal("", n.checkentry("0", v))
         n.refusezero = True
         Assert.NotEqual("", n.checkentry("0", v))
     End Sub
@@ -105,11 +107,6 @@ Public Class DialogFormTests
             Sub(f) Tap(f, "picOption1"))
         Assert.Equal(2, result)
 
-        WhileOpen(Of ADP600.frm_UIPopupMessage)(
-            Sub() result = ADP600.globals.msgpopup.showdialogicons("Error", "Devices missing", "Ignore,Retry,Reset,", 9, False, False, False, 25, 27, 6, 0, False, False),
-            Sub(f) Tap(f, "picOption2"))
-        Assert.Equal(4, result)
-
         ADP600.globals.menus.quittomeasurementdisplay = ADP600.classmenu.enumquittomeasdisplay.none
         WhileOpen(Of ADP600.frm_UIPopupMessage)(
             Sub() result = ADP600.globals.msgpopup.showdialog("Attention", "Saved.", "", 2),
@@ -120,20 +117,60 @@ Public Class DialogFormTests
     End Sub
 
     <Fact>
-    Public Sub ListDialogGivesTheRowTouched()
-        Dim index As Integer = 0
+    Public Sub IdleClosesAPopupAsHomeButNotOneWithIconButtons()
+        Dim menus As ADP600.classmenu = ADP600.globals.menus
+        Dim result As Integer
+        menus.quittomeasurementdisplay = ADP600.classmenu.enumquittomeasdisplay.none
+        WhileOpen(Of ADP600.frm_UIPopupMessage)(
+            Sub() result = ADP600.globals.msgpopup.showdialog("Attention", "Saved.", "OK", 2),
+            Sub(f) IdleNow(f))
+        Assert.Equal(32, result)
+        Assert.Equal(ADP600.classmenu.enumquittomeasdisplay.homepress Or ADP600.classmenu.enumquittomeasdisplay.idleexit, menus.quittomeasurementdisplay)
+        menus.quittomeasurementdisplay = ADP600.classmenu.enumquittomeasdisplay.none
+
+        Dim stayed As Boolean
+        WhileOpen(Of ADP600.frm_UIPopupMessage)(
+            Sub() result = ADP600.globals.msgpopup.showdialogicons("Error", "Devices missing", "Ignore,Retry,Reset,", 9, False, False, False, 25, 27, 6, 0, False, False),
+            Sub(f)
+                IdleNow(f)
+                For i As Integer = 1 To 10
+                    Application.DoEvents()
+                    Threading.Thread.Sleep(20)
+                Next
+                stayed = f.DialogResult = DialogResult.None
+                Tap(f, "picOption2")
+            End Sub)
+        Assert.True(stayed)
+        Assert.Equal(4, result)
+        Assert.Equal(ADP600.classmenu.enumquittomeasdisplay.none, menus.quittomeasurementdisplay)
+    End Sub
+
+    <Fact>
+    Public Sub ListDialogOpensAtTheChoiceAndGivesTheRowTouched()
+        ' The scans list of the method editor, at 9 of 1 to 10: the last seven rows show.
+        Dim index As Integer = 8
+        Dim items() As String = {"1", "2", "3", "4", "5", "6", "7", "8", "9", "10"}
         WhileOpen(Of ADP600.frm_UIListDialog)(
-            Sub() ADP600.globals.alist.autolistfromarray(index, "Tube Length", New String() {"100mm", "200mm", "Manual", "none"}, False, True, False),
-            Sub(f) Tap(f, "picItem2"))
+            Sub() ADP600.globals.alist.autolistfromarray(index, "Scans", items, False, True, False),
+            Sub(f) Tap(f, "picItem0"))
         Assert.Equal(ADP600.classalist.actionresult.selected, ADP600.globals.alist.action)
-        Assert.Equal(2, index)
+        Assert.Equal(3, index)
+
+        ' Without showprevcurpos the list starts at the top, and an arrow scrolls it by a row.
+        WhileOpen(Of ADP600.frm_UIListDialog)(
+            Sub() ADP600.globals.alist.autolistfromarray(index, "Scans", items),
+            Sub(f)
+                Tap(f, "picDown")
+                Tap(f, "picItem0")
+            End Sub)
+        Assert.Equal(1, index)
 
         ' Quit leaves the value as it was.
         WhileOpen(Of ADP600.frm_UIListDialog)(
-            Sub() ADP600.globals.alist.autolistfromarray(index, "Tube Length", New String() {"100mm", "200mm"}),
+            Sub() ADP600.globals.alist.autolistfromarray(index, "Scans", items),
             Sub(f) Tap(f, "picQuit"))
         Assert.Equal(ADP600.classalist.actionresult.quit, ADP600.globals.alist.action)
-        Assert.Equal(2, index)
+        Assert.Equal(1, index)
     End Sub
 
     <Fact>

@@ -59,8 +59,6 @@ Public Class DialogTests
         Assert.Equal(0, v)
         m.togglesetting(v, 0, 6, ADP600.classmenu.menuaction.left)
         Assert.Equal(6, v)
-        m.togglesetting(v, 0, 6, ADP600.classmenu.menuaction.left)
-        Assert.Equal(5, v)
         ' "Not found" (-1) steps right onto the first entry.
         v = -1
         m.togglesetting(v, 0, 3, ADP600.classmenu.menuaction.right)

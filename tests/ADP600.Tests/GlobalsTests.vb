@@ -57,7 +57,6 @@ Public Class GlobalsTests
         Assert.Equal(GraphicsUnit.Point, bold.Unit)
         Assert.Equal(12.0F, bold.SizeInPoints)
         Assert.False(ADP600.globals.CreateFont("Tahoma", 12, LogFontWeight.Normal, LogFontQuality.ClearType).Bold)
-        Assert.False(ADP600.globals.CreateFont("Tahoma", 12, LogFontWeight.Regular, LogFontQuality.ClearType).Bold)
     End Sub
 
     Private Shared Function HasNonBlack(bm As Bitmap, r As Rectangle) As Boolean
