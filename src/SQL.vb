@@ -11,17 +11,6 @@ Public Module SQL
 
     Public Const DEFAULT_DATABASE As String = "\SDMemory\ADP600\Databases\config.sdf"
 
-    ''' <summary>
-    ''' The tables of the default database: the users and user types (the column order is the
-    ''' one classusers reads back with Get_Table) and the config table of lookup/value settings.
-    ''' </summary>
-    Private ReadOnly DEFAULT_TABLES() As String = { _
-        "CREATE TABLE config (lookup nvarchar(50) PRIMARY KEY, value nvarchar(255))", _
-        "CREATE TABLE users (i int, name nvarchar(50), actualname nvarchar(100), usertype nvarchar(50), pin nvarchar(50), " & _
-            "tagid nvarchar(50), active tinyint, prevpins nvarchar(1000), dob datetime, lastpinchange datetime, " & _
-            "failedlogins tinyint, lockedoutinfo nvarchar(255))", _
-        "CREATE TABLE usertypes (i int, name nvarchar(50), rights tinyint, approval tinyint, active tinyint)"}
-
     Public SQL_Connection As New SqlCeConnection
     ''' <summary>
     ''' The file open on SQL_Connection, "" while it is closed.
@@ -44,7 +33,7 @@ Public Module SQL
         End If
         If filename = "" Then
             filename = DEFAULT_DATABASE
-            If Not EnsureDatabase(filename, password, DEFAULT_TABLES) Then Return False
+            If Not EnsureDatabase(filename, password, databases.CONFIGTABLES) Then Return False
         End If
         If SQL_Connection.State = ConnectionState.Open AndAlso String.Equals(SQL_Database_Filename, filename, StringComparison.OrdinalIgnoreCase) Then Return True
         Dim opened As Boolean = sqlcommon.DB_Open(SQL_Connection, True, filename, password)

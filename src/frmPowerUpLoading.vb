@@ -7,30 +7,6 @@
 ''' </summary>
 Public Class frmPowerUpLoading
 
-    Private Const INSTRUMENTDB As String = "\SDMemory\ADP600\Databases\instrument.sdf"
-    Private Const INSTRUMENTPASSWORD As String = "<database-password>"
-    Private Const SYSLOGDB As String = "\SDMemory\ADP600\Databases\syslog.sdf"
-    Private Const SYSLOGPASSWORD As String = "<db-password>"
-    Private Const SENSORDB As String = "\SDMemory\ADP600\Databases\sensor.sdf"
-    Private Const SENSORPASSWORD As String = "DB_PASSWORD_PLACEHOLDER"
-    Private Const RESULTSDB As String = "\SDMemory\ADP600\Databases\results.sdf"
-    Private Const RESULTSPASSWORD As String = "DB_PASSWORD_PLACEHOLDER"
-
-    ''' <summary>
-    ''' The rows of instrument.sdf's information table that classinstrument reads and saves (save
-    ''' only updates rows, so they must be there). Texts start empty, numbers at 0.
-    ''' </summary>
-    Private ReadOnly INSTRUMENTTEXTROWS() As String = {"serialno", "model", "ftdipolserialno", "ftditecserialno", "ftdirfidserialno"}
-    Private ReadOnly INSTRUMENTNUMBERROWS() As String = {"maxresol", "cfrenabled", "disabledkeypad", "useunscaledrange", "modlist_count"}
-
-    ''' <summary>
-    ''' The user settings classusers.savesettingtodatabase writes into the default database's
-    ''' config table. It only updates rows, so a new database gets them before users.initialise.
-    ''' </summary>
-    Private ReadOnly USERSETTINGROWS() As String = {"users_protectionlevel", "users_selectiontype", "users_pinlength", "users_maxage", _
-        "users_rememberlastuser", "users_prohibitrecycling", "users_userlockout", "users_fastchange", "users_pinresetonly", _
-        "users_keeploggedin", "users_netauthserverdomain", "users_netauthserverip", "users_netauthsharedpass"}
-
     Private Const NOOFSTEPS As Integer = 13
     Private stepno As Integer
     Private failures As New List(Of String)
@@ -97,22 +73,15 @@ Public Class frmPowerUpLoading
     ''' then the identity is read back.
     ''' </summary>
     Private Function loadinstrument() As Boolean
-        Dim value As String = ""
         Dim fresh As Boolean
 
-        If Not ensuretable(INSTRUMENTDB, INSTRUMENTPASSWORD, "information", "lookup nvarchar(50), value nvarchar(100)") Then Return False
-        SQL.DB_Open(True, INSTRUMENTDB, INSTRUMENTPASSWORD)
-        fresh = Not SQL.Get_Text_Generic("value", "information", "lookup='serialno'", value)
-        addmissingrows("information", INSTRUMENTTEXTROWS, "")
-        addmissingrows("information", INSTRUMENTNUMBERROWS, "0")
-        SQL.DB_Open(False, "", "")
-
+        If Not databases.makeinstrument(fresh) Then Return False
         If fresh Then instrument.initialise()
-        Return instrument.load(INSTRUMENTDB) <> 0
+        Return instrument.load(databases.INSTRUMENTDB) <> 0
     End Function
 
     Private Function loadsyslog() As Boolean
-        Return ensuretable(SYSLOGDB, SYSLOGPASSWORD, "syslog", "i int, type tinyint, datetime datetime, username nvarchar(50), text nvarchar(1000), exported tinyint, comment nvarchar(255)")
+        Return databases.makesyslog()
     End Function
 
     ''' <summary>
@@ -122,9 +91,7 @@ Public Class frmPowerUpLoading
     Private Function loadusers() As Boolean
         users.loadfromdatabase()
         If users.member.Count = 0 Then
-            SQL.DB_Open()
-            addmissingrows("config", USERSETTINGROWS, "0")
-            SQL.DB_Open(False)
+            databases.makeconfig()
             ' initialise applies the low protection preset, which reads the members it then
             ' makes again: a new list is first made at that preset's PIN length.
             users.pinlength = 3
@@ -139,8 +106,7 @@ Public Class frmPowerUpLoading
     ''' the steps that follow.
     ''' </summary>
     Private Function loadsensor() As Boolean
-        Dim made As Boolean = ensuretable(SENSORDB, SENSORPASSWORD, "config", "lookup nvarchar(50) PRIMARY KEY, value nvarchar(255)")
-        made = ensuretable(SENSORDB, SENSORPASSWORD, "filters", "wavelength int, title nvarchar(50), position int, steps smallint") And made
+        Dim made As Boolean = databases.makesensor()
         Return (digipol.load() <> 0) And made
     End Function
 
@@ -189,97 +155,7 @@ Public Class frmPowerUpLoading
     ''' current columns.
     ''' </summary>
     Private Function loadresults() As Boolean
-        Dim made As Boolean = SQL.EnsureDatabase(RESULTSDB, RESULTSPASSWORD) AndAlso SQL.DB_Open(True, RESULTSDB, RESULTSPASSWORD)
-        If made AndAlso Not tableexists("results") Then made = SQL.Create_Table("results", resultscolumns())
-        SQL.DB_Open(False, "", "")
-        Return made AndAlso modpolarimeter.result.updatedatabaseifrequired()
+        Return databases.makeresults() AndAlso modpolarimeter.result.updatedatabaseifrequired()
     End Function
-
-    ''' <summary>
-    ''' The column definitions of the results table: the columns classresult.savetodatabase writes
-    ''' (output columnsonly, full data), each typed from the value output dataonly gives for it. A
-    ''' quoted value is text (datetime and the signature dates are dates), any other a number; i
-    ''' is the integer record id. The sample result has all ten scan slots filled so the scan
-    ''' times come out as text.
-    ''' </summary>
-    Private Function resultscolumns() As String
-        Dim sample As New classresult(methods.items(CInt(methods.selected)), New Double(6) {})
-        For k As Integer = 0 To 9
-            sample.source.Add(New classresult.classreading)
-        Next
-        Dim names() As String = sample.output(classresult.outputmodes.columnsonly, True, True).Split(","c)
-        Dim values As List(Of String) = splitvalues(sample.output(classresult.outputmodes.dataonly, True, True))
-        Dim columns As New List(Of String)
-        Dim coltype As String
-
-        For n As Integer = 0 To names.Length - 1
-            coltype = "float"
-            If names(n) = "i" Then
-                coltype = "int"
-            ElseIf n < values.Count AndAlso values(n).StartsWith("'") Then
-                If names(n) = "datetime" Or (names(n).EndsWith("date") And names(n) <> "date") Then
-                    coltype = "datetime"
-                Else
-                    coltype = "nvarchar(255)"
-                End If
-            End If
-            columns.Add(names(n) & " " & coltype)
-        Next
-        Return String.Join(", ", columns.ToArray)
-    End Function
-
-    ''' <summary>
-    ''' Splits an SQL values list at the commas outside quoted texts. "1,'a,b',2" gives 1, 'a,b'
-    ''' and 2; a doubled quote inside a text toggles twice and so stays inside.
-    ''' </summary>
-    Private Function splitvalues(ByVal text As String) As List(Of String)
-        Dim values As New List(Of String)
-        Dim current As New System.Text.StringBuilder
-        Dim quoted As Boolean = False
-        For Each c As Char In text
-            If c = "'"c Then quoted = Not quoted
-            If c = ","c And Not quoted Then
-                values.Add(current.ToString)
-                current.Length = 0
-            Else
-                current.Append(c)
-            End If
-        Next
-        values.Add(current.ToString)
-        Return values
-    End Function
-
-    ''' <summary>
-    ''' Makes the database file when missing and the table in it when missing. True when both are
-    ''' there afterwards. The database is closed again.
-    ''' </summary>
-    Private Function ensuretable(ByVal filename As String, ByVal password As String, ByVal table As String, ByVal columns As String) As Boolean
-        Dim made As Boolean = SQL.EnsureDatabase(filename, password) AndAlso SQL.DB_Open(True, filename, password)
-        If made AndAlso Not tableexists(table) Then made = SQL.Create_Table(table, columns)
-        SQL.DB_Open(False, "", "")
-        Return made
-    End Function
-
-    ''' <summary>
-    ''' True when the database open on SQL has the table (a query of it, returning no rows,
-    ''' succeeds).
-    ''' </summary>
-    Private Function tableexists(ByVal table As String) As Boolean
-        Dim data(,) As String = Nothing
-        Dim columns, rows As Integer
-        Return SQL.Get_Table(table, data, columns, rows, "", "*", "1=0")
-    End Function
-
-    ''' <summary>
-    ''' Adds a (lookup, value) row for each lookup the table of the database open on SQL lacks.
-    ''' </summary>
-    Private Sub addmissingrows(ByVal table As String, ByVal lookups() As String, ByVal value As String)
-        Dim stored As String = ""
-        For Each lookup As String In lookups
-            If Not SQL.Get_Text_Generic("value", table, "lookup='" & lookup & "'", stored) Then
-                SQL.Add_To_Table(table, "lookup,value", "'" & lookup & "','" & value & "'")
-            End If
-        Next
-    End Sub
 
 End Class
