@@ -2,7 +2,10 @@
 ' All work is handed to SQLite through Mono.Data.Sqlite: one .sdf path = one SQLite file.
 ' Passwords in connection strings are accepted and ignored; nothing is encrypted.
 ' The few SQL Server Compact statements SQLite lacks (INFORMATION_SCHEMA.TABLES/COLUMNS,
-' ALTER TABLE .. ALTER COLUMN, SELECT TOP n) are carried out with the same meaning.
+' ALTER TABLE .. ALTER COLUMN, SELECT TOP n) are carried out with the same meaning. As in SQL Server
+' Compact, ORDER BY sorts text without regard to case and with the punctuation before the digits and
+' the hyphen before the plus sign, and a text put into a datetime column is stored as the date it
+' reads as (in the current culture), yyyy-MM-dd HH:mm:ss, so dates compare as dates.
 Imports System.Collections.Generic
 Imports System.IO
 Imports System.Text.RegularExpressions
@@ -16,6 +19,11 @@ Namespace System.Data.SqlServerCe
         Public Property ConnectionString As String = ""
         Friend Inner As SqliteConnection
         Friend OpenReaders As New List(Of SqlCeDataReader)
+
+        Shared Sub New()
+            SqliteFunction.RegisterFunction(GetType(SqlCeCollation))
+            SqliteFunction.RegisterFunction(GetType(SqlCeDate))
+        End Sub
 
         Public Sub New()
         End Sub
@@ -143,6 +151,8 @@ Namespace System.Data.SqlServerCe
                 Return Nothing
             End If
             sql = Regex.Replace(sql, "^\s*SELECT\s+(DISTINCT\s+)?TOP\s*(?:\(\s*(\d+)\s*\)|(\d+))\s+(.*?)\s*;?\s*$", "SELECT $1$4 LIMIT $2$3", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            sql = Regex.Replace(sql, "\bORDER\s+BY\s+(.+?)(\s+LIMIT\s+\d+)?\s*;?\s*$", AddressOf OrderBy, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            sql = Regex.Replace(sql, "^\s*CREATE\s+TABLE\s+(\S+)\s*\((.*)\)\s*;?\s*$", AddressOf DateTriggers, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             sql = Regex.Replace(sql, "\bINFORMATION_SCHEMA\s*\.\s*TABLES\b", TablesView, RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\bINFORMATION_SCHEMA\s*\.\s*COLUMNS\b", ColumnsView, RegexOptions.IgnoreCase)
             Dim c = DirectCast(proto.Clone(), SqliteCommand)
@@ -163,6 +173,29 @@ Namespace System.Data.SqlServerCe
             "NULL AS TYPE_GUID, CASE WHEN instr(p.type, '(') > 0 AND (lower(p.type) LIKE '%char%' OR lower(p.type) LIKE '%binary%') " &
             "THEN CAST(trim(substr(p.type, instr(p.type, '(') + 1, instr(p.type, ')') - instr(p.type, '(') - 1)) AS INTEGER) END AS CHARACTER_MAXIMUM_LENGTH " &
             "FROM sqlite_master m JOIN pragma_table_info(m.name) p WHERE m.type = 'table' AND substr(m.name, 1, 7) <> 'sqlite_')"
+
+        ' Each ORDER BY term sorts text with the SQLCE collation.
+        Private Shared Function OrderBy(m As Match) As String
+            Dim terms As New List(Of String)
+            For Each term In m.Groups(1).Value.Split(","c)
+                terms.Add(Regex.Replace(term, "^\s*(.+?)(\s+(ASC|DESC))?\s*$", "$1 COLLATE SQLCE$2", RegexOptions.IgnoreCase Or RegexOptions.Singleline))
+            Next
+            Return "ORDER BY " & String.Join(", ", terms) & m.Groups(2).Value
+        End Function
+
+        ' CREATE TABLE with datetime columns: triggers then store what goes into them as sqlcedate gives it.
+        Private Shared Function DateTriggers(m As Match) As String
+            Dim table As String = Unquote(m.Groups(1).Value)
+            Dim sets As New List(Of String)
+            For Each column In m.Groups(2).Value.Split(","c)
+                Dim parts = column.Trim().Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+                If parts.Length > 1 AndAlso parts(1).Equals("datetime", StringComparison.OrdinalIgnoreCase) Then sets.Add(Q(Unquote(parts(0))) & " = sqlcedate(" & Q(Unquote(parts(0))) & ")")
+            Next
+            If sets.Count = 0 Then Return m.Value
+            Dim body As String = " ON " & Q(table) & " BEGIN UPDATE " & Q(table) & " SET " & String.Join(", ", sets) & " WHERE rowid = NEW.rowid; END;"
+            Return m.Value.TrimEnd().TrimEnd(";"c) & "; CREATE TRIGGER " & Q(table & "_sqlce_insert") & " AFTER INSERT" & body &
+                " CREATE TRIGGER " & Q(table & "_sqlce_update") & " AFTER UPDATE" & body
+        End Function
 
         Private Shared Function Unquote(name As String) As String
             Return name.Trim("["c, "]"c, """"c, "`"c)
@@ -202,7 +235,7 @@ Namespace System.Data.SqlServerCe
             If Not found Then Throw New InvalidOperationException("The column " & column & " does not exist in table " & table & ".")
             If keys.Count > 0 Then cols.Add("PRIMARY KEY (" & String.Join(", ", keys.Values) & ")")
             Dim indexes As New List(Of String)
-            Using idx As New SqliteCommand("SELECT sql FROM sqlite_master WHERE type = 'index' AND tbl_name = @t AND sql IS NOT NULL", conn)
+            Using idx As New SqliteCommand("SELECT sql FROM sqlite_master WHERE type IN ('index', 'trigger') AND tbl_name = @t AND sql IS NOT NULL", conn)
                 idx.Parameters.AddWithValue("@t", table)
                 Using r = idx.ExecuteReader()
                     Do While r.Read()
@@ -288,6 +321,43 @@ Namespace System.Data.SqlServerCe
         Public Sub Dispose() Implements IDisposable.Dispose
             Close()
         End Sub
+    End Class
+
+    ' SQL Server Compact's text order: case ignored, the punctuation first (the hyphen before the plus
+    ' sign), then the digits, then the letters.
+    <SqliteFunction(Name:="SQLCE", FuncType:=FunctionType.Collation)>
+    Friend Class SqlCeCollation
+        Inherits SqliteFunction
+
+        Private Const Punctuation As String = " _-,;:!?.'""()[]{}@*/\&#%`^+<=>|~$"
+
+        Public Overrides Function Compare(param1 As String, param2 As String) As Integer
+            For i As Integer = 0 To Math.Min(param1.Length, param2.Length) - 1
+                Dim d As Integer = Weight(param1(i)) - Weight(param2(i))
+                If d <> 0 Then Return d
+            Next
+            Return param1.Length - param2.Length
+        End Function
+
+        Private Shared Function Weight(c As Char) As Integer
+            Dim p As Integer = Punctuation.IndexOf(c)
+            If p >= 0 Then Return p
+            Return Punctuation.Length + AscW(Char.ToUpperInvariant(c))
+        End Function
+    End Class
+
+    ' sqlcedate(x): a text that reads as a date (in the current culture) as yyyy-MM-dd HH:mm:ss; anything else as it is.
+    <SqliteFunction(Name:="sqlcedate", Arguments:=1, FuncType:=FunctionType.Scalar)>
+    Friend Class SqlCeDate
+        Inherits SqliteFunction
+
+        Public Overrides Function Invoke(args() As Object) As Object
+            Dim d As DateTime
+            If TypeOf args(0) Is String AndAlso DateTime.TryParse(CStr(args(0)), d) Then
+                Return d.ToString("yyyy-MM-dd HH:mm:ss.FFFFFFF", Globalization.CultureInfo.InvariantCulture).TrimEnd("."c)
+            End If
+            Return args(0)
+        End Function
     End Class
 
     Public Class SqlCeEngine
