@@ -449,9 +449,6 @@ Module stats
 
             ' if the file does not exist
             If (System.IO.File.Exists(sqlFileName) = False) Then
-                'create the database
-                Dim ceEngine As New SqlCeEngine(sqlConnectionString)
-                ceEngine.CreateDatabase()
                 'create the tables
                 createstatstables(sqlFileName)
 
