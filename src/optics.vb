@@ -246,12 +246,14 @@ Partial Public Module optics
 
         ''' <summary>
         ''' A span reading of the standard (reading, in a scale of unitsperdegree units to the
-        ''' degree) scales the span constant so that the standard reads span_target. Refused, and
-        ''' the span kept, when no target is set or the reading is more than 5 % away from it (not
-        ''' the standard in the tube).
+        ''' degree) scales the span constant so that the standard reads span_target. Nothing in the
+        ''' program enters the standard's value, so the first span sets span_target to what the
+        ''' standard reads then. Refused, and the span kept, when the reading is 0 or more than 5 %
+        ''' away from the target (not the standard in the tube).
         ''' </summary>
         Public Function setspan(ByVal reading As Double, ByVal unitsperdegree As Double, ByVal user As String) As Boolean
-            If span_target = 0 Or reading = 0 Then Return False
+            If reading = 0 Then Return False
+            If span_target = 0 Then span_target = reading / unitsperdegree
             Dim ratio As Double = span_target * unitsperdegree / reading
             If ratio < 0.95 Or ratio > 1.05 Then Return False
             current_span_const *= ratio
