@@ -6,11 +6,13 @@
  * The controller answers the program's protocol: commands in [...] (bytes outside a frame are ignored,
  * ESC stops a measurement), replies in [...], streamed frames in <...>, lines ending LF CR. Each
  * measurement scan is made from the sample in the tube, which a user sets in a plain text file that is
- * read before every [M ...] (and [O], [Q]), so a new sample can be put in while the program runs:
+ * read before every scan (and [O], [Q]), so a new sample can be put in while the program runs:
  *   /SDMemory/ADP600/Simulator/sample.txt  "<optical rotation in degrees> [<transmission in %>]",
  *       e.g. "12.345" or "-3.2 40". No file: an empty tube (0 degrees, 100 %). Rotations are taken
  *       modulo 180 degrees into -90..90, as a polariser cannot tell them apart. Below 2 % transmission
  *       the detector gain cannot make up for the sample, and the controller reports "Sample too dark".
+ * The controller finds the null when a measurement starts and centres each of its scans there, so a
+ * sample changed during a measurement leaves its trough off the middle of the later scans.
  * The RFID reader presents the tag id written on the first line of
  *   /SDMemory/ADP600/Simulator/rfid.txt    e.g. "04A1B2C3D5"
  * Each time that file is written while the reader is open counts as a tag put on the reader once: the
@@ -165,6 +167,11 @@ static void stream(struct device *d)
     while (meas.active && meas.due <= t) {
         if (meas.point < meas.steps) {
             int x = meas.centre - meas.steps / 2 + meas.point;
+            if (meas.point == 0) {
+                struct sample s = read_sample();
+                meas.null = s.rotation / DEG_PER_STEP;
+                meas.transmission = s.transmission;
+            }
             queue(d, "<n %d %d>\n\r", x, counts(x, meas.null, meas.steps / 2, meas.transmission, 1));
             board.position = x;
             meas.point++;
