@@ -322,6 +322,8 @@ Public Class frmBlankScreen
             ' Polls every 200 ms, cycling spinner frames 0 to 7. The only way out is
             ' digipolshutdown.completed becoming True.
             Do
+                ' Under Mono, what a screen Graphics drew shows once another one is made.
+                g = Me.CreateGraphics
                 Threading.Thread.Sleep(200)
                 DrawPopupMessage(g, lang.dialogs(492), ftmenubutton, "smallspinnerblack," & i.ToString, False, False, True, True, -1)
                 i += 1
