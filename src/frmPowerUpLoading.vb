@@ -44,8 +44,9 @@ Public Class frmPowerUpLoading
         If failures.Count > 0 Then
             msgpopup.showdialog("System Message", "Unable to load:" & vbCrLf & String.Join(vbCrLf, failures.ToArray), "", 9, False, False, False, False, False, True, False, False)
         End If
-        ' Setting DialogResult closes the modal form.
-        Me.DialogResult = Windows.Forms.DialogResult.OK
+        ' Setting DialogResult closes the modal form. Under Mono, Shown may run before ShowDialog's
+        ' own loop starts, which then drops a result set here, so it is set from that loop.
+        Me.BeginInvoke(New MethodInvoker(Sub() Me.DialogResult = Windows.Forms.DialogResult.OK))
     End Sub
 
     ''' <summary>
