@@ -1,0 +1,111 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports Microsoft.Win32
+Imports Xunit
+
+''' <summary>
+''' The program's start form, frmBlankScreen, run under Xvfb as Main runs it: the power-up checks,
+''' the port set-up, standby, and the wake to the measurement display and back.
+''' </summary>
+Public Class StartTests
+
+    Private Const INSTRUMENTDB As String = "\SDMemory\ADP600\Databases\instrument.sdf"
+
+    ''' <summary>
+    ''' Runs a new start form as Main does (its Load runs the whole power-up), on a card holding
+    ''' what the instrument always holds (the board library, the board's platform name). Every
+    ''' 100 ms a timer on its message loop closes any popup and calls drive, and onstandby while
+    ''' the standby timer runs, until the form is closed; after 60 s it closes every form still
+    ''' open, so a start that blocks fails the test instead of hanging it. Returns the number of
+    ''' forms it had to close.
+    ''' </summary>
+    Private Shared Function Run(ByVal onstandby As Action(Of ADP600.frmBlankScreen), Optional ByVal drive As Action = Nothing) As Integer
+        Dim key As RegistryKey = Registry.LocalMachine.CreateSubKey("Platform")
+        key.SetValue("Name", "MX53 Platform")
+        key.Close()
+        If Not IO.File.Exists("\SDMemory\ADP600\tx53_rfm340-dll.dll") Then IO.File.WriteAllText("\SDMemory\ADP600\tx53_rfm340-dll.dll", "")
+        Dim f As New ADP600.frmBlankScreen
+        Dim closed, ticks As Integer
+        Dim tmr As New Timer With {.Interval = 100}
+        AddHandler tmr.Tick, Sub()
+                                 ticks += 1
+                                 For Each p As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible And (TypeOf x Is ADP600.frm_UIPopupMessage Or ticks > 600)).ToList
+                                     closed += 1
+                                     If p.Modal Then p.DialogResult = DialogResult.Abort Else p.Close()
+                                 Next
+                                 If drive IsNot Nothing Then drive()
+                                 If f.timerSnoozing.Enabled And f.Visible Then onstandby(f)
+                             End Sub
+        tmr.Start()
+        Try
+            Application.Run(f)
+        Finally
+            tmr.Dispose()
+            f.Dispose()
+            ADP600.modpolarimeter.ftdi_closeserialports(True, True)
+        End Try
+        Return closed
+    End Function
+
+    ''' <summary>
+    ''' The start passes the board library's version gate (2.1 or later) and the keypad driver's
+    ''' (22-672-09 or later) on what the library reports. On an instrument whose adaptors are not
+    ''' known yet, the port set-up finds them itself: the adaptor that answers [V] at 57600 is the
+    ''' controller, the other the RFID reader; their serials, read less the last character, are
+    ''' saved. The controller link test passes and standby follows.
+    ''' </summary>
+    <Fact>
+    Public Sub StartFindsTheAdaptorsAndReachesStandby()
+        Dim instrument As ADP600.classinstrument = ADP600.globals.instrument
+        Dim controller As Boolean
+        ADP600.modpolarimeter.ftdi_closeserialports(True, True)
+        instrument.load(INSTRUMENTDB)
+        instrument.ftdipolserialno = ""
+        instrument.ftdirfidserialno = ""
+        instrument.save()
+
+        Assert.Equal(0, Run(Sub(f)
+                                controller = ADP600.modpolarimeter.ftdi_rfid_handle <> 0 And ADP600.modpolarimeter.digipol.GetVersion("")
+                                f.Close()
+                            End Sub))
+        Assert.True(controller, "no controller on the polarimeter port, or no RFID port")
+        Assert.Equal("22-622-02", instrument.softwareinfo.hardware.outputcodever)
+        Assert.Equal(2, instrument.softwareinfo.hardware.revision)
+        Assert.Equal("22-672-09", instrument.softwareinfo.keypad.outputcodever)
+        instrument.ftdipolserialno = ""
+        instrument.ftdirfidserialno = ""
+        instrument.load(INSTRUMENTDB)
+        Assert.Equal("A1B2C3D4", instrument.ftdipolserialno)
+        Assert.Equal("R5F6G7H8", instrument.ftdirfidserialno)
+    End Sub
+
+    ''' <summary>
+    ''' Escape on standby wakes the instrument: the controller start-up runs on the splash screen,
+    ''' the measurement display comes up, and its Quit rests the controller (shutdown) and goes
+    ''' back to standby.
+    ''' </summary>
+    <Fact>
+    Public Sub WakeGoesToTheMeasurementDisplayAndQuitShutsTheControllerDown()
+        Dim woken, shown As Boolean
+        ADP600.modpolarimeter.digipolshutdown.completed = False
+        Assert.Equal(0, Run(
+            Sub(f)
+                If shown Then
+                    f.Close()
+                ElseIf Not woken Then
+                    woken = True
+                    GetType(Control).GetMethod("OnKeyUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {New KeyEventArgs(Keys.Escape)})
+                End If
+            End Sub,
+            Sub()
+                Dim m As Form = Application.OpenForms.OfType(Of ADP600.frmMeasurementDisplay)().FirstOrDefault(Function(x) x.Visible)
+                If m Is Nothing Or shown Then Exit Sub
+                shown = True
+                GetType(Control).GetMethod("OnMouseUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(m.Controls.Find("picQuit", True)(0), New Object() {New MouseEventArgs(MouseButtons.Left, 1, 10, 10, 0)})
+            End Sub))
+        Assert.True(shown, "the measurement display was not shown")
+        Assert.Equal(ADP600.modpolarimeter.classThreadPolStartup.STATUSES.finishedstartup, ADP600.modpolarimeter.digipolstartup.status)
+        Assert.True(ADP600.modpolarimeter.digipolshutdown.completed And ADP600.modpolarimeter.digipolshutdown.successful)
+    End Sub
+
+End Class
