@@ -267,7 +267,7 @@ Public Class classusers
 
         If users.selectiontype > 0 Then
             currentage = Now.Subtract(users.timeloggedin)
-            If users.rememberlastuser > 0 And currentage.Minutes <= users.rememberlastuser And users.lastloggedin > 0 Then
+            If users.rememberlastuser > 0 And currentage.TotalMinutes <= users.rememberlastuser And users.lastloggedin > 0 Then
                 alphain.text = users.member.Item(users.lastloggedin).name
             Else
                 alphain.text = ""

@@ -29,6 +29,7 @@ Partial Class frmMeasurementDisplay
         Me.picService = New System.Windows.Forms.PictureBox
         Me.picSeparator = New System.Windows.Forms.PictureBox
         Me.picQuit = New System.Windows.Forms.PictureBox
+        Me.picResults = New System.Windows.Forms.PictureBox
         Me.SuspendLayout()
         '
         'picHeader
@@ -91,12 +92,19 @@ Partial Class frmMeasurementDisplay
         Me.picQuit.Name = "picQuit"
         Me.picQuit.Size = New System.Drawing.Size(216, 76)
         '
+        'picResults
+        '
+        Me.picResults.Location = New System.Drawing.Point(248, 708)
+        Me.picResults.Name = "picResults"
+        Me.picResults.Size = New System.Drawing.Size(216, 76)
+        '
         'frmMeasurementDisplay
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(96.0!, 96.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Dpi
         Me.ClientSize = New System.Drawing.Size(480, 800)
         Me.ControlBox = False
+        Me.Controls.Add(Me.picResults)
         Me.Controls.Add(Me.picQuit)
         Me.Controls.Add(Me.picSeparator)
         Me.Controls.Add(Me.picService)
@@ -123,4 +131,5 @@ Partial Class frmMeasurementDisplay
     Friend WithEvents picService As System.Windows.Forms.PictureBox
     Friend WithEvents picSeparator As System.Windows.Forms.PictureBox
     Friend WithEvents picQuit As System.Windows.Forms.PictureBox
+    Friend WithEvents picResults As System.Windows.Forms.PictureBox
 End Class

@@ -2,8 +2,9 @@
 ''' The main screen after a wake (frmBlankScreen.startupinstrument shows it modally; quitting it
 ''' returns to standby, which then shuts the controller down). It shows the selected method and
 ''' the last result, runs readings, zeros and spans through digipolfullread while showing their
-''' stage, draws each scan as it arrives (UpdateSource, called by the measuring threads), and
-''' opens the method editor and the service menu.
+''' stage, draws each scan as it arrives (UpdateSource, called by the measuring threads), keeps
+''' each finished result in the saved results, and opens the method editor, the saved results and
+''' the service menu.
 ''' </summary>
 Public Class frmMeasurementDisplay
 
@@ -90,6 +91,7 @@ Public Class frmMeasurementDisplay
                 lasterror = "The reading did not complete."
             Else
                 lasterror = ""
+                saveresult()
             End If
             drawbuttons()
         End If
@@ -129,6 +131,18 @@ Public Class frmMeasurementDisplay
                 Exit Sub
             End Try
         End If
+    End Sub
+
+    ''' <summary>
+    ''' A finished read goes into the saved results once: calcaverage marks the new result saved
+    ''' (1) and savetodatabase marks it needshistorysave. Nothing is saved when the results memory
+    ''' is full, or nearly full and the user does not go on (capacitywarnings).
+    ''' </summary>
+    Private Sub saveresult()
+        Dim r As classresult = modpolarimeter.result
+        If r.saved <> classresult.resultsavedstates.saved Or config.record.ignorerecordafterread Then Exit Sub
+        If r.capacitywarnings() Then Exit Sub
+        If Not r.savetodatabase() Then lasterror = "The result could not be saved."
     End Sub
 
     Private Sub showsource()
@@ -199,6 +213,19 @@ Public Class frmMeasurementDisplay
         digipolfullread.SetMeasForm(Me)
         drawbuttons()
         drawresult()
+    End Sub
+
+    ''' <summary>
+    ''' The saved results. Signing one needs the signer logged in, so a login is asked for when
+    ''' nobody is.
+    ''' </summary>
+    Private Sub openresults()
+        If users.loggedin = 0 AndAlso Not users.login(lang.names(13)) Then Exit Sub
+        menus.action = classmenu.menuaction.none
+        menus.quittomeasurementdisplay = classmenu.enumquittomeasdisplay.none
+        frmMenuDataSaved.ShowDialog()
+        menus.quittomeasurementdisplay = classmenu.enumquittomeasdisplay.none
+        drawbuttons()
     End Sub
 
     ''' <summary>
@@ -327,6 +354,7 @@ Public Class frmMeasurementDisplay
         drawbutton(picSpan, pressed, "Span", 0, Not reading)
         drawbutton(picMethod, pressed, "Method", 0, Not reading)
         drawbutton(picService, pressed, "Service", 0, Not reading)
+        drawbutton(picResults, pressed, lang.names(13), 0, Not reading)
         If reading Then
             drawbutton(picQuit, pressed, "Cancel", 23, True)
         Else
@@ -344,11 +372,11 @@ Public Class frmMeasurementDisplay
         If old IsNot Nothing Then old.Dispose()
     End Sub
 
-    Private Sub buttons_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picRead.MouseDown, picZero.MouseDown, picSpan.MouseDown, picMethod.MouseDown, picService.MouseDown, picQuit.MouseDown
+    Private Sub buttons_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picRead.MouseDown, picZero.MouseDown, picSpan.MouseDown, picMethod.MouseDown, picService.MouseDown, picQuit.MouseDown, picResults.MouseDown
         drawbuttons(CType(sender, PictureBox))
     End Sub
 
-    Private Sub buttons_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picRead.MouseUp, picZero.MouseUp, picSpan.MouseUp, picMethod.MouseUp, picService.MouseUp, picQuit.MouseUp
+    Private Sub buttons_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picRead.MouseUp, picZero.MouseUp, picSpan.MouseUp, picMethod.MouseUp, picService.MouseUp, picQuit.MouseUp, picResults.MouseUp
         drawbuttons()
         If sender Is picQuit Then
             If reading Then
@@ -369,6 +397,8 @@ Public Class frmMeasurementDisplay
             editmethod()
         ElseIf sender Is picService Then
             openservice()
+        ElseIf sender Is picResults Then
+            openresults()
         End If
     End Sub
 

@@ -164,7 +164,7 @@ Partial Public Module modpolarimeter
                         Get_Text_Generic("max(i)", "results", whereclause, itemstring)
                     End If
 
-                    itemi = Convert.ToInt16(itemstring)
+                    itemi = Convert.ToInt32(itemstring)
 
                     ' After the first failed delete no further deletes are tried; the loop still
                     ' runs to itemcount, only redrawing progress.

@@ -3,6 +3,8 @@
 ' Passwords in connection strings are accepted and ignored; nothing is encrypted.
 ' The few SQL Server Compact statements SQLite lacks (INFORMATION_SCHEMA.TABLES/COLUMNS,
 ' ALTER TABLE .. ALTER COLUMN, SELECT TOP n) are carried out with the same meaning.
+' A datetime column holds a date, whatever text it was given in (SQL Server Compact converts it):
+' here it is kept as yyyy-MM-dd HH:mm:ss, so it compares and sorts as a date and reads back.
 Imports System.Collections.Generic
 Imports System.IO
 Imports System.Text.RegularExpressions
@@ -30,6 +32,10 @@ Namespace System.Data.SqlServerCe
                 Return Inner.State
             End Get
         End Property
+
+        Shared Sub New()
+            SqliteFunction.RegisterFunction(GetType(SqlCeDateTime))
+        End Sub
 
         Public Sub Open()
             If State = ConnectionState.Open Then Throw New InvalidOperationException("The connection is already open.")
@@ -108,9 +114,37 @@ Namespace System.Data.SqlServerCe
             Dim c = Prepare()
             If c Is Nothing Then Return -1
             Using c
-                Return c.ExecuteNonQuery()
+                ExecuteNonQuery = c.ExecuteNonQuery()
             End Using
+            Dim made = Regex.Match(CommandText, "^\s*(?:CREATE|ALTER)\s+TABLE\s+[\[""`]?(\w+)", RegexOptions.IgnoreCase)
+            If made.Success Then DateTimeTriggers(Unquote(made.Groups(1).Value))
         End Function
+
+        ' After a table gains columns: triggers that turn what is written to its datetime columns into
+        ' yyyy-MM-dd HH:mm:ss (sqlce_datetime), made again for the columns it now has.
+        Private Sub DateTimeTriggers(table As String)
+            Dim conn = Connection.Inner
+            Dim sets As New List(Of String)
+            Using info As New SqliteCommand("SELECT name FROM pragma_table_info(@t) WHERE lower(type) LIKE 'datetime%'", conn)
+                info.Parameters.AddWithValue("@t", table)
+                Using r = info.ExecuteReader()
+                    Do While r.Read()
+                        sets.Add(Q(r.GetString(0)) & " = sqlce_datetime(" & Q(r.GetString(0)) & ")")
+                    Loop
+                End Using
+            End Using
+            Dim body As String = " ON " & Q(table) & " BEGIN UPDATE " & Q(table) & " SET " & String.Join(", ", sets) & " WHERE rowid = NEW.rowid; END"
+            Dim steps As New List(Of String) From {"DROP TRIGGER IF EXISTS " & Q(table & "_sqlce_insert"), "DROP TRIGGER IF EXISTS " & Q(table & "_sqlce_update")}
+            If sets.Count > 0 Then
+                steps.Add("CREATE TRIGGER " & Q(table & "_sqlce_insert") & " AFTER INSERT" & body)
+                steps.Add("CREATE TRIGGER " & Q(table & "_sqlce_update") & " AFTER UPDATE" & body)
+            End If
+            For Each s In steps
+                Using c As New SqliteCommand(s, conn)
+                    c.ExecuteNonQuery()
+                End Using
+            Next
+        End Sub
 
         Public Function ExecuteScalar() As Object
             Dim c = Prepare()
@@ -202,7 +236,7 @@ Namespace System.Data.SqlServerCe
             If Not found Then Throw New InvalidOperationException("The column " & column & " does not exist in table " & table & ".")
             If keys.Count > 0 Then cols.Add("PRIMARY KEY (" & String.Join(", ", keys.Values) & ")")
             Dim indexes As New List(Of String)
-            Using idx As New SqliteCommand("SELECT sql FROM sqlite_master WHERE type = 'index' AND tbl_name = @t AND sql IS NOT NULL", conn)
+            Using idx As New SqliteCommand("SELECT sql FROM sqlite_master WHERE type IN ('index', 'trigger') AND tbl_name = @t AND sql IS NOT NULL", conn)
                 idx.Parameters.AddWithValue("@t", table)
                 Using r = idx.ExecuteReader()
                     Do While r.Read()
@@ -288,6 +322,21 @@ Namespace System.Data.SqlServerCe
         Public Sub Dispose() Implements IDisposable.Dispose
             Close()
         End Sub
+    End Class
+
+    ' A text given for a datetime column as yyyy-MM-dd HH:mm:ss: the program writes dates in the
+    ' culture's format or as that; text that is no date is kept as it is.
+    <SqliteFunction(Name:="sqlce_datetime", Arguments:=1, FuncType:=FunctionType.Scalar)>
+    Public Class SqlCeDateTime
+        Inherits SqliteFunction
+
+        Public Overrides Function Invoke(args() As Object) As Object
+            Dim d As DateTime
+            If TypeOf args(0) Is String AndAlso DateTime.TryParse(CStr(args(0)), Globalization.CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, d) Then
+                Return d.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
+            End If
+            Return args(0)
+        End Function
     End Class
 
     Public Class SqlCeEngine
