@@ -65,6 +65,7 @@ Friend Class Screens
         Dim done As Integer = 0
         Dim waited As Integer = 0
         Dim used As New List(Of Form)
+        Dim answered As New List(Of Form)
         Dim tmr As New Timer With {.Interval = 50}
         AddHandler tmr.Tick, Sub()
                                  Dim f As Form = Nothing
@@ -83,6 +84,7 @@ Friend Class Screens
                                  End If
                                  waited = 0
                                  used.Add(f)
+                                 answered.Add(f)
                                  ' Answered until it closes: the same screen may show again at once.
                                  Dim closed As EventHandler = Nothing
                                  closed = Sub(sender, e)
@@ -102,6 +104,11 @@ Friend Class Screens
         Finally
             tmr.Stop()
             tmr.Dispose()
+            ' Under Mono a closed screen keeps its DialogResult when it shows again: it is cleared,
+            ' so the program's screens are left as a first showing finds them.
+            For Each f As Form In answered
+                If Not f.IsDisposed AndAlso Not f.Visible Then f.DialogResult = DialogResult.None
+            Next
         End Try
         Assert.Equal(steps.Count, done)
     End Sub
