@@ -248,7 +248,8 @@ Public Class LogStatsInstrumentTests
         Assert.True(databases.makesensor())
         SQL.DB_Open(True, databases.SENSORDB, "")
         Assert.True(SQL.Add_To_Table("filters", "wavelength,title,position,steps", "589,'Na',1,0"))
-        SQL.DB_Open(False)
+        ' The next power-up makes a whole one again.
+        remove(databases.SENSORDB)
     End Sub
 
 End Class

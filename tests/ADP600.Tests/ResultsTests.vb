@@ -7,7 +7,7 @@ Imports ADP600.modpolarimeter
 
 ''' <summary>
 ''' The instrument as the measurement display finds it: English texts, loaded at power-up as a new
-''' one (starting users, low protection, nobody logged in, no calibration), the controller and the
+''' one (starting users, low protection, nobody logged in, no calibration, CFR enabled), the controller and the
 ''' reader on their ports, the lamp on and warm.
 ''' </summary>
 Public Class InstrumentFixture
@@ -28,6 +28,7 @@ Public Class InstrumentFixture
         SQL.Delete_All("calibration")
         SQL.DB_Open(False)
         optics.newcalib.load()
+        instrument.cfrenabled = 1
         instrument.ftdipolserialno = Serial(0)
         instrument.ftdirfidserialno = Serial(1)
         config.service.lamponwarmupvissecs = 0

@@ -66,6 +66,7 @@ Friend Class Screens
         Dim waited As Integer = 0
         Dim used As New List(Of Form)
         Dim answered As New List(Of Form)
+        Dim unanswered As String = ""
         Dim tmr As New Timer With {.Interval = 50}
         AddHandler tmr.Tick, Sub()
                                  Dim f As Form = Nothing
@@ -77,6 +78,7 @@ Friend Class Screens
                                      If waited > 600 Then
                                          waited = 0
                                          For Each x As Form In Application.OpenForms.Cast(Of Form)().Where(Function(y) y.Visible).ToList()
+                                             unanswered &= " " & x.GetType().Name & If(TypeOf x Is ADP600.frm_UIPopupMessage, " (" & ADP600.globals.msgpopup.message & ")", "")
                                              x.DialogResult = DialogResult.Abort
                                          Next
                                      End If
@@ -110,7 +112,7 @@ Friend Class Screens
                 If Not f.IsDisposed AndAlso Not f.Visible Then f.DialogResult = DialogResult.None
             Next
         End Try
-        Assert.Equal(steps.Count, done)
+        Assert.True(steps.Count = done, "answered " & done & " of " & steps.Count & " screens; closed unanswered:" & unanswered)
     End Sub
 
     ''' <summary>
