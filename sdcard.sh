@@ -15,5 +15,8 @@ done
 reg=/etc/mono/registry/LocalMachine
 mkdir -p "$reg/ident" "$reg/platform"
 [ -e "$reg/platform/values.xml" ] || printf '<values>\n<value name="Name"\ntype="string">MX53 Platform</value>\n</values>\n' > "$reg/platform/values.xml"
+# and the network adaptor's TCP/IP settings (config.network.tcpipregkey), which reports read.
+mkdir -p "$reg/comm/fec1/parms/tcpip"
+[ -e "$reg/comm/fec1/parms/tcpip/values.xml" ] || printf '<values>\n<value name="EnableDHCP"\ntype="int">1</value>\n</values>\n' > "$reg/comm/fec1/parms/tcpip/values.xml"
 # Stand-ins for the Windows CE programs that the code starts (stubs/bin).
 export PATH="$PWD/stubs/bin:$PATH"

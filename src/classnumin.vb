@@ -49,7 +49,11 @@ Public Class classnumin
         Return show()
     End Function
 
-    Public Function showdialoglimitedrange(ByVal title As String, ByVal caption As String, ByVal value As Double, ByVal flags As Integer, ByVal note As String, _
+    ''' <summary>
+    ''' As showdialog, within min..max; value (ByRef) takes the number entered, as the callers that
+    ''' keep no copy of numin.value expect.
+    ''' </summary>
+    Public Function showdialoglimitedrange(ByVal title As String, ByVal caption As String, ByRef value As Double, ByVal flags As Integer, ByVal note As String, _
                                            ByVal allowpoint As Boolean, ByVal allownegative As Boolean, ByVal refusezero As Boolean, _
                                            ByVal min As Double, ByVal max As Double, ByVal showrange As Boolean) As DialogResult
         setup(title, caption, value, flags, note, allowpoint, allownegative, refusezero)
@@ -57,7 +61,8 @@ Public Class classnumin
         Me.min = min
         Me.max = max
         Me.showrange = showrange
-        Return show()
+        showdialoglimitedrange = show()
+        value = Me.value
     End Function
 
     Private Sub setup(ByVal title As String, ByVal caption As String, ByVal value As Double, ByVal flags As Integer, ByVal note As String, _

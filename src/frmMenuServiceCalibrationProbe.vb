@@ -153,7 +153,7 @@ Public Class frmMenuServiceCalibrationProbe
         Dim font As System.Drawing.Font
         font = CreateFont("Tahoma", fontsize, LogFontWeight.Bold, LogFontQuality.ClearType)
         bitmapg.Clear(Color.White)
-        Dim psi As Single = instrument.peltieraccuracylimit
+        Dim psi As Single = teccontrol.setpoint + instrument.peltieraccuracylimit
         Dim yp As Single = picChartProbe.Height - ((psi - ymin) / (ymax - ymin)) * picChartProbe.Height
         Dim hp As Single = ((instrument.peltieraccuracylimit * 2) / (ymax - ymin)) * picChartProbe.Height
         bitmapg.FillRectangle(New SolidBrush(Color.LightGreen), 0, CInt(yp), bm.Width, CInt(hp))

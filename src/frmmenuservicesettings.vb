@@ -1128,6 +1128,7 @@ Public Class frmMenuServiceSettings
         End If
 
         ' These saves run for both presets.
+        globals.config.service.activesyncenableupdateregistry()
         globals.config.service.save()
         globals.methods.items(0).save(False)
         globals.users.member(2).save(False)

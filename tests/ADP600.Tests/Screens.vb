@@ -57,6 +57,18 @@ Friend Class Screens
         Return Me
     End Function
 
+    ''' <summary>
+    ''' A number typed on the keypad (nothing: the number shown kept), then OK.
+    ''' </summary>
+    Public Function Number(ByVal typed As String) As Screens
+        Return Answer(Of ADP600.frm_UINumberEntry)(Sub(f)
+                                                      For Each c As Char In typed
+                                                          f.presskey(c.ToString)
+                                                      Next
+                                                      f.presskey("ok")
+                                                  End Sub)
+    End Function
+
     Public Function Item(ByVal n As Integer) As Screens
         Return Answer(Of ADP600.frm_UIListDialog)(Sub(f) Tap(f, "picItem" & n))
     End Function
@@ -66,6 +78,7 @@ Friend Class Screens
         Dim waited As Integer = 0
         Dim used As New List(Of Form)
         Dim answered As New List(Of Form)
+        Dim failure As Exception = Nothing
         Dim tmr As New Timer With {.Interval = 50}
         AddHandler tmr.Tick, Sub()
                                  Dim f As Form = Nothing
@@ -73,7 +86,7 @@ Friend Class Screens
                                      f = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(x) x.Visible AndAlso x.GetType() Is steps(done).Key AndAlso Not used.Contains(x))
                                  End If
                                  If f Is Nothing Then
-                                     waited += 1
+                                     If Not waiting Then waited += 1
                                      If waited > 600 Then
                                          waited = 0
                                          For Each x As Form In Application.OpenForms.Cast(Of Form)().Where(Function(y) y.Visible).ToList()
@@ -96,7 +109,14 @@ Friend Class Screens
                                  Dim act As Action(Of Form) = steps(done).Value
                                  done += 1
                                  ' Run after this tick, so a touch that opens a screen does not nest in the tick.
-                                 f.BeginInvoke(New MethodInvoker(Sub() act(f)))
+                                 f.BeginInvoke(New MethodInvoker(Sub()
+                                                                     Try
+                                                                         act(f)
+                                                                     Catch ex As Exception
+                                                                         If failure Is Nothing Then failure = ex
+                                                                         f.DialogResult = DialogResult.Abort
+                                                                     End Try
+                                                                 End Sub))
                              End Sub
         tmr.Start()
         Try
@@ -110,6 +130,7 @@ Friend Class Screens
                 If Not f.IsDisposed AndAlso Not f.Visible Then f.DialogResult = DialogResult.None
             Next
         End Try
+        If failure IsNot Nothing Then Throw New Exception("answer " & done.ToString, failure)
         Assert.Equal(steps.Count, done)
     End Sub
 
@@ -132,15 +153,23 @@ Friend Class Screens
     End Function
 
     ''' <summary>
-    ''' Lets the screens run until done, for at most 60 s.
+    ''' Lets the screens run until done, for at most the seconds given (no screen is closed for
+    ''' want of an answer meanwhile).
     ''' </summary>
-    Public Shared Sub WaitFor(ByVal done As Func(Of Boolean))
+    Public Shared Sub WaitFor(ByVal done As Func(Of Boolean), Optional ByVal seconds As Integer = 60)
         Dim clock As Stopwatch = Stopwatch.StartNew
-        Do Until done()
-            Assert.True(clock.Elapsed.TotalSeconds < 60, "timed out")
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        Loop
+        waiting = True
+        Try
+            Do Until done()
+                Assert.True(clock.Elapsed.TotalSeconds < seconds, "timed out")
+                Application.DoEvents()
+                Threading.Thread.Sleep(20)
+            Loop
+        Finally
+            waiting = False
+        End Try
     End Sub
+
+    Private Shared waiting As Boolean
 
 End Class
