@@ -149,7 +149,7 @@ Public Class ServiceScreenTests
     End Sub
 
     <Fact>
-    Public Sub ThePackingPresetWritesTheInspectionReportAndPreCalibrationIsRecognised()
+    Public Sub BothPresetsAreRecognisedOnceSetAndPackingWritesTheInspectionReport()
         If Directory.Exists(REPORTS) Then Directory.Delete(REPORTS, True)
         Dim packed As Integer = -1
         Dim recognised As Integer = -1
