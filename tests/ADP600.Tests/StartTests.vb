@@ -20,10 +20,7 @@ Public Class StartTests
     ''' forms it had to close.
     ''' </summary>
     Private Shared Function Run(ByVal onstandby As Action(Of ADP600.frmBlankScreen), Optional ByVal drive As Action = Nothing) As Integer
-        Dim key As RegistryKey = Registry.LocalMachine.CreateSubKey("Platform")
-        key.SetValue("Name", "MX53 Platform")
-        key.Close()
-        If Not IO.File.Exists("\SDMemory\ADP600\tx53_rfm340-dll.dll") Then IO.File.WriteAllText("\SDMemory\ADP600\tx53_rfm340-dll.dll", "")
+        Board()
         Dim f As New ADP600.frmBlankScreen
         Dim closed, ticks As Integer
         Dim tmr As New Timer With {.Interval = 100}
@@ -46,6 +43,13 @@ Public Class StartTests
         End Try
         Return closed
     End Function
+
+    Private Shared Sub Board()
+        Dim key As RegistryKey = Registry.LocalMachine.CreateSubKey("Platform")
+        key.SetValue("Name", "MX53 Platform")
+        key.Close()
+        If Not IO.File.Exists("\SDMemory\ADP600\tx53_rfm340-dll.dll") Then IO.File.WriteAllText("\SDMemory\ADP600\tx53_rfm340-dll.dll", "")
+    End Sub
 
     ''' <summary>
     ''' The start passes the board library's version gate (2.1 or later) and the keypad driver's
@@ -107,5 +111,39 @@ Public Class StartTests
         Assert.Equal(ADP600.modpolarimeter.classThreadPolStartup.STATUSES.finishedstartup, ADP600.modpolarimeter.digipolstartup.status)
         Assert.True(ADP600.modpolarimeter.digipolshutdown.completed And ADP600.modpolarimeter.digipolshutdown.successful)
     End Sub
+
+    ''' <summary>
+    ''' A clock reading 1 January 2006, the date the board's clock keeps without its battery, stops
+    ''' the start with a popup asking for the clock to be set (a start on the true date shows none,
+    ''' see above). The program runs on its own here, under faketime, so only its clock is changed.
+    ''' </summary>
+    <Fact>
+    Public Sub AClockOn1January2006AsksForTheClockToBeSet()
+        Board()
+        Dim start As New ProcessStartInfo("faketime", "-f ""@2006-01-01 09:00:00"" mono """ & GetType(ADP600.frmBlankScreen).Assembly.Location & """") With {.UseShellExecute = False}
+        start.EnvironmentVariables("DONT_FAKE_MONOTONIC") = "1"
+        Dim clock As Stopwatch = Stopwatch.StartNew
+        Using program As Process = Process.Start(start)
+            Try
+                Do Until Windows().Contains("frmUIPopupMessage")
+                    Assert.True(clock.Elapsed.TotalSeconds < 90 And Not program.HasExited, "no popup at the start; shown:" & Windows())
+                    Threading.Thread.Sleep(500)
+                Loop
+            Finally
+                If Not program.HasExited Then program.Kill()
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The names of the windows shown on the display.
+    ''' </summary>
+    Private Shared Function Windows() As String
+        Dim search As New ProcessStartInfo("sh", "-c ""xdotool search --onlyvisible --name . | xargs -rn1 xdotool getwindowname""") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Using names As Process = Process.Start(search)
+            Windows = names.StandardOutput.ReadToEnd().Replace(vbLf, " ")
+            names.WaitForExit()
+        End Using
+    End Function
 
 End Class
