@@ -39,16 +39,6 @@ Public Class DialogFormTests
     End Sub
 
     ''' <summary>
-    ''' A touch on a control: its MouseDown and MouseUp at (x, y), as the touch screen sends them.
-    ''' </summary>
-    Private Shared Sub Tap(ByVal form As Form, ByVal name As String, Optional ByVal x As Integer = 10, Optional ByVal y As Integer = 10)
-        Dim c As Control = form.Controls.Find(name, True)(0)
-        Dim args As New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)
-        GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, New Object() {args})
-        GetType(Control).GetMethod("OnMouseUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, New Object() {args})
-    End Sub
-
-    ''' <summary>
     ''' Makes the dialog's idle time (the menus' five minutes) run out at once.
     ''' </summary>
     Private Shared Sub IdleNow(ByVal f As Form)
@@ -94,7 +84,7 @@ Public Class DialogFormTests
 
         WhileOpen(Of ADP600.frm_UINumberEntry)(
             Sub() Assert.Equal(DialogResult.Cancel, ADP600.globals.numin.showdialog("t", "c", 7, 128, "", False, False, False)),
-            Sub(f) Tap(f, "picQuit"))
+            Sub(f) Screens.Tap(f, "picQuit"))
         Assert.Equal(ADP600.classnumin.actionresults.quit, ADP600.globals.numin.action)
         Assert.Equal(7.0, ADP600.globals.numin.value)
     End Sub
@@ -104,13 +94,13 @@ Public Class DialogFormTests
         Dim result As Integer
         WhileOpen(Of ADP600.frm_UIPopupMessage)(
             Sub() result = ADP600.globals.msgpopup.showdialog("Attention", "Delete?", "Yes,No", 6, False, False, False, False, False, True, False, False),
-            Sub(f) Tap(f, "picOption1"))
+            Sub(f) Screens.Tap(f, "picOption1"))
         Assert.Equal(2, result)
 
         ADP600.globals.menus.quittomeasurementdisplay = ADP600.classmenu.enumquittomeasdisplay.none
         WhileOpen(Of ADP600.frm_UIPopupMessage)(
             Sub() result = ADP600.globals.msgpopup.showdialog("Attention", "Saved.", "", 2),
-            Sub(f) Tap(f, "picHome"))
+            Sub(f) Screens.Tap(f, "picHome"))
         Assert.Equal(32, result)
         Assert.Equal(ADP600.classmenu.enumquittomeasdisplay.homepress, ADP600.globals.menus.quittomeasurementdisplay)
         ADP600.globals.menus.quittomeasurementdisplay = ADP600.classmenu.enumquittomeasdisplay.none
@@ -138,7 +128,7 @@ Public Class DialogFormTests
                     Threading.Thread.Sleep(20)
                 Next
                 stayed = f.DialogResult = DialogResult.None
-                Tap(f, "picOption2")
+                Screens.Tap(f, "picOption2")
             End Sub)
         Assert.True(stayed)
         Assert.Equal(4, result)
@@ -152,7 +142,7 @@ Public Class DialogFormTests
         Dim items() As String = {"1", "2", "3", "4", "5", "6", "7", "8", "9", "10"}
         WhileOpen(Of ADP600.frm_UIListDialog)(
             Sub() ADP600.globals.alist.autolistfromarray(index, "Scans", items, False, True, False),
-            Sub(f) Tap(f, "picItem0"))
+            Sub(f) Screens.Tap(f, "picItem0"))
         Assert.Equal(ADP600.classalist.actionresult.selected, ADP600.globals.alist.action)
         Assert.Equal(3, index)
 
@@ -160,15 +150,15 @@ Public Class DialogFormTests
         WhileOpen(Of ADP600.frm_UIListDialog)(
             Sub() ADP600.globals.alist.autolistfromarray(index, "Scans", items),
             Sub(f)
-                Tap(f, "picDown")
-                Tap(f, "picItem0")
+                Screens.Tap(f, "picDown")
+                Screens.Tap(f, "picItem0")
             End Sub)
         Assert.Equal(1, index)
 
         ' Quit leaves the value as it was.
         WhileOpen(Of ADP600.frm_UIListDialog)(
             Sub() ADP600.globals.alist.autolistfromarray(index, "Scans", items),
-            Sub(f) Tap(f, "picQuit"))
+            Sub(f) Screens.Tap(f, "picQuit"))
         Assert.Equal(ADP600.classalist.actionresult.quit, ADP600.globals.alist.action)
         Assert.Equal(1, index)
     End Sub

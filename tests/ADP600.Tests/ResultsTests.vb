@@ -29,18 +29,12 @@ Public Class InstrumentFixture
         SQL.DB_Open(False)
         optics.newcalib.load()
         instrument.cfrenabled = 1
-        instrument.ftdipolserialno = Serial(0)
-        instrument.ftdirfidserialno = Serial(1)
+        instrument.ftdipolserialno = ControllerFixture.Serial(0)
+        instrument.ftdirfidserialno = ControllerFixture.Serial(1)
         config.service.lamponwarmupvissecs = 0
         initialiseports()
         digipol.LampOffOn(1)
     End Sub
-
-    Private Shared Function Serial(ByVal index As Integer) As String
-        Dim buffer(64) As Byte
-        D2XX_mod.FT_ListDevices(index, buffer, &H40000001)
-        Return Text.Encoding.ASCII.GetString(buffer, 0, Array.IndexOf(buffer, CByte(0)) - 1)
-    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         ftdi_closeserialports(True, True)
