@@ -11,7 +11,7 @@ Imports System.Threading
 ''' milliohm. Once started, teccontrol polls the controller once a second and keeps the history the
 ''' probe screen charts and the full read's temperature stability checks.
 ''' </summary>
-Partial Public Module tec
+Public Module tec
     Public teccontrol As New classteccontrol
     Public tempconsts As New classtempconsts
     ''' <summary>
@@ -67,6 +67,15 @@ Partial Public Module tec
             End Try
         Loop
     End Sub
+
+    ''' <summary>
+    ''' True while the Peltier is on and the prism probe is within the instrument's Peltier
+    ''' accuracy of the set temperature.
+    ''' </summary>
+    Public Function intick() As Boolean
+        Return teccontrol.enabled AndAlso teccontrol.communicating AndAlso _
+               Math.Abs(teccontrol.tempdegc(0) - teccontrol.setpoint) <= instrument.peltieraccuracylimit
+    End Function
 
     ''' <summary>
     ''' True when the presser (sample lid) is down.
