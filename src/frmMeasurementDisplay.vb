@@ -157,6 +157,8 @@ Public Class frmMeasurementDisplay
     ''' </summary>
     Private Sub startread(ByVal readtype As classThreadFullRead.readtypes)
         If digipolfullread.busy Then Exit Sub
+        ' A nearly full or full system log is told; the read goes on, as the log makes room itself.
+        syslog.capacitywarnings()
         methods.previousselected = methods.selected
         If readtype = classThreadFullRead.readtypes.span AndAlso methods.findindex("span") >= 0 Then
             optics.setupzerospanmethods()

@@ -383,4 +383,27 @@ Public Class ResultsTests
         syslog.clear()
     End Sub
 
+    <Fact>
+    Public Sub AReadTellsOfANearlyFullAndAFullSystemLog()
+        syslog.clear()
+        Fill("syslog", "\SDMemory\ADP600\Databases\syslog.sdf", 9000, 0)
+        Dim told As New List(Of String)
+        Dim tell As Action(Of frm_UIPopupMessage) = Sub(f)
+                                                      told.Add(msgpopup.message.Split("."c)(0))
+                                                      Screens.Tap(f, "picOption0")
+                                                  End Sub
+        Using display As New frmMeasurementDisplay
+            Call New Screens().Answer(Of frmMeasurementDisplay)(Sub(f)
+                                                                    Screens.Tap(f, "picRead")
+                                                                    Screens.WaitFor(Function() modpolarimeter.result.noofsavedresults() = 1)
+                                                                    Fill("syslog", "\SDMemory\ADP600\Databases\syslog.sdf", 1000, 20000)
+                                                                    Screens.Tap(f, "picRead")
+                                                                    Screens.WaitFor(Function() modpolarimeter.result.noofsavedresults() = 2)
+                                                                    Screens.Tap(f, "picQuit")
+                                                                End Sub).Answer(tell).Answer(tell).Run(Sub() display.ShowDialog())
+        End Using
+        Assert.Equal({"The system log is nearly full", "The system log is full"}, told)
+        syslog.clear()
+    End Sub
+
 End Class
