@@ -162,6 +162,8 @@ Public Class frmMeasurementDisplay
             optics.setupzerospanmethods()
             methods.selected = methods.findindex("span")
         End If
+        ' The measurement takes its equation constants, batch and user from the module result.
+        modpolarimeter.result = New classresult(methods.selectedmethod, methods.selectedmethod.eqconsts)
         lasterror = ""
         digipolmeasure.cancel = False
         reading = True
@@ -253,9 +255,9 @@ Public Class frmMeasurementDisplay
         ElseIf hasresult() Then
             Dim r As classresult = modpolarimeter.result
             g.DrawString(readtypename(r.readtype) & "  " & r.average.time, ftmenuvalue, stdbrushblack, 0, 80)
-            g.DrawString(formatreading(r.average.reading, r.average.numformat), ftboldarial, stdbrushblack, 0, 106)
+            g.DrawString(formatreading(r.average.reading, r.average.numformat) & verdict(r, classmethods.classmethod.classlimits.parameters.reading), ftboldarial, stdbrushblack, 0, 106)
             g.DrawString(r.method.scale, ftmenuvalue, stdbrushblack, 0, 160)
-            g.DrawString(r.average.temp(0).ToString(r.method.resoltempstring) & " °C", ftmenuvalue, stdbrushblack, 0, 186)
+            g.DrawString(r.average.temp(0).ToString(r.method.resoltempstring) & " °C" & verdict(r, classmethods.classmethod.classlimits.parameters.temp), ftmenuvalue, stdbrushblack, 0, 186)
         End If
         g.Dispose()
 
@@ -271,6 +273,14 @@ Public Class frmMeasurementDisplay
     Private Function hasresult() As Boolean
         Dim r As classresult = modpolarimeter.result
         Return r.method IsNot Nothing AndAlso r.average IsNot Nothing AndAlso r.source IsNot Nothing AndAlso r.source.Count > 0
+    End Function
+
+    ''' <summary>
+    ''' "  fail" or "  pass" (limitfailed) after a value the result's method limits, else "".
+    ''' </summary>
+    Private Function verdict(ByVal r As classresult, ByVal p As classmethods.classmethod.classlimits.parameters) As String
+        If Not r.method.limits.items.Exists(Function(l) l.parameter = p) Then Return ""
+        Return If(r.limitfailed(p), "  fail", "  pass")
     End Function
 
     Private Function readtypename(ByVal readtype As resultreadtypes) As String

@@ -112,6 +112,62 @@ Public Class ServiceScreenTests
     End Sub
 
     <Fact>
+    Public Sub TheConcentrationEnteredReachesTheSpecificRotationRead()
+        methods.selected = methods.findindex("normal")
+        methods.selectedmethod.scale = "specific rotation"
+        methods.selectedmethod.tubelength = 100
+        methods.selectedmethod.multi = 1
+        methods.selectedmethod.scans = 1
+        Using display As New frmMeasurementDisplay
+            Call New Screens().Answer(Of frmMeasurementDisplay)(Sub(f)
+                                                                    Touch(f, "picMethod")
+                                                                    Touch(f, "picRead")
+                                                                    Screens.WaitFor(Function() Not CBool(Field(f, "reading")), 120)
+                                                                    Touch(f, "picQuit")
+                                                                End Sub) _
+                .Answer(Of frmMenuSetupMethodItem)(Sub(f)
+                                                       Touch(f, "picMenu6")
+                                                       Touch(f, "picQuit")
+                                                   End Sub) _
+                .Answer(Of frmMenuSetupMethodItemAdvanced)(Sub(f)
+                                                               Touch(f, "picMenu2")
+                                                               Touch(f, "picQuit")
+                                                           End Sub).Number("5") _
+                .Run(Sub() display.ShowDialog())
+        End Using
+        ' 12.345 / (5 % x 1 dm)
+        Assert.Equal(246.9, result.average.reading, 1)
+    End Sub
+
+    <Fact>
+    Public Sub TheDisplayMarksAReadingOutsideItsMethodsLimit()
+        methods.selected = methods.findindex("normal")
+        methods.selectedmethod.scale = "angular (°a)"
+        methods.selectedmethod.multi = 1
+        methods.selectedmethod.scans = 1
+        methods.selectedmethod.resol = 0
+        Dim limit As New classmethods.classmethod.classlimits.classlimititem With {.parameter = 0, .lower = -50}
+        methods.selectedmethod.limits.items.Clear()
+        methods.selectedmethod.limits.items.Add(limit)
+        Dim lines As New List(Of String)
+        Using display As New frmMeasurementDisplay
+            Call New Screens().Answer(Of frmMeasurementDisplay)(Sub(f)
+                                                                    ' The reading's line, read inside the limit and then outside it.
+                                                                    For Each upper As Double In {50, 10}
+                                                                        limit.upper = upper
+                                                                        Touch(f, "picRead")
+                                                                        Screens.WaitFor(Function() Not CBool(Field(f, "reading")), 120)
+                                                                        Dim bm As Drawing.Bitmap = CType(Find(f, "picResult"), PictureBox).Image
+                                                                        lines.Add(String.Join(",", From y In Enumerable.Range(106, 54), x In Enumerable.Range(0, bm.Width) Select bm.GetPixel(x, y).ToArgb()))
+                                                                    Next
+                                                                    Touch(f, "picQuit")
+                                                                End Sub).Run(Sub() display.ShowDialog())
+        End Using
+        methods.selectedmethod.limits.items.Clear()
+        Assert.NotEqual(lines(0), lines(1))
+    End Sub
+
+    <Fact>
     Public Sub ServiceSettingsAreStoredAndTheInstrumentDetailsOpenBehindTheirCode()
         Call New Screens().Answer(Of frmMenuServiceSettings)(
             Sub(f)
