@@ -35,7 +35,14 @@ Public Class frmMenuServiceSettingsInstr
                 Case 0
                     textentry(title, "Serial No.:", globals.instrument.serialno, 20, False, "")
                 Case 1
+                    ' A new model brings its filters, their linearisation and calibrations.
+                    Dim model As String = globals.instrument.model
                     textentry(title, "Model:", globals.instrument.model, 20, False, "")
+                    If globals.instrument.model <> model Then
+                        digipol.filters.initialise()
+                        linearisation.reallocate()
+                        optics.newcalib.load()
+                    End If
                 Case 2
                     choice = globals.instrument.maxresol
                     globals.alist.autolistfromarray(choice, title, resolnames, False, True)

@@ -121,7 +121,8 @@ Public Class frmPowerUpLoading
     End Function
 
     Private Function loadlinearisation() As Boolean
-        Return linearisation.load() <> 0
+        loadlinearisation = linearisation.load() <> 0
+        linearisation.reallocate()
     End Function
 
     Private Function loadcalibration() As Boolean

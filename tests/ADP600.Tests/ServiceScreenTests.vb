@@ -149,6 +149,35 @@ Public Class ServiceScreenTests
     End Sub
 
     <Fact>
+    Public Sub AnotherModelsFiltersRead()
+        Dim failed As String = Nothing
+        Dim model As Action(Of frmMenuServiceSettingsInstr) = Sub(f)
+                                                                  Touch(f, "picMenu1")
+                                                                  Touch(f, "picQuit")
+                                                              End Sub
+        methods.selected = methods.findindex("normal")
+        ' An ADP640's 405 nm filter read, then the model set back.
+        Using display As New frmMeasurementDisplay
+            Call New Screens().Answer(model).Text("ADP640") _
+                .Answer(Of frmMeasurementDisplay)(Sub(f)
+                                                      methods.selectedmethod.wavelength = 405
+                                                      Touch(f, "picRead")
+                                                      Screens.WaitFor(Function() Not CBool(Field(f, "reading")), 120)
+                                                      failed = CStr(Field(f, "lasterror"))
+                                                      methods.selectedmethod.wavelength = 589
+                                                      Touch(f, "picQuit")
+                                                  End Sub).Answer(model).Text("ADP610") _
+                .Run(Sub()
+                         Screens.Shown(Of frmMenuServiceSettingsInstr).ShowDialog()
+                         display.ShowDialog()
+                         Screens.Shown(Of frmMenuServiceSettingsInstr).ShowDialog()
+                     End Sub)
+        End Using
+        Assert.Equal("", failed)
+        Assert.Equal(405, result.method.wavelength)
+    End Sub
+
+    <Fact>
     Public Sub BothPresetsAreRecognisedOnceSetAndPackingWritesTheInspectionReport()
         If Directory.Exists(REPORTS) Then Directory.Delete(REPORTS, True)
         Dim packed As Integer = -1
