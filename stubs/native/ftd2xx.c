@@ -1,4 +1,7 @@
-/* Stand-in for the FTDI D2XX USB-serial driver (FTD2XX.DLL) with the instrument's two adaptors plugged in:
+/* Stand-in for the FTDI D2XX USB-serial driver (FTD2XX.DLL) with the instrument's two adaptors, plugged in as
+ * /SDMemory/ADP600/Simulator/usb.txt names them ("controller" and/or "rfid"; no file: both), read each time
+ * the devices are listed or opened, so a user can unplug and plug them while the program runs. Indexes count
+ * the plugged ones:
  *   device 0  description "FT232R",             serial "A1B2C3D4E": the polarimeter controller board, 57600 8N1
  *   device 1  description "61-A56,RFID Reader", serial "R5F6G7H8J": the RFID tag reader, 9600 8N1
  * A device only understands the host at its own line settings (the driver opens at 9600 8N1).
@@ -46,6 +49,7 @@ enum { FT_OK = 0, FT_INVALID_HANDLE = 1, FT_DEVICE_NOT_FOUND = 2, FT_DEVICE_NOT_
 
 #define SAMPLE_FILE "/SDMemory/ADP600/Simulator/sample.txt"
 #define RFID_FILE "/SDMemory/ADP600/Simulator/rfid.txt"
+#define USB_FILE "/SDMemory/ADP600/Simulator/usb.txt"
 #define FIRMWARE "37-660.01.05.0"
 #define DEG_PER_STEP 0.01       /* polariser steps: 100-tooth gear, the program's default 1/gearteeth */
 #define POLARISER_LIMIT 18000   /* mechanical travel either side of home, in steps */
@@ -393,28 +397,40 @@ static struct device *device(FT_HANDLE handle)
     return 0;
 }
 
+/* The index-th device plugged in, or 0. */
+static struct device *plugged(int index)
+{
+    char text[256] = "";
+    FILE *f = fopen(USB_FILE, "r");
+    int i;
+    if (f) { text[fread(text, 1, sizeof text - 1, f)] = 0; fclose(f); }
+    for (i = 0; i < NDEVICES; i++)
+        if ((!f || strstr(text, devices[i].controller ? "controller" : "rfid")) && index-- == 0) return &devices[i];
+    return 0;
+}
+
 FT_STATUS FT_ListDevices(void *arg1, void *arg2, DWORD flags)
 {
-    DWORD index;
+    struct device *d;
+    DWORD n = 0;
     if (flags & FT_LIST_NUMBER_ONLY) {
         if (!arg1) return FT_INVALID_PARAMETER;
-        *(DWORD *)arg1 = NDEVICES;
+        while (plugged(n)) n++;
+        *(DWORD *)arg1 = n;
         return FT_OK;
     }
     if (!(flags & FT_LIST_BY_INDEX)) return FT_NOT_SUPPORTED;
-    index = (DWORD)(uintptr_t)arg1;
-    if (index >= (DWORD)NDEVICES) return FT_DEVICE_NOT_FOUND;
+    if (!(d = plugged((DWORD)(uintptr_t)arg1))) return FT_DEVICE_NOT_FOUND;
     if (!arg2) return FT_INVALID_PARAMETER;
-    strcpy(arg2, flags & FT_OPEN_BY_DESCRIPTION ? devices[index].description : devices[index].serial);
+    strcpy(arg2, flags & FT_OPEN_BY_DESCRIPTION ? d->description : d->serial);
     return FT_OK;
 }
 
 FT_STATUS FT_Open(int index, FT_HANDLE *handle)
 {
-    struct device *d;
-    if (index < 0 || index >= NDEVICES) return FT_DEVICE_NOT_FOUND;
+    struct device *d = plugged(index);
+    if (!d) return FT_DEVICE_NOT_FOUND;
     pthread_mutex_lock(&lock);
-    d = &devices[index];
     if (d->open) { pthread_mutex_unlock(&lock); return FT_DEVICE_NOT_OPENED; }
     d->open = 1;
     d->baud = 9600; d->bits = 8; d->stop = 0; d->parity = 0; d->read_timeout = 0;
