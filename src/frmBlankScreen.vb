@@ -774,9 +774,8 @@ Public Class frmBlankScreen
                                 ' No name for the RFID module
                                 instrument.ftdirfidserialno = "-"
                                 ftdi_setrfid()
-                            Else
-                                devicesmissing = True
                             End If
+                            devicesmissing = True
                         Else
                             resp = msgpopup.showdialogicons("Configure USB serial ports", "Only 1 USB adaptor detected.", "OK", 9, False, False, False, 25, 0, 0, 0, False, False)
                         End If
