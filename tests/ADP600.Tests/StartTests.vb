@@ -10,6 +10,7 @@ Imports Xunit
 Public Class StartTests
 
     Private Const INSTRUMENTDB As String = "\SDMemory\ADP600\Databases\instrument.sdf"
+    Private Const USB As String = "\SDMemory\ADP600\Simulator\usb.txt"
 
     ''' <summary>
     ''' Runs a new start form as Main does (its Load runs the whole power-up), on a card holding
@@ -17,16 +18,16 @@ Public Class StartTests
     ''' 100 ms a timer on its message loop closes any popup and calls drive, and onstandby while
     ''' the standby timer runs, until the form is closed; after 60 s it closes every form still
     ''' open, so a start that blocks fails the test instead of hanging it. Returns the number of
-    ''' forms it had to close.
+    ''' forms it had to close. Given answers, the popups are answered by them instead.
     ''' </summary>
-    Private Shared Function Run(ByVal onstandby As Action(Of ADP600.frmBlankScreen), Optional ByVal drive As Action = Nothing) As Integer
+    Private Shared Function Run(ByVal onstandby As Action(Of ADP600.frmBlankScreen), Optional ByVal drive As Action = Nothing, Optional ByVal answers As Screens = Nothing) As Integer
         Board()
         Dim f As New ADP600.frmBlankScreen
         Dim closed, ticks As Integer
         Dim tmr As New Timer With {.Interval = 100}
         AddHandler tmr.Tick, Sub()
                                  ticks += 1
-                                 For Each p As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible And (TypeOf x Is ADP600.frm_UIPopupMessage Or ticks > 600)).ToList
+                                 For Each p As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible And (TypeOf x Is ADP600.frm_UIPopupMessage And answers Is Nothing Or ticks > 600)).ToList
                                      closed += 1
                                      If p.Modal Then p.DialogResult = DialogResult.Abort Else p.Close()
                                  Next
@@ -35,7 +36,7 @@ Public Class StartTests
                              End Sub
         tmr.Start()
         Try
-            Application.Run(f)
+            If answers Is Nothing Then Application.Run(f) Else answers.Run(Sub() Application.Run(f))
         Finally
             tmr.Dispose()
             f.Dispose()
@@ -82,6 +83,71 @@ Public Class StartTests
         Assert.Equal("A1B2C3D4", instrument.ftdipolserialno)
         Assert.Equal("R5F6G7H8", instrument.ftdirfidserialno)
     End Sub
+
+    ''' <summary>
+    ''' With the RFID reader unplugged, the start names it missing; Ignore goes on to standby with
+    ''' the controller and without the reader.
+    ''' </summary>
+    <Fact>
+    Public Sub IgnoreGoesOnToStandbyWithoutAnUnpluggedReader()
+        Dim message As String = ""
+        Dim pol, rfid As Long
+        Plugged("controller", "A1B2C3D4", "R5F6G7H8")
+        Try
+            Run(Sub(f)
+                    pol = ADP600.modpolarimeter.ftdi_pol_handle
+                    rfid = ADP600.modpolarimeter.ftdi_rfid_handle
+                    f.Close()
+                End Sub, , New Screens().Answer(Of ADP600.frm_UIPopupMessage)(Sub(p)
+                                                                               message = ADP600.globals.msgpopup.message
+                                                                               Screens.Tap(p, "picOption0")
+                                                                           End Sub).Popup(0))
+        Finally
+            IO.File.Delete(USB)
+        End Try
+        Assert.Equal("The following device(s) could not be found..." & vbCrLf & "    RFID module", message)
+        Assert.True(pol <> 0 And rfid = 0, "not the controller alone")
+    End Sub
+
+    ''' <summary>
+    ''' Reset, with every adaptor unplugged, then the controller's alone, then both plugged in,
+    ''' stores the controller's serial, and the port set-up run again finds and stores the reader's.
+    ''' </summary>
+    <Fact>
+    Public Sub ResetStoresTheAdaptorsPluggedInOneByOne()
+        Dim instrument As ADP600.classinstrument = ADP600.globals.instrument
+        Plugged("controller")
+        Try
+            Run(Sub(f) f.Close(), , New Screens().Popup(2).Then(Plug("")).Then(Plug("controller")).Then(Plug("controller rfid")).Popup(0))
+        Finally
+            IO.File.Delete(USB)
+        End Try
+        instrument.load(INSTRUMENTDB)
+        Assert.Equal("A1B2C3D4", instrument.ftdipolserialno)
+        Assert.Equal("R5F6G7H8", instrument.ftdirfidserialno)
+    End Sub
+
+    ''' <summary>
+    ''' The adaptors named plugged in, with the serials pol and rfid stored for them.
+    ''' </summary>
+    Private Shared Sub Plugged(ByVal names As String, Optional ByVal pol As String = "", Optional ByVal rfid As String = "")
+        ADP600.globals.instrument.load(INSTRUMENTDB)
+        ADP600.globals.instrument.ftdipolserialno = pol
+        ADP600.globals.instrument.ftdirfidserialno = rfid
+        ADP600.globals.instrument.save()
+        IO.Directory.CreateDirectory("\SDMemory\ADP600\Simulator")
+        IO.File.WriteAllText(USB, names)
+    End Sub
+
+    ''' <summary>
+    ''' A popup answered OK once the adaptors named are plugged in.
+    ''' </summary>
+    Private Shared Function Plug(ByVal names As String) As Screens
+        Return New Screens().Answer(Of ADP600.frm_UIPopupMessage)(Sub(p)
+                                                                     IO.File.WriteAllText(USB, names)
+                                                                     Screens.Tap(p, "picOption0")
+                                                                 End Sub)
+    End Function
 
     ''' <summary>
     ''' Escape on standby wakes the instrument: the controller start-up runs on the splash screen,
