@@ -899,13 +899,13 @@ Public Class frmBlankScreen
         Thread.Sleep(750)
         ' When more than one key is present, USBStick wins over Hard Disk, which wins over
         ' USBDisk. musb holds the matching drive root.
-        If File.Exists("USBDisk\backdoor.key") Or File.Exists("USBStick\backdoor.key") Or File.Exists("Hard Disk\backdoor.key") Then
-            backdoor_key = "USBDisk\backdoor.key"
-            If File.Exists("USBStick\backdoor.key") Then
-                backdoor_key = "USBStick\backdoor.key"
+        If File.Exists("\USBDisk\backdoor.key") Or File.Exists("\USBStick\backdoor.key") Or File.Exists("\Hard Disk\backdoor.key") Then
+            backdoor_key = "\USBDisk\backdoor.key"
+            If File.Exists("\USBStick\backdoor.key") Then
+                backdoor_key = "\USBStick\backdoor.key"
                 musb = "USBStick"
-            ElseIf File.Exists("Hard Disk\backdoor.key") Then
-                backdoor_key = "Hard Disk\backdoor.key"
+            ElseIf File.Exists("\Hard Disk\backdoor.key") Then
+                backdoor_key = "\Hard Disk\backdoor.key"
                 musb = "Hard Disk"
             End If
 

@@ -146,4 +146,48 @@ Public Class StartTests
         End Using
     End Function
 
+    ''' <summary>
+    ''' Holding the bottom-left corner of standby for 3 s asks whether to exit: No stays on
+    ''' standby; Yes closes the link to a host PC (USBCommsClose) and ends the program.
+    ''' </summary>
+    <Fact>
+    Public Sub HoldingTheCornerOffersToExit()
+        Dim stayed As Boolean
+        Assert.Equal(0, Run(Sub(f)
+                                ADP600.usbcomms.USBCommsOpen()
+                                Dim hold As Action = Sub()
+                                                         GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {New MouseEventArgs(MouseButtons.Left, 1, 10, 790, 0)})
+                                                         Screens.WaitFor(Function() Not f.timerHeldDown.Enabled)
+                                                     End Sub
+                                Call New Screens().Popup(1).Run(hold)
+                                stayed = f.Visible And f.timerSnoozing.Enabled
+                                Call New Screens().Popup(0).Run(hold)
+                            End Sub))
+        ADP600.modpolarimeter.dontshutdown = False
+        Assert.True(stayed)
+        Assert.False(ADP600.usbcomms.deviceData.HandlesOpen)
+    End Sub
+
+    ''' <summary>
+    ''' The support-tool check at the start: a backdoor.key on the stick that does not decrypt
+    ''' lets the start go on; a tool without its .sig, or with a .sig that is not its signature,
+    ''' is refused.
+    ''' </summary>
+    <Fact>
+    Public Sub TheSupportToolCheckGoesOnPastABadKeyAndRefusesUnsignedTools()
+        IO.Directory.CreateDirectory("\Hard Disk")
+        Try
+            IO.File.WriteAllText("\Hard Disk\backdoor.key", "not a key")
+            IO.File.WriteAllText("\Hard Disk\tool.exe", "MZ")
+            Using f As New ADP600.frmBlankScreen
+                Assert.True(f.usb_backdoor_closed())
+                Assert.False(f.ValidateBackDoorApplication("\Hard Disk\tool.exe"))
+                IO.File.WriteAllBytes("\Hard Disk\_tool.exe.sig", New Byte(127) {})
+                Assert.False(f.ValidateBackDoorApplication("\Hard Disk\tool.exe"))
+            End Using
+        Finally
+            IO.Directory.Delete("\Hard Disk", True)
+        End Try
+    End Sub
+
 End Class
