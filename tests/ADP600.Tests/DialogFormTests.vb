@@ -210,4 +210,34 @@ Public Class DialogFormTests
         Assert.Equal("ABC D", a.text)
     End Sub
 
+    ''' <summary>
+    ''' Set Clock: the date and time entered on its keypads reach the clocks, as UTC (the board's
+    ''' clock read back).
+    ''' </summary>
+    <Fact>
+    Public Sub SetClockPutsTheDateAndTimeEnteredIntoTheClocks()
+        Call New Screens().Answer(Of ADP600.frmMenuSetupSystemTimeSet)(Sub(f)
+                                                                         For Each p As String In New String() {"picDay", "picMonth", "picYear", "picHour", "picMinute", "picSet"}
+                                                                             Screens.Tap(f, p)
+                                                                         Next
+                                                                     End Sub).Number("15").Number("6").Number("2031").Number("10").Number("20") _
+            .Run(Sub() Screens.Shown(Of ADP600.frmMenuSetupSystemTimeSet)().ShowDialog())
+        Dim st As ADP600.SYSTEMTIME
+        Assert.True(ADP600.RTC_Read(st))
+        Assert.Equal(New Date(2031, 6, 15, 10, 20, 0).ToUniversalTime, New Date(st.Year, st.Month, st.Day, st.Hour, st.Minute, 0))
+    End Sub
+
+    ''' <summary>
+    ''' The support tool's confirmation, shown on its own: it gives OK or Cancel as pressed.
+    ''' </summary>
+    <Fact>
+    Public Sub CustomDialogGivesTheButtonPressed()
+        For Each pressed As DialogResult In New DialogResult() {DialogResult.OK, DialogResult.Cancel}
+            Dim cd As New ADP600.CustomDialog("Security Warning", "Run the tool?")
+            WhileOpen(Of ADP600.CustomDialog)(Sub() Assert.Equal(DialogResult.Cancel, cd.ShowDialog()),
+                                              Sub(f) f.Controls.OfType(Of Button)().First(Function(b) b.Text = pressed.ToString).PerformClick())
+            Assert.Equal(pressed, cd.Result)
+        Next
+    End Sub
+
 End Class

@@ -174,6 +174,23 @@ Public Class UsersTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The startup lock: a PIN without maintenance rights is refused and the lock stays; the
+    ''' administrator's PIN unlocks it.
+    ''' </summary>
+    <Fact>
+    Public Sub TheStartupLockOpensOnlyToMaintenanceRights()
+        Protect(classusers.protectionlevels.low)
+        Dim stayed As Boolean
+        Call New Screens().Answer(Of frmUnlockScreen)(Sub(f)
+                                                          Screens.Tap(f, "picUnlock")
+                                                          stayed = f.DialogResult = Windows.Forms.DialogResult.None
+                                                          Screens.Tap(f, "picUnlock")
+                                                      End Sub).Pin("123").Popup(0).Pin("000") _
+            .Run(Sub() Assert.Equal(Windows.Forms.DialogResult.OK, Screens.Shown(Of frmUnlockScreen)().ShowDialog()))
+        Assert.True(stayed)
+    End Sub
+
 End Class
 
 ''' <summary>
