@@ -224,6 +224,9 @@ Public Class DialogFormTests
             .Run(Sub() Screens.Shown(Of ADP600.frmMenuSetupSystemTimeSet)().ShowDialog())
         Dim st As ADP600.SYSTEMTIME
         Assert.True(ADP600.RTC_Read(st))
+        ' The clock back to now, for the tests after.
+        Dim n As Date = Date.UtcNow
+        ADP600.SetSystemTime(New ADP600.SYSTEMTIME With {.Year = n.Year, .Month = n.Month, .Day = n.Day, .Hour = n.Hour, .Minute = n.Minute, .Second = n.Second})
         Assert.Equal(New Date(2031, 6, 15, 10, 20, 0).ToUniversalTime, New Date(st.Year, st.Month, st.Day, st.Hour, st.Minute, 0))
     End Sub
 
