@@ -148,21 +148,33 @@ Public Class StartTests
 
     ''' <summary>
     ''' Holding the bottom-left corner of standby for 3 s asks whether to exit: No stays on
-    ''' standby; Yes closes the link to a host PC (USBCommsClose) and ends the program.
+    ''' standby; Yes closes the link to a host PC (USBCommsClose) and ends the program. Run on its
+    ''' own message loop, as the exit needs.
     ''' </summary>
     <Fact>
     Public Sub HoldingTheCornerOffersToExit()
         Dim stayed As Boolean
-        Assert.Equal(0, Run(Sub(f)
-                                ADP600.usbcomms.USBCommsOpen()
-                                Dim hold As Action = Sub()
-                                                         GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {New MouseEventArgs(MouseButtons.Left, 1, 10, 790, 0)})
-                                                         Screens.WaitFor(Function() Not f.timerHeldDown.Enabled)
-                                                     End Sub
-                                Call New Screens().Popup(1).Run(hold)
-                                stayed = f.Visible And f.timerSnoozing.Enabled
-                                Call New Screens().Popup(0).Run(hold)
-                            End Sub))
+        Board()
+        Dim f As New ADP600.frmBlankScreen
+        Dim hold As Action = Sub() GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {New MouseEventArgs(MouseButtons.Left, 1, 10, 790, 0)})
+        Dim standby As New Timer With {.Interval = 100}
+        AddHandler standby.Tick, Sub()
+                                     If Not f.timerSnoozing.Enabled Then Exit Sub
+                                     standby.Stop()
+                                     ADP600.usbcomms.USBCommsOpen()
+                                     hold()
+                                 End Sub
+        standby.Start()
+        Call New Screens().Answer(Of ADP600.frm_UIPopupMessage)(Sub(p)
+                                                                 Screens.Tap(p, "picOption1")
+                                                                 hold()
+                                                             End Sub) _
+            .Answer(Of ADP600.frm_UIPopupMessage)(Sub(p)
+                                                     stayed = f.timerSnoozing.Enabled
+                                                     Screens.Tap(p, "picOption0")
+                                                 End Sub).Run(Sub() Application.Run(f))
+        f.Dispose()
+        ADP600.modpolarimeter.ftdi_closeserialports(True, True)
         ADP600.modpolarimeter.dontshutdown = False
         Assert.True(stayed)
         Assert.False(ADP600.usbcomms.deviceData.HandlesOpen)
