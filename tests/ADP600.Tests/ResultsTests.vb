@@ -50,6 +50,7 @@ Public Class ResultsTests
     Implements IClassFixture(Of InstrumentFixture)
 
     Friend Const RESULTSDB As String = "\SDMemory\ADP600\Databases\results.sdf"
+    Private Const SYSLOGDB As String = "\SDMemory\ADP600\Databases\syslog.sdf"
     Private Const STICK As String = "\USB Disk"
 
     Public Sub New(ByVal fixture As InstrumentFixture)
@@ -109,7 +110,7 @@ Public Class ResultsTests
     End Sub
 
     Friend Shared Function LogHas(ByVal text As String) As Boolean
-        Return Rows("SELECT i FROM syslog WHERE text LIKE '%" & text.Replace("'", "''") & "%'", "\SDMemory\ADP600\Databases\syslog.sdf").Count > 0
+        Return Rows("SELECT i FROM syslog WHERE text LIKE '%" & text.Replace("'", "''") & "%'", SYSLOGDB).Count > 0
     End Function
 
     <Fact>
@@ -362,7 +363,6 @@ Public Class ResultsTests
 
     <Fact>
     Public Sub TheSystemLogWarnsAt9000IsFullAt10000AndRollsAt11000()
-        Const SYSLOGDB As String = "\SDMemory\ADP600\Databases\syslog.sdf"
         syslog.clear()
         Fill("syslog", SYSLOGDB, 8999, 0)
         Assert.False(syslog.capacitywarnings())
@@ -386,7 +386,7 @@ Public Class ResultsTests
     <Fact>
     Public Sub AReadTellsOfANearlyFullAndAFullSystemLog()
         syslog.clear()
-        Fill("syslog", "\SDMemory\ADP600\Databases\syslog.sdf", 9000, 0)
+        Fill("syslog", SYSLOGDB, 9000, 0)
         Dim told As New List(Of String)
         Dim tell As Action(Of frm_UIPopupMessage) = Sub(f)
                                                       told.Add(msgpopup.message.Split("."c)(0))
@@ -396,7 +396,7 @@ Public Class ResultsTests
             Call New Screens().Answer(Of frmMeasurementDisplay)(Sub(f)
                                                                     Screens.Tap(f, "picRead")
                                                                     Screens.WaitFor(Function() modpolarimeter.result.noofsavedresults() = 1)
-                                                                    Fill("syslog", "\SDMemory\ADP600\Databases\syslog.sdf", 1000, 20000)
+                                                                    Fill("syslog", SYSLOGDB, 1000, 20000)
                                                                     Screens.Tap(f, "picRead")
                                                                     Screens.WaitFor(Function() modpolarimeter.result.noofsavedresults() = 2)
                                                                     Screens.Tap(f, "picQuit")

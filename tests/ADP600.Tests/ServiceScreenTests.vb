@@ -29,6 +29,14 @@ Public Class ServiceScreenTests
     End Sub
 
     ''' <summary>
+    ''' Read on the display, waited for until the display has taken in how it ended.
+    ''' </summary>
+    Private Shared Sub Read(ByVal f As frmMeasurementDisplay)
+        Touch(f, "picRead")
+        Screens.WaitFor(Function() Not CBool(Field(f, "reading")), 120)
+    End Sub
+
+    ''' <summary>
     ''' A touch (down, up and click) on a control of the form, at x; found by its field, as not
     ''' every screen names its controls.
     ''' </summary>
@@ -63,8 +71,7 @@ Public Class ServiceScreenTests
         Using display As New frmMeasurementDisplay
             Call New Screens().Answer(Of frmMeasurementDisplay)(Sub(f)
                                                                     Touch(f, "picMethod")
-                                                                    Touch(f, "picRead")
-                                                                    Screens.WaitFor(Function() Not CBool(Field(f, "reading")), 120)
+                                                                    Read(f)
                                                                     failed = CStr(Field(f, "lasterror"))
                                                                     Touch(f, "picQuit")
                                                                 End Sub) _
@@ -121,8 +128,7 @@ Public Class ServiceScreenTests
         Using display As New frmMeasurementDisplay
             Call New Screens().Answer(Of frmMeasurementDisplay)(Sub(f)
                                                                     Touch(f, "picMethod")
-                                                                    Touch(f, "picRead")
-                                                                    Screens.WaitFor(Function() Not CBool(Field(f, "reading")), 120)
+                                                                    Read(f)
                                                                     Touch(f, "picQuit")
                                                                 End Sub) _
                 .Answer(Of frmMenuSetupMethodItem)(Sub(f)
@@ -155,8 +161,7 @@ Public Class ServiceScreenTests
                                                                     ' The reading's line, read inside the limit and then outside it.
                                                                     For Each upper As Double In {50, 10}
                                                                         limit.upper = upper
-                                                                        Touch(f, "picRead")
-                                                                        Screens.WaitFor(Function() Not CBool(Field(f, "reading")), 120)
+                                                                        Read(f)
                                                                         Dim bm As Drawing.Bitmap = CType(Find(f, "picResult"), PictureBox).Image
                                                                         lines.Add(String.Join(",", From y In Enumerable.Range(106, 54), x In Enumerable.Range(0, bm.Width) Select bm.GetPixel(x, y).ToArgb()))
                                                                     Next
@@ -217,8 +222,7 @@ Public Class ServiceScreenTests
             Call New Screens().Answer(model).Text("ADP640") _
                 .Answer(Of frmMeasurementDisplay)(Sub(f)
                                                       methods.selectedmethod.wavelength = 405
-                                                      Touch(f, "picRead")
-                                                      Screens.WaitFor(Function() Not CBool(Field(f, "reading")), 120)
+                                                      Read(f)
                                                       failed = CStr(Field(f, "lasterror"))
                                                       methods.selectedmethod.wavelength = 589
                                                       Touch(f, "picQuit")
