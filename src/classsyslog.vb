@@ -202,6 +202,7 @@ Public Class classsyslog
             Me.type = queue(0).type
             Me.username = queue(0).username
             currentdate = queue(0).datetime
+            Me.datetime = currentdate
             perform_add(currentdate)
             queue.RemoveAt(0)
         End While
@@ -385,7 +386,7 @@ Public Class classsyslog
                     colstr = "(" + globals.syslog.wheretext(filteroptions) + ") and i <= " + ei.ToString
                     SQL.Get_Text_Generic("max(i)", "syslog", colstr, indexstr)
                 End If
-                ei = Convert.ToInt16(indexstr)
+                ei = Convert.ToInt64(indexstr)
                 ' Keeps the connection open across iterations; it is closed once after the loop.
                 clearindividual(ei, True)
                 itemindex = itemindex + 1
@@ -541,13 +542,14 @@ Public Class classsyslog
 
         count = SQL.Count("syslog", "i", "")
 
-        ' index is an offset from the lowest stored index, not a value of i. With min(i) of 40,
-        ' index 0 loads row i=40. Returns False when index is not below the row count.
+        ' index is the position among the stored rows in the order of i, not a value of i: with
+        ' rows i=40, 41 and 43, index 2 loads row i=43. Returns False when index is not below the
+        ' row count.
         If index < count Then
 
-            SQL.Get_Text_Generic("min(i)", "syslog", "i >= 0", maxindexstr)
-            count = Convert.ToInt32(maxindexstr)
-            count = count + index
+            Dim ids(,) As String = Nothing
+            SQL.Get_Table("syslog", ids, 0, 0, "i", "i")
+            count = Convert.ToInt64(ids(0, index))
 
             SQL.Get_Text_Generic("type,datetime,username,text,exported,comment", "syslog", "i=" + count.ToString, maxindexstr)
             ' The parts follow the order of the requested column list, so the array positions
@@ -673,7 +675,7 @@ Public Class classsyslog
                     SQL.Get_Text_Generic("max(i)", "syslog", wheretext, maxindexstr)
                 End If
 
-                itemstep = Convert.ToInt16(maxindexstr)
+                itemstep = Convert.ToInt64(maxindexstr)
 
                 SQL.Get_Text_Generic("datetime,type,username,text,comment,exported", "syslog", "i=" + itemstep.ToString, maxindexstr)
                 itemstrarray = maxindexstr.Split(Chr(9))
@@ -692,8 +694,9 @@ Public Class classsyslog
 
                 ' With autoclear, each exported row is deleted right after it is written.
                 ' Otherwise the row is kept and marked exported=1, which the exported filter can
-                ' then select.
-                If autoclear Then
+                ' then select. A row that could not be written is left as it is.
+                If errorExport Then
+                ElseIf autoclear Then
                     clearindividual(itemstep, True)
                 Else
                     SQL.Set_Text_Generic("exported", "syslog", "i=" + itemstep.ToString, CStr(1))
@@ -807,7 +810,7 @@ Public Class classsyslog
                     SQL.Get_Text_Generic("max(i)", "syslog", wheretext, maxindexstr)
                 End If
 
-                itemstep = Convert.ToInt16(maxindexstr)
+                itemstep = Convert.ToInt64(maxindexstr)
 
                 SQL.Get_Text_Generic("datetime,type,username,text,comment,exported", "syslog", "i=" + itemstep.ToString, maxindexstr)
                 itemstrarray = maxindexstr.Split(Chr(9))
@@ -827,7 +830,8 @@ Public Class classsyslog
                     errorExport = True
                 End Try
 
-                If autoclear Then
+                If errorExport Then
+                ElseIf autoclear Then
                     clearindividual(itemstep, True)
                 Else
                     SQL.Set_Text_Generic("exported", "syslog", "i=" + itemstep.ToString, CStr(1))

@@ -67,6 +67,12 @@ Public Class classusers
     Public netauthserverip As New System.Net.IPAddress(New Byte() {192, 168, 1, 192})
     Public netauthserverdomain As String = "LDAP://global"
     Public netauthsharedpass As String = "password"
+    ' The engineer's PIN and the factory engineers' tags are settings (users_engineerpin,
+    ' users_factorytagids); these are their defaults.
+    Public engineerpin As String = "*4191"
+    Public factorytagids As String = "001547634C,001547634E,001547635B,0015476365,001547637A,0015476352," & _
+        "0015476354,0015476366,0015476343,0015476374,0015476373,0F00B3C990,0015476361,0015476383," & _
+        "001547636B,001547636C,05004671B9,050047A7E7,06008DBCA8,0500478E92,06008DBEB1,05004671CA,3A0027A2D5,39008F8DB1"
 
 #Region "initialise"
 
@@ -104,7 +110,7 @@ Public Class classusers
         newmember.name = "engineer"
         newmember.actualname = "Engineer"
         newmember.usertype = "engineer"
-        newmember.pin = "*4191"
+        newmember.pin = engineerpin
         Me.add(newmember, True)
 
         '################### Administrator ##################
@@ -470,7 +476,8 @@ Public Class classusers
                 grantaccess = False
 
             End If
-        ElseIf Not loggedinrfid Then
+        ElseIf Not loggedinrfid Or userindex = 0 Then
+            ' A tag whose user is locked out or inactive logs nobody in.
             grantaccess = False
 
         End If
@@ -708,7 +715,8 @@ Public Class classusers
 
                     member.name = "engineer"
                     member.actualname = "Engineer"
-                    member.pin = "*4191"
+                    config.Load_Config_Item("users_engineerpin", users.engineerpin, users.engineerpin)
+                    member.pin = users.engineerpin
                     member.usertype = "engineer"
 
                     If contents(5, n) <> "" Then
@@ -819,6 +827,9 @@ Public Class classusers
         End If
         If result Then
             result = config.Load_Config_Item("users_netauthsharedpass", users.netauthsharedpass, users.netauthsharedpass)
+        End If
+        If result Then
+            result = config.Load_Config_Item("users_factorytagids", users.factorytagids, users.factorytagids)
         End If
 
         SQL.DB_Open(False)
@@ -1396,31 +1407,7 @@ Public Class classusers
         'find the user by ID tag.
 
         'loop through all users, if field tagid=testtagid then return true else, return false.
-        Dim encodedtagids() As String = _
-          {"001547634C", _
-           "001547634E", _
-           "001547635B", _
-           "0015476365", _
-           "001547637A", _
-           "0015476352", _
-           "0015476354", _
-           "0015476366", _
-           "0015476343", _
-           "0015476374", _
-           "0015476373", _
-           "0F00B3C990", _
-           "0015476361", _
-           "0015476383", _
-           "001547636B", _
-           "001547636C", _
-           "05004671B9", _
-           "050047A7E7", _
-           "06008DBCA8", _
-           "0500478E92", _
-           "06008DBEB1", _
-           "05004671CA", _
-           "3A0027A2D5", _
-           "39008F8DB1"}
+        Dim encodedtagids() As String = factorytagids.Split(","c)
         Dim n As Integer
 
         foundat = -1

@@ -143,7 +143,7 @@ Public Class frmPowerUpLoading
 
     ''' <summary>
     ''' The usage timers make STATS.SDF when it is missing, so they come before the reading
-    ''' statistics. On a new file their first load only adds the rows, so it is read once more.
+    ''' statistics. A first load that failed is tried once more.
     ''' </summary>
     Private Function loadstats() As Boolean
         If usagetimers Is Nothing Then usagetimers = New stats.classUsageTimers

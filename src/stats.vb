@@ -382,15 +382,15 @@ Module stats
             b = sqlcommon.Get_Text_Generic(stats_SQL_Connection, stats_SQL_Command, "\SDMemory\ADP600\Databases\" & STATSDBFILENAME, STATSDBPASSWORD, "value", "usage", "parameter='wearlastreset'", sValue)
             ' check if overwrite with base value
             If b = False Then
-                sqlcommon.Add_To_Table(stats_SQL_Connection, stats_SQL_Command, "\SDMemory\ADP600\Databases\" & STATSDBFILENAME, STATSDBPASSWORD, "usage", "parameter,value", "'wearlastreset','" & wearlastreset & "'")
+                b = sqlcommon.Add_To_Table(stats_SQL_Connection, stats_SQL_Command, "\SDMemory\ADP600\Databases\" & STATSDBFILENAME, STATSDBPASSWORD, "usage", "parameter,value", "'wearlastreset','" & wearlastreset & "'")
             Else
                 wearlastreset = sValue
             End If
 
             ' close db    
             sqlcommon.DB_Open(stats_SQL_Connection, False, "", "")
-            ' The result reflects only the last lookup, wearlastreset. Earlier rows can be missing
-            ' and get added without changing it.
+            ' The result reflects only the last row, wearlastreset, read or added when missing (as on
+            ' a new file). Earlier rows can be missing and get added without changing it.
             Return b
         End Function
 
@@ -520,9 +520,11 @@ Module stats
             End If
             ' Math.Floor puts a reading in the bin of its lower whole degree, so 12.7 goes to
             ' range+12 and -0.3 to range-01. Values below -90 or above 90 are first pinned to -91
-            ' or 91.
+            ' or 91, the rows rangelow and rangehigh.
             ivalue = Math.Floor(dvalue)
             Dim strParam As String = "range" & ivalue.ToString("+00;-00")
+            If ivalue = -91 Then strParam = "rangelow"
+            If ivalue = 91 Then strParam = "rangehigh"
 
             ' open db
             If sqlConnection.State = ConnectionState.Closed Then

@@ -102,29 +102,39 @@ Public Class LogStatsInstrumentTests
         Assert.True(log.addcomment(CLng(SQL.Max("syslog", "i")), "checked"))
         Assert.Equal(1L, log.count(New classconfig.classlogoptions.classfilteroptions With {.comment = classconfig.classlogoptions.classfilteroptions.binaryoption.yes}))
         Assert.Equal(2L, log.count(New classconfig.classlogoptions.classfilteroptions With {.comment = classconfig.classlogoptions.classfilteroptions.binaryoption.no}))
+        ' Position 1 passes over a row deleted in the middle.
+        log.clearindividual(1, False)
+        Assert.True(log.load(1))
+        Assert.Equal("Power on", log.text)
     End Sub
 
     <Fact>
-    Public Sub AFullLogDropsItsOldestEntryForEachNewOne()
+    Public Sub AFullLogDropsItsOldestEntryForEachNewOneAndIsExportedAndClearedPastIndex32767()
         Dim log As classsyslog = freshsyslog()
+        Dim progress As New PictureBox With {.Width = 400, .Height = 200}
+        globals.lang.loadbasicenglish()
         Dim affected As Integer
         SQL.DB_Open(True, databases.SYSLOGDB, "")
         Assert.True(SQL.Run_Statement("WITH RECURSIVE n(x) AS (SELECT 0 UNION ALL SELECT x + 1 FROM n WHERE x < 10999) " & _
-                                      "INSERT INTO syslog (i, type, datetime, username, text, exported, comment) SELECT x, 5, '2024-01-01', 'u', 'old', 0, '' FROM n", affected))
-        log.add(classsyslog.types.LOGENTRY_INFO, "u", "newest")
+                                      "INSERT INTO syslog (i, type, datetime, username, text, exported, comment) SELECT x + 30000, 5, '2024-01-01', 'u', 'old', 0, '' FROM n", affected))
+        log.add(classsyslog.types.LOGENTRY_ERROR, "u", "newest")
         Assert.Equal(classsyslog.MAXEVENTS, log.count(filter(), True))
-        Assert.Equal(1, SQL.Count("syslog", "i", "i=11000 AND text='newest'"))
-        Assert.Equal(0, SQL.Count("syslog", "i", "i=0"))
+        Assert.Equal(1, SQL.Count("syslog", "i", "i=41000 AND text='newest'"))
+        Assert.Equal(0, SQL.Count("syslog", "i", "i=30000"))
         SQL.DB_Open(False)
+        Assert.True(log.exporttocsv(progress, progress, "log.csv", IO.Path.GetTempPath(), False, filter(4)))
+        Assert.EndsWith(",""newest"","""",0", IO.File.ReadAllLines(IO.Path.GetTempPath() & "log.csv")(1))
+        Assert.True(log.clearfiltered(progress, progress, filter(4)))
+        Assert.Equal(0L, log.count(filter(4)))
     End Sub
 
     <Fact>
     Public Sub UsageMinutesCountEachMinuteTickAndLoadBack()
         remove(STATSDB)
         Dim timers As New stats.classUsageTimers
-        ' A new file only gets its rows on the first load; the power-up loads it again.
-        Assert.False(timers.loadedok)
-        Assert.True(timers.load())
+        ' A new file gets its rows on the first load, which starts the count.
+        Assert.True(timers.loadedok And timers.timerusage.Enabled)
+        timers.timerusage.Enabled = False
         Dim tick As MethodInfo = GetType(Timer).GetMethod("OnTick", BindingFlags.NonPublic Or BindingFlags.Instance)
         digipol.lampstatus = 1
         tick.Invoke(timers.timerusage, New Object() {EventArgs.Empty})

@@ -71,6 +71,13 @@ Public Class UsersTests
         ' Locked out, the right PIN is refused too.
         Call New Screens().Text("operator").Pin("0123").Popup(0).Run(Sub() Assert.False(users.login("Login")))
         Assert.Equal(0, users.loggedin)
+        ' and so is their tag.
+        op.tagid = "04A1B2C3D5"
+        IO.Directory.CreateDirectory("\SDMemory\ADP600\Simulator")
+        Call New Screens().Answer(Of frm_UIAlphaEntry)(Sub(f) IO.File.WriteAllText(RFIDFILE, "04A1B2C3D5" & vbLf)) _
+            .Run(Sub() Assert.False(users.login("Login")))
+        IO.File.Delete(RFIDFILE)
+        Assert.Equal(0, users.loggedin)
         Protect(classusers.protectionlevels.high)
         Call New Screens().Text("operator").Pin("0123").Run(Sub() Assert.True(users.login("Login")))
         Assert.Equal("operator", users.loggedinuser.name)
@@ -99,6 +106,22 @@ Public Class UsersTests
                                                           End Sub).Run(Sub() users.login("Login"))
         Next
         Assert.Equal(New String() {"operator", ""}, offered)
+    End Sub
+
+    <Fact>
+    Public Sub TheEngineersPinAndTheFactoryTagsAreSettingsKeptOverALoad()
+        Dim saved() As String = {users.engineerpin, users.factorytagids}
+        Dim affected As Integer
+        SQL.DB_Open()
+        SQL.Run_Statement("UPDATE config SET value='*1234' WHERE lookup='users_engineerpin'", affected)
+        SQL.Run_Statement("UPDATE config SET value='0A0B0C0D0E' WHERE lookup='users_factorytagids'", affected)
+        users.loadfromdatabase()
+        Assert.Equal("*1234", users.member(1).pin)
+        Assert.False(users.findtagid("001547634C", 0))
+        SQL.DB_Open()
+        SQL.Run_Statement("UPDATE config SET value=@p0 WHERE lookup='users_engineerpin'", affected, saved(0))
+        SQL.Run_Statement("UPDATE config SET value=@p0 WHERE lookup='users_factorytagids'", affected, saved(1))
+        users.loadfromdatabase()
     End Sub
 
     <Fact>
