@@ -156,30 +156,36 @@ Public Class frmMenuServiceToolsRecordserviceWear
         If gotvalidusbdisk Then
             ' The yyMMddHHmmss prefix is 12 digits, so exported files sort by time of export.
             filename = Now.ToString("yyMMddHHmmss") & "_" & instrument.serialno & "_usage.csv"
-            sw = New StreamWriter(usbdiskname & "\" & filename, True)
             Try
-                ' Dates that do not parse are written as the raw stored text.
-                ts = Date.Parse(usagetimers.wearlastreset).ToString("dd/MM/yy HH:mm:ss")
-            Catch ex As Exception
-                ts = usagetimers.wearlastreset
-            End Try
-            sw.WriteLine("Last reset:" & ts)
-            sw.WriteLine("bin,quantity")
-            For ix As Integer = 0 To readingusagebins.Length - 2
-                ' Index to angle: index 0 is written as "-90,count" and index 90 as "0,count".
-                sw.WriteLine((ix - 90).ToString & "," & readingusagebins(ix).ToString)
+                sw = New StreamWriter(usbdiskname & "\" & filename, True)
+                Try
+                    ' Dates that do not parse are written as the raw stored text.
+                    ts = Date.Parse(usagetimers.wearlastreset).ToString("dd/MM/yy HH:mm:ss")
+                Catch ex As Exception
+                    ts = usagetimers.wearlastreset
+                End Try
+                sw.WriteLine("Last reset:" & ts)
+                sw.WriteLine("bin,quantity")
+                For ix As Integer = 0 To 180
+                    ' Index to angle: index 0 is written as "-90,count" and index 90 as "0,count".
+                    sw.WriteLine((ix - 90).ToString & "," & readingusagebins(ix).ToString)
 
-            Next
+                Next
+            Catch ex As Exception
+                ' A file that could not be opened or written is still closed and reported below.
+                gotvalidusbdisk = False
+            End Try
         End If
 
-        ' When no disk was chosen sw is Nothing, so Close throws and the Catch skips the success
-        ' message.
+        ' When no disk was chosen filename is empty (and sw Nothing), so the Catch shows no
+        ' message; a file that failed to open, write or close is reported as failed.
         Try
             sw.Close()
+            If Not gotvalidusbdisk Then Throw New IOException()
             msgpopup.showdialog("Instrument Usage", "File " & filename & " written to memory stick.", "OK", 2, False, False, False, False, False, True, False, False)
 
         Catch ex As Exception
-
+            If filename <> "" Then msgpopup.showdialog("Instrument Usage", lang.dialogs(282), "OK", 9, False, False, False, False, False, True, False, False)
         End Try
 
         updateExportToUSB(1)
@@ -223,7 +229,7 @@ Public Class frmMenuServiceToolsRecordserviceWear
         s = "Instrument Usage Histogram"
         graph.DrawString(s, ftmenubutton, sbtextonform, 24, topos)
         sszf = graph.MeasureString(s, ftmenubutton)
-        graph.DrawLine(New Pen(Color.Black), CInt(24 + sszf.Width + 8), CInt(topos + sszf.Height / 2), 448, CInt(topos + sszf.Height / 2))
+        graph.DrawLine(bp, CInt(24 + sszf.Width + 8), CInt(topos + sszf.Height / 2), 448, CInt(topos + sszf.Height / 2))
 
         ' White panel with 24 px margins at the sides, 16 px above and 29 px below for the axis
         ' labels.
@@ -235,8 +241,8 @@ Public Class frmMenuServiceToolsRecordserviceWear
         graph.DrawLine(rp, pt.X, pt.Y, pt.X + siz.Width, pt.Y)
         rp.DashStyle = Drawing2D.DashStyle.Solid
 
-        graph.DrawString(config.service.usagemaxqty.ToString, ftsmallfontnotbold, New SolidBrush(Color.Red), pt.X, pt.Y)
-        For ix = 0 To 181
+        graph.DrawString(config.service.usagemaxqty.ToString, ftsmallfontnotbold, Brushes.Red, pt.X, pt.Y)
+        For ix = 0 To 180
             ' Scales a count to the chart height; with usagemaxqty 1000, a count of 500 gives 112
             ' px.
             bh = readingusagebins(ix) / config.service.usagemaxqty * siz.Height
@@ -322,6 +328,10 @@ Public Class frmMenuServiceToolsRecordserviceWear
 
         End Try
         graph.DrawString(s, ftmenuvalue, sbtextonform, 248, topos)
+        bp.Dispose()
+        gp.Dispose()
+        rp.Dispose()
+        wp.Dispose()
 
     End Sub
 End Class

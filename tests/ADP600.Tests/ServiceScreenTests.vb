@@ -363,4 +363,28 @@ Public Class ServiceScreenTests
         Assert.Equal(lifetime + 150, CLng(Query("STATS.SDF", "SELECT value FROM lifetimereadings WHERE parameter='range+12'")))
     End Sub
 
+    <Fact>
+    Public Sub InstrumentUsageUnreadStillDrawsAndExportsEveryBin()
+        Dim stats As String = "\SDMemory\ADP600\Databases\STATS.SDF"
+        File.Move(stats, stats & ".away")
+        Directory.CreateDirectory(STICK)
+        Try
+            ' The usage data that cannot be read: the message, then the chart and the export.
+            Using usage As New frmMenuServiceToolsRecordserviceWear
+                Call New Screens().Answer(Of frm_UIPopupMessage)(Sub(f) Touch(f, "picQuit")).Answer(Of frmMenuServiceToolsRecordserviceWear)(
+                    Sub(f)
+                        Using bm As New Drawing.Bitmap(f.Width, f.Height), g As Drawing.Graphics = Drawing.Graphics.FromImage(bm)
+                            GetType(Control).GetMethod("OnPaint", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {New PaintEventArgs(g, f.ClientRectangle)})
+                        End Using
+                        Touch(f, "picExportToUSB")
+                        Touch(f, "picQuit")
+                    End Sub).Popup(0).Run(Sub() usage.ShowDialog())
+            End Using
+            Assert.Contains("90,0", File.ReadAllLines(Directory.GetFiles(STICK, "*_usage.csv").Single))
+        Finally
+            File.Move(stats & ".away", stats)
+            Directory.Delete(STICK, True)
+        End Try
+    End Sub
+
 End Class
