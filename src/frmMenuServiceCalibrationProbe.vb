@@ -69,6 +69,8 @@ Public Class frmMenuServiceCalibrationProbe
         Dim bmp As New Bitmap(picQuit.Width, picQuit.Height)
         Dim ccg As Graphics = Graphics.FromImage(bmp)
         drawiconbutton(bmp, buttonstate, lang.keyrefs(1), 23, True, buttoncolouropt)
+        ccg.Dispose()
+        If picQuit.Image IsNot Nothing Then picQuit.Image.Dispose()
         picQuit.Image = bmp
     End Sub
 
@@ -76,6 +78,8 @@ Public Class frmMenuServiceCalibrationProbe
         Dim bmp As New Bitmap(picHome.Width, picHome.Height)
         Dim ccg As Graphics = Graphics.FromImage(bmp)
         drawiconbutton(bmp, buttonstate, lang.keyrefs(35), 14, True, buttoncolouropt)
+        ccg.Dispose()
+        If picHome.Image IsNot Nothing Then picHome.Image.Dispose()
         picHome.Image = bmp
     End Sub
     Private Sub picQuit_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picQuit.MouseDown
@@ -156,7 +160,7 @@ Public Class frmMenuServiceCalibrationProbe
         Dim psi As Single = teccontrol.setpoint + instrument.peltieraccuracylimit
         Dim yp As Single = picChartProbe.Height - ((psi - ymin) / (ymax - ymin)) * picChartProbe.Height
         Dim hp As Single = ((instrument.peltieraccuracylimit * 2) / (ymax - ymin)) * picChartProbe.Height
-        bitmapg.FillRectangle(New SolidBrush(Color.LightGreen), 0, CInt(yp), bm.Width, CInt(hp))
+        bitmapg.FillRectangle(Brushes.LightGreen, 0, CInt(yp), bm.Width, CInt(hp))
         For x = 0 To noofmajorgridlines
             fo = (ymin + gridrange * x).ToString(precision)
             sizeoftext = bitmapg.MeasureString(fo, font)
@@ -179,6 +183,7 @@ Public Class frmMenuServiceCalibrationProbe
                 For gridvalue = sizeoftext.Width + 6 To picChartProbe.Width Step 10
                     bitmapg.DrawLine(gridpen, CInt(gridvalue), gridypixel, CInt(gridvalue + 4), gridypixel)
                 Next
+                gridpen.Dispose()
                 bitmapg.DrawString((fo), font, globals.sbtextonform, 0, gridypixel - sizeoftext.Height / 2)
             End If
         Next
@@ -218,6 +223,14 @@ Public Class frmMenuServiceCalibrationProbe
                 yline(z) = iline(z)
             Next
         Next
+        bitmapg.Dispose()
+        font.Dispose()
+        blackPen.Dispose()
+        brownPen.Dispose()
+        bluePen.Dispose()
+        redPen.Dispose()
+        greenPen.Dispose()
+        If picChartProbe.Image IsNot Nothing Then picChartProbe.Image.Dispose()
         picChartProbe.Image = bm
     End Sub
 

@@ -83,7 +83,9 @@ Public Class frmMenuServiceToolsMeasureTest
         Dim gr As Graphics = Me.CreateGraphics
 
         ' Redrawn every second so the live column shows scans as they arrive.
-        gr.DrawImage(updatevalues(DRIFTTESTTOL), 0, 94)
+        Using fullbmp As Bitmap = updatevalues(DRIFTTESTTOL)
+            gr.DrawImage(fullbmp, 0, 94)
+        End Using
 
         ' The tick polls the read thread. A run is stored once the stage reaches finished, or at
         ' once when test data is on.
@@ -121,7 +123,9 @@ Public Class frmMenuServiceToolsMeasureTest
                 timerUpdateData.Enabled = True
             Else
                 '----- check for drift
-                gr.DrawImage(updatevalues(DRIFTTESTTOL), 0, 94)
+                Using fullbmp As Bitmap = updatevalues(DRIFTTESTTOL)
+                    gr.DrawImage(fullbmp, 0, 94)
+                End Using
                 ' The name holds the serial number, a timestamp to the second and the model, so
                 ' reports from separate seconds differ.
                 pdfoutput.createnewpdf("\SDMemory\ADP600\Reports\", globals.instrument.serialno & "_" & Now.ToString("yyMMdd_HHmmss") & "_" & globals.instrument.model & "_Drift.pdf", 0)
@@ -192,7 +196,9 @@ Public Class frmMenuServiceToolsMeasureTest
 #Region "Summary Display"
 
     Private Sub frmMenuServiceToolsPolalign_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
-        e.Graphics.DrawImage(updatevalues(DRIFTTESTTOL), 0, 94)
+        Using fullbmp As Bitmap = updatevalues(DRIFTTESTTOL)
+            e.Graphics.DrawImage(fullbmp, 0, 94)
+        End Using
     End Sub
 
     ''' <summary>
@@ -360,6 +366,10 @@ Public Class frmMenuServiceToolsMeasureTest
             fullgr.DrawString("Result: " & digipolfullread.stage.ToString, ftmenuvalue, stdbrushblack, 16, 0)
         End If
 
+        fullgr.Dispose()
+        font.Dispose()
+        linepen.Dispose()
+        warningpen.Dispose()
         Return fullbmp
     End Function
 

@@ -54,13 +54,16 @@ Public Class frmMenuServiceToolsPolPotalign
         picNext.Visible = False
 
         trdDigiPolPotAlign.start()
+        gx.Dispose()
 
     End Sub
 
     Private Sub frmMenuServiceToolsPolPotalign_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
         ' Timer drawing through CreateGraphics is not kept, so a repaint must draw the status
         ' bitmap again at the same offset.
-        e.Graphics.DrawImage(updatevalues, 0, 94)
+        Using statebmp As Bitmap = updatevalues()
+            e.Graphics.DrawImage(statebmp, 0, 94)
+        End Using
     End Sub
 
     Private Sub timerUpdateHeader_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles timerUpdateHeader.Tick
@@ -70,7 +73,9 @@ Public Class frmMenuServiceToolsPolPotalign
 
     Private Sub timerUpdateData_Tick() Handles timerUpdateData.Tick
         Dim gx As Graphics = Me.CreateGraphics
-        gx.DrawImage(updatevalues, 0, 94)
+        Using statebmp As Bitmap = updatevalues()
+            gx.DrawImage(statebmp, 0, 94)
+        End Using
         gx.Dispose()
 
         ' This relies on enum order: finished and err are the last values, so both stop the
@@ -102,6 +107,8 @@ Public Class frmMenuServiceToolsPolPotalign
         Dim icongraphics As Graphics = Graphics.FromImage(iconbitmap)
 
         drawiconbutton(iconbitmap, buttonstate, lang.keyrefs(1), 23, True, buttoncolouropt)
+        icongraphics.Dispose()
+        If picQuit.Image IsNot Nothing Then picQuit.Image.Dispose()
         picQuit.Image = iconbitmap
     End Sub
 
@@ -110,6 +117,8 @@ Public Class frmMenuServiceToolsPolPotalign
         Dim icongraphics As Graphics = Graphics.FromImage(iconbitmap)
 
         drawiconbutton(iconbitmap, buttonstate, lang.keyrefs(35), 14, True, buttoncolouropt)
+        icongraphics.Dispose()
+        If picHome.Image IsNot Nothing Then picHome.Image.Dispose()
         picHome.Image = iconbitmap
     End Sub
 
@@ -121,6 +130,8 @@ Public Class frmMenuServiceToolsPolPotalign
         Dim icongraphics As Graphics = Graphics.FromImage(iconbitmap)
 
         drawiconbutton(iconbitmap, buttonstate, "Next", 25, True, buttoncolouropt)
+        icongraphics.Dispose()
+        If picNext.Image IsNot Nothing Then picNext.Image.Dispose()
         picNext.Image = iconbitmap
     End Sub
 
@@ -204,6 +215,7 @@ Public Class frmMenuServiceToolsPolPotalign
             picNext.Visible = False
         End If
 
+        stategx.Dispose()
         Return statebmp
 
     End Function
