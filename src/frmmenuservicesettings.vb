@@ -490,7 +490,7 @@ Public Class frmMenuServiceSettings
 
         Me.picButDown.Location = New Point(389, 598)
         Me.picButDown.Size = New Drawing.Size(76, 76)
-        Me.picButUp.Tag = -4
+        Me.picButDown.Tag = -4
 
         Me.Controls.Add(Me.picHeader)
         Me.Controls.Add(Me.picMenu0)
