@@ -47,6 +47,7 @@ Partial Public Module modpolarimeter
         Sub start()
             Dim newthread As New System.Threading.Thread(AddressOf ThreadTaskMeasure)
             newthread.IsBackground = True
+            status = STATUSES.idle
             newthread.Start()
         End Sub
 
@@ -130,6 +131,8 @@ Partial Public Module modpolarimeter
                 ftstatus = FT_Purge(ftdi_pol_handle, FT_PURGE_RX Or FT_PURGE_TX)
                 If digipol.GetVersion(lasterror) = False Then
                     msgpopup.showdialogicons("System Message", "Instrument was unable to establish communication with the sensor.", "OK", 9, False, False, False, 25, 0, 0, 0, False, False)
+                    status = STATUSES.failed
+                    errors = "Error - Sensor failed to respond."
                     Exit Sub
                 End If
 

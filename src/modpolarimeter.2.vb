@@ -213,7 +213,7 @@ Partial Public Module modpolarimeter
                         ' Each line must start with its expected 25-character label at the same
                         ' index in diagnames; a line whose label differs is left unchecked and its
                         ' bit stays clear.
-                        If diagsplit(q).Substring(0, 25) = diagnames(q) Then
+                        If diagsplit(q).Length > 25 AndAlso diagsplit(q).Substring(0, 25) = diagnames(q) Then
                             Dim diagval As String = diagsplit(q).Substring(26)
                             ' The closing "]" was appended to the buffer, so it ends the last
                             ' value and must be stripped before CSng.
@@ -686,7 +686,7 @@ Partial Public Module modpolarimeter
                         finished = True
                     End If
                 End If
-            Loop Until finished
+            Loop Until finished Or timedout Or ftStatus <> FT_STATUS.FT_OK
 
             Return (ftStatus = FT_STATUS.FT_OK And Not (timedout))
 

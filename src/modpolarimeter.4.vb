@@ -236,10 +236,10 @@ Partial Public Module modpolarimeter
         End Sub
 
         Public Sub clear()
-            result.saved = 0
+            Me.saved = 0
 
-            result.user = "-"
-            result.batch = "-"
+            Me.user = "-"
+            Me.batch = "-"
         End Sub
 
         Public Function printresult(ByRef printer As Byte, ByRef printeripaddress As Net.IPAddress) As Boolean
@@ -404,7 +404,7 @@ Partial Public Module modpolarimeter
             Me.serialno = sourceresult.serialno
             Me.scaleid = sourceresult.scaleid
             Me.tcid = sourceresult.tcid
-            For x = 0 To UBound(eqconsts) - 1
+            For x = 0 To UBound(eqconsts)
                 Me.eqconsts(x) = sourceresult.eqconsts(x)
             Next
             ' Method, average and each scan are copied into new objects, so the copy shares none
@@ -479,13 +479,13 @@ Partial Public Module modpolarimeter
                 End If
             ElseIf outputmode = outputmodes.dataonly Then
                 If includeindex Then output = Me.i.ToString & ","
-                output &= Me.average.reading.ToString & ","
+                output &= Me.average.reading.ToString(Globalization.CultureInfo.InvariantCulture) & ","
                 output &= Me.average.numformat.ToString & ","
                 ' Only temperatures 0 to 4 are written, matching the columns temp_0 to temp_4.
                 For idx = 0 To 4
-                    output &= Me.average.temp(idx).ToString & ","
+                    output &= Me.average.temp(idx).ToString(Globalization.CultureInfo.InvariantCulture) & ","
                 Next
-                output &= Me.average.od.ToString & ","
+                output &= Me.average.od.ToString(Globalization.CultureInfo.InvariantCulture) & ","
                 ' Text and date fields are wrapped in single quotes so the row can be dropped into
                 ' an SQL value list.
                 output &= "'" & Me.average.datenum.ToString & "',"
@@ -501,33 +501,33 @@ Partial Public Module modpolarimeter
                     output &= "'" & Me.lastzero & "',"
                     output &= "'" & Me.lastspan & "',"
                     output &= "'" & SQL.FormatString(Me.servicestatus) & "',"
-                    output &= Me.average.secreading.ToString & ","
+                    output &= Me.average.secreading.ToString(Globalization.CultureInfo.InvariantCulture) & ","
                     output &= Me.average.secnumformat.ToString & ","
                     output &= Me.average.equation.ToString & ","
                     output &= "'" & SQL.FormatString(Me.model) & "',"
                     output &= "'" & SQL.FormatString(Me.location) & "',"
                     output &= "'" & SQL.FormatString(Me.usertype) & "',"
-                    output &= Me.stats(0).stddev.ToString & ","
-                    output &= Me.stats(1).stddev.ToString & ","
-                    output &= Me.stats(2).stddev.ToString & ","
-                    output &= Me.stats(3).stddev.ToString & ","
+                    output &= Me.stats(0).stddev.ToString(Globalization.CultureInfo.InvariantCulture) & ","
+                    output &= Me.stats(1).stddev.ToString(Globalization.CultureInfo.InvariantCulture) & ","
+                    output &= Me.stats(2).stddev.ToString(Globalization.CultureInfo.InvariantCulture) & ","
+                    output &= Me.stats(3).stddev.ToString(Globalization.CultureInfo.InvariantCulture) & ","
                     For idx = 0 To 4
-                        output &= Me.average.misc(idx).ToString & ","
+                        output &= Me.average.misc(idx).ToString(Globalization.CultureInfo.InvariantCulture) & ","
                     Next
                     output &= Me.method.output(classmethods.classmethod.outputmodes.dataonly, True, False) & ","
 
                     For idx = 0 To 6
-                        output &= Me.eqconsts(idx).ToString & ","
+                        output &= Me.eqconsts(idx).ToString(Globalization.CultureInfo.InvariantCulture) & ","
                     Next
                     ' Missing scans are padded with five zeros so the row always has ten slots.
                     ' Scans beyond the tenth are not written.
                     For idx = 0 To 9
                         If idx < Me.source.Count Then
                             output &= "'" & Me.source(idx).time & "',"
-                            output &= Me.source(idx).reading.ToString & ","
-                            output &= Me.source(idx).temp(0).ToString & ","
+                            output &= Me.source(idx).reading.ToString(Globalization.CultureInfo.InvariantCulture) & ","
+                            output &= Me.source(idx).temp(0).ToString(Globalization.CultureInfo.InvariantCulture) & ","
                             output &= Me.source(idx).numformat.ToString & ","
-                            output &= Me.source(idx).misc(0).ToString & ","
+                            output &= Me.source(idx).misc(0).ToString(Globalization.CultureInfo.InvariantCulture) & ","
                         Else
                             output &= "0,"
                             output &= "0,"
@@ -548,7 +548,7 @@ Partial Public Module modpolarimeter
                     output &= "'" & SQL.FormatString(Me.method.tc) & "',"
                     output &= Me.method.resoltemp.ToString & ","
                     output &= Me.method.wavelength.ToString & ","
-                    output &= Me.method.tubelength.ToString & ","
+                    output &= Me.method.tubelength.ToString(Globalization.CultureInfo.InvariantCulture) & ","
                     output &= Me.method.scans.ToString
                 End If
             End If

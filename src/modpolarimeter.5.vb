@@ -71,7 +71,7 @@ Partial Public Module modpolarimeter
         Public Function clearall() As Boolean
 
             DB_Open(True, "\SDMemory\ADP600\Databases\results.sdf", "DB_PASSWORD_PLACEHOLDER")
-            SQL.Delete_All("results")
+            clearall = SQL.Delete_All("results")
             DB_Open(False, "", "")
 
         End Function
@@ -417,7 +417,6 @@ Partial Public Module modpolarimeter
                 average.reading = Convert.ToSingle(stringarray(indexPlusOne(index)))
             Catch ex As Exception
                 average.reading = 999999
-                indexPlusOne(index)
             End Try
             average.numformat = Convert.ToInt16(stringarray(indexPlusOne(index)))
             For i = 0 To 4

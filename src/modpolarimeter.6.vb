@@ -230,7 +230,7 @@ Partial Public Module modpolarimeter
                 workings = New classworkingdata()
                 scandata = New classscandata()
 
-                For i As Integer = 0 To UBound(_eqconsts) - 1
+                For i As Integer = 0 To UBound(_eqconsts)
 
                     eqconsts(i) = _eqconsts(i)
 

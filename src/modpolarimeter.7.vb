@@ -211,7 +211,7 @@ Partial Module modpolarimeter
             ' Deep copies are taken first so that moving entries between slots never reads a slot
             ' that has already been overwritten.
             Dim tempwavelens(0 To wavelengths.Count - 1) As classlinwavelen
-            For i = 0 To tempwavelens.Count - 2
+            For i = 0 To tempwavelens.Count - 1
                 tempwavelens(i) = New classlinwavelen
                 tempwavelens(i).wavelength = wavelengths(i).wavelength
                 For j = 0 To wavelengths(i).points.Count - 1
@@ -224,7 +224,7 @@ Partial Module modpolarimeter
             For i = 0 To digipol.filters.items.Count - 1
                 filterexist = False
                 For j = 0 To wavelengths.Count - 1
-                    ' Slots that the copy loop did not fill stay Nothing and are skipped.
+                    ' The copy loop fills every slot, so none is Nothing here.
                     If Not tempwavelens(j) Is Nothing Then
                         If tempwavelens(j).wavelength = digipol.filters.items(i).wavelength Then
                             ' After this loop, slot i holds the stored points for filter i's
@@ -367,6 +367,9 @@ Partial Module modpolarimeter
 
         Private Sub ThreadTaskSetup()
             Dim polmessage As String = ""  'temp polmessage text
+            ' Cleared before the wait, so a finish set by the caller while a reading is being
+            ' cancelled still ends the thread.
+            finish = False
             ' Cancels any full reading and waits for it to end so that two threads never drive the
             ' instrument at once.
             If digipolfullread.busy Then
@@ -376,9 +379,6 @@ Partial Module modpolarimeter
                 Loop Until digipolfullread.busy = False
             End If
 
-            ' Runs after the wait, so a finish set by the caller while a reading was being
-            ' cancelled is cleared here.
-            finish = False
             running = True
             status = statuses.reading
             Dim result As Boolean = digipol.DummyStartupReading
@@ -425,6 +425,7 @@ Partial Module modpolarimeter
 
         Private Sub ThreadTaskSetup()
             Dim polmessage As String = ""  'temp polmessage text
+            finish = False
             If digipolfullread.busy Then
                 digipolfullread.cancel = True
                 Do
@@ -432,7 +433,6 @@ Partial Module modpolarimeter
                 Loop Until digipolfullread.busy = False
             End If
 
-            finish = False
             running = True
             status = statuses.reading
             Do
@@ -495,6 +495,7 @@ Partial Module modpolarimeter
             ' 1 equals DIRECTION_NEG, so the first sweep runs from 0 downwards.
             direction = 1
             stepvalue = 0
+            finish = False
             If digipolfullread.busy Then
                 digipolfullread.cancel = True
                 Do
@@ -502,7 +503,6 @@ Partial Module modpolarimeter
                 Loop Until digipolfullread.busy = False
             End If
 
-            finish = False
             running = True
             status = statuses.reading
             Do
@@ -601,11 +601,11 @@ Partial Module modpolarimeter
                 Loop Until actiondone Or finish
             End If
 
-            ' Runs whenever the sequence was not cancelled, even after an earlier failure, and its
-            ' result alone decides the final status.
+            ' Runs whenever the sequence was not cancelled, even after an earlier failure, which it
+            ' does not clear.
             If Not finish Then
                 status = statuses.potaligningcheck
-                result = digipol.HomeMechanical(polmessage, progress)
+                result = digipol.HomeMechanical(polmessage, progress) And result
             End If
 
             ' A cancel with no failure still ends as finished.

@@ -252,4 +252,34 @@ Public Class ControllerTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AMeasurementFailsWhenTheControllerGivesNoVersion()
+        D2XX_mod.FT_Close(ftdi_pol_handle)
+        Try
+            Call New Screens().Popup(0).Run(Sub() digipolmeasure.ThreadTaskMeasure())
+            Assert.Equal(classThreadPolMeasure.STATUSES.failed, digipolmeasure.status)
+        Finally
+            initialiseports()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AMeasurementStartedAgainIsNotSeenFinishedBeforeItRuns()
+        Read(classThreadFullRead.readtypes.measurement)
+        digipolmeasure.start()
+        Assert.NotEqual(classThreadPolMeasure.STATUSES.finished, digipolmeasure.status)
+        WaitFor(Function() digipolmeasure.status = classThreadPolMeasure.STATUSES.finished)
+    End Sub
+
+    <Fact>
+    Public Sub TheServiceToolsStopWhenToldWhileTheyWaitForAReadToCancel()
+        For Each tool As Object In New Object() {trdDigiPolAlign, trdDigiPotAlign, trdDigiExercise}
+            StartRead(classThreadFullRead.readtypes.measurement)
+            tool.start()
+            WaitFor(Function() digipolfullread.cancel)
+            tool.finish = True
+            WaitFor(Function() tool.status.ToString() = "finished")
+        Next
+    End Sub
+
 End Class

@@ -60,4 +60,17 @@ Public Class OpticsTests
         Assert.False(reloaded.allcalibrated)
     End Sub
 
+    <Fact>
+    Public Sub AReallocationKeepsTheLinearisationStoredInTheLastSlot()
+        instrument.model = "ADP620"
+        digipol.filters.initialise()
+        linearisation.initialise()
+        linearisation.wavelengths(1).wavelength = 0
+        linearisation.wavelengths(7).wavelength = digipol.filters.items(1).wavelength
+        linearisation.wavelengths(7).points.Clear()
+        linearisation.wavelengths(7).points.Add(New classlinearisation.classlinwavelen.classlinearistionpoint(90, 0.5))
+        linearisation.reallocate()
+        Assert.Equal(0.5!, linearisation.wavelengths(1).points.Single().correction)
+    End Sub
+
 End Class

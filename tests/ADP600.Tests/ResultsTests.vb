@@ -406,4 +406,29 @@ Public Class ResultsTests
         syslog.clear()
     End Sub
 
+    <Fact>
+    Public Sub AResultWhoseReadingDoesNotParseLoadsItsOtherFieldsInPlace()
+        Saved(5, "operator")
+        Execute("UPDATE results SET reading='-'")
+        Dim back As New classresult
+        Assert.True(back.loadfromdatabase(CLng(Rows("SELECT i FROM results")(0)(0)), True))
+        Assert.Equal(999999.0, back.average.reading)
+        Assert.Equal("operator", back.user)
+    End Sub
+
+    <Fact>
+    Public Sub ACopyOfAResultHasAllItsEquationConstants()
+        Dim copy As New classresult(methods.selectedmethod, New Double(6) {})
+        copy.copycontents(New classresult(methods.selectedmethod, New Double() {1, 2, 3, 4, 5, 6, 7}))
+        Assert.Equal(New Double() {1, 2, 3, 4, 5, 6, 7}, copy.eqconsts)
+    End Sub
+
+    <Fact>
+    Public Sub AResultIsSavedUnderACultureWithDecimalCommas()
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
+        Saved(12.5)
+        Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture
+        Assert.Equal("12.5", Rows("SELECT reading FROM results")(0)(0))
+    End Sub
+
 End Class
