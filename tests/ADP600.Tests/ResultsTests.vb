@@ -409,7 +409,7 @@ Public Class ResultsTests
     <Fact>
     Public Sub AResultWhoseReadingDoesNotParseLoadsItsOtherFieldsInPlace()
         Saved(5, "operator")
-        Execute("UPDATE results SET reading='-'")
+        Execute("UPDATE results SET reading=NULL")
         Dim back As New classresult
         Assert.True(back.loadfromdatabase(CLng(Rows("SELECT i FROM results")(0)(0)), True))
         Assert.Equal(999999.0, back.average.reading)
