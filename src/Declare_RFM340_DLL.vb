@@ -82,6 +82,8 @@ Public Module Declare_RFM340_DLL
     ''' A full click needs LEFTDOWN followed by LEFTUP. MouseClick sends both events.
     ''' </summary>
     Public Const MOUSEEVENTF_LEFTUP As Integer = &H4
+    Public Const MOUSEEVENTF_MOVE As Integer = &H1
+    Public Const MOUSEEVENTF_ABSOLUTE As Integer = &H8000
 
     '-----------------------------------------------------------------------------------
     'System Time
@@ -114,12 +116,12 @@ Public Module Declare_RFM340_DLL
     '-----------------------------------------------------------------------------------
     'RTC Alarm
     '-----------------------------------------------------------------------------------
-    Public Declare Function CeRunAppAtEvent Lib "Coredll" (ByVal pwszAppName As String, ByVal lWhichEvent As Long) As Boolean
+    Public Declare Function CeRunAppAtEvent Lib "Coredll" (ByVal pwszAppName As String, ByVal lWhichEvent As Integer) As Boolean
 
     '-----------------------------------------------------------------------------------
     'Mouse
     '-----------------------------------------------------------------------------------
-    Public Declare Sub mouse_event Lib "CoreDll.dll" (ByVal dwFlags As Long, ByVal dx As Long, ByVal dy As Long, ByVal cButtons As Long, ByVal dwExtraInfo As Long)
+    Public Declare Sub mouse_event Lib "CoreDll.dll" (ByVal dwFlags As Integer, ByVal dx As Integer, ByVal dy As Integer, ByVal cButtons As Integer, ByVal dwExtraInfo As Integer)
 
     '---------------------------------------------------------------------------
 
@@ -172,6 +174,7 @@ Public Module Declare_RFM340_DLL
                 Case Else
                     SOMType = SOMTypes.tx25
             End Select
+            oRegKey.Close()
         Catch ex As System.Exception
             ' Even after a failed detection, the wrappers keep working through the TX25 library,
             ' because they send unknown to the Else branch.
@@ -221,8 +224,8 @@ Public Module Declare_RFM340_DLL
         Dim my As Long = y * (65535 / System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height)
         ' The down event must be sent before the up event so that the pair forms one click at the
         ' same point.
-        mouse_event(MOUSEEVENTF_LEFTDOWN, mx, my, 0, 0)
-        mouse_event(MOUSEEVENTF_LEFTUP, mx, my, 0, 0)
+        mouse_event(MOUSEEVENTF_LEFTDOWN Or MOUSEEVENTF_MOVE Or MOUSEEVENTF_ABSOLUTE, mx, my, 0, 0)
+        mouse_event(MOUSEEVENTF_LEFTUP Or MOUSEEVENTF_MOVE Or MOUSEEVENTF_ABSOLUTE, mx, my, 0, 0)
     End Sub
 
     '---------------------------------------------------------------------------

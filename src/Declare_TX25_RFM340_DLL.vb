@@ -225,8 +225,8 @@ Module Declare_TX25_RFM340_DLL
     ' Advanced control===========================================================
     Declare Unicode Function TX25_FPGA_Control Lib "\SDMemory\ADP600\TX25_RFM340-DLL.DLL" Alias "FPGA_Control" (ByVal ReadWrite As Int32, ByVal Address As Int32, ByRef Data As Int32) As Int32
     Declare Unicode Function TX25_FPGA_CS Lib "\SDMemory\ADP600\TX25_RFM340-DLL.DLL" Alias "FPGA_CS" (ByVal HighLow As Int32) As Int32
-    Declare Function TX25_QueryPerformanceCounter Lib "CoreDll.dll" (ByRef lpPerformanceCount As Int64) As Int32
-    Declare Function TX25_FindWindow Lib "coredll.dll" (ByVal lpClassName As String, ByVal lpWindowName As String) As IntPtr
+    Declare Function TX25_QueryPerformanceCounter Lib "CoreDll.dll" Alias "QueryPerformanceCounter" (ByRef lpPerformanceCount As Int64) As Int32
+    Declare Function TX25_FindWindow Lib "coredll.dll" Alias "FindWindow" (ByVal lpClassName As String, ByVal lpWindowName As String) As IntPtr
     ''' <summary>
     ''' SW_HIDE and SW_SHOW are the values for the visible argument of TX25_ShowWindow.
     ''' </summary>
@@ -240,8 +240,8 @@ Module Declare_TX25_RFM340_DLL
     ''' Both window handles here are Int32, while TX25_FindWindow returns IntPtr. Converting with
     ''' ToInt32 only holds where handles are 32 bits.
     ''' </summary>
-    Declare Function TX25_FindWindowEx Lib "coredll.dll" (ByVal hWnd1 As Int32, ByVal hWnd2 As Int32, ByVal lpsz1 As String, ByVal lpsz2 As String) As IntPtr
-    Declare Function TX25_ShowWindow Lib "coredll.dll" (ByVal hWnd As IntPtr, ByVal visible As Int32) As IntPtr
+    Declare Function TX25_FindWindowEx Lib "coredll.dll" Alias "FindWindowEx" (ByVal hWnd1 As Int32, ByVal hWnd2 As Int32, ByVal lpsz1 As String, ByVal lpsz2 As String) As IntPtr
+    Declare Function TX25_ShowWindow Lib "coredll.dll" Alias "ShowWindow" (ByVal hWnd As IntPtr, ByVal visible As Int32) As IntPtr
     ' tasks control
     Declare Unicode Function TX25_MessageQueue_Start Lib "\SDMemory\ADP600\TX25_RFM340-DLL.DLL" Alias "MessageQueue_Start" (ByRef Status As Int32) As Int32
     Declare Unicode Function TX25_MessageQueue_Stop Lib "\SDMemory\ADP600\TX25_RFM340-DLL.DLL" Alias "MessageQueue_Stop" () As Int32

@@ -512,13 +512,13 @@ Module Declare_TXUL_RFM340_DLL
     End Function
 
     '✔ QueryPerformanceCounter
-    <DllImport("CoreDll.dll")> _
+    <DllImport("CoreDll.dll", EntryPoint:="QueryPerformanceCounter")> _
     Public Function TXUL_QueryPerformanceCounter(ByRef lpPerformanceCount As Long) As Integer
 
     End Function
 
     '✔ FindWindow
-    <DllImport("coredll.dll")> _
+    <DllImport("coredll.dll", EntryPoint:="FindWindow")> _
     Public Function TXUL_FindWindow(ByVal lpClassName As String, ByVal lpWindowName As String) As IntPtr
 
     End Function
@@ -528,7 +528,7 @@ Module Declare_TXUL_RFM340_DLL
     ''' child. Nothing for either string matches any class or title. The coredll imports set no
     ''' SetLastError, so Marshal.GetLastWin32Error gives no reliable result for them.
     ''' </summary>
-    <DllImport("coredll.dll")> _
+    <DllImport("coredll.dll", EntryPoint:="FindWindowEx")> _
     Public Function TXUL_FindWindowEx(ByVal hWnd1 As Integer, ByVal hWnd2 As Integer, ByVal lpsz1 As String, ByVal lpsz2 As String) As IntPtr
 
     End Function
@@ -537,7 +537,7 @@ Module Declare_TXUL_RFM340_DLL
     ''' The result says whether the window was visible before the call, not whether this call
     ''' succeeded; nonzero means it was visible.
     ''' </summary>
-    <DllImport("coredll.dll")> _
+    <DllImport("coredll.dll", EntryPoint:="ShowWindow")> _
     Public Function TXUL_ShowWindow(ByVal hWnd As IntPtr, ByVal visible As Integer) As IntPtr
 
     End Function

@@ -287,6 +287,7 @@ Public Class classinstrument
                 board_version = CType(theKey.GetValue("Major"), Integer)
                 board_revision = CType(theKey.GetValue("Minor"), Integer)
                 board_release = CType(theKey.GetValue("Type"), Integer)
+                theKey.Close()
             Else
                 board_code = "xx-xxx"
                 board_version = 0 : board_revision = 0 : board_release = 0

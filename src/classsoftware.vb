@@ -2,7 +2,7 @@ Imports System.Reflection
 
 Public Class classsoftware
     Public appcode, bioscode As String
-    Public apprevno, biosrevno As Byte
+    Public apprevno, biosrevno As Integer
     Public Sub New()
         'set application code from assembly attributes
         Dim curver As Version = Assembly.GetExecutingAssembly.GetName.Version

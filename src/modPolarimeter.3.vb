@@ -30,7 +30,7 @@ Partial Public Module modpolarimeter
             If result = FT_STATUS.FT_OK Then
                 ' Each read collects one chunk ending in "]" or ">", and every chunk is appended
                 ' to progress. The loop ends only on a chunk containing OK or Error, or on a
-                ' non-OK read status.
+                ' non-OK read status or a timeout.
                 Do
                     'keep reading async until find >)
                     If commread(datain, terminators, timedout, 240000) = FT_STATUS.FT_OK Then
@@ -48,7 +48,7 @@ Partial Public Module modpolarimeter
                         done = True
                     End If
 
-                Loop Until done
+                Loop Until done Or timedout
 
             End If
 
@@ -103,7 +103,8 @@ Partial Public Module modpolarimeter
             Dim ftResult As FT_STATUS
             Dim dummy As Integer = 0
             dataoutbytes = System.Text.Encoding.ASCII.GetBytes(dataout)
-            If ftResult = FT_STATUS.FT_OK Then ftResult = FT_WriteStream(ftdi_pol_handle, dataoutbytes, dataoutbytes.Length + 1, dummy)
+            If ftResult = FT_STATUS.FT_OK Then ftResult = FT_WriteStream(ftdi_pol_handle, dataoutbytes, dataoutbytes.Length, dummy)
+            commwrite = ftResult
             ' Every write takes at least 100 ms because of this pause.
             System.Threading.Thread.Sleep(100)
             'fix for burst of NAKS at start up 9/10/09
@@ -532,7 +533,8 @@ Partial Public Module modpolarimeter
                 output &= ditem.wavelength.ToString & ","
             Next
             ' For 589 and 546 this builds "589,546,", trims the trailing comma and splits to
-            ' {"589","546"}. An empty items list makes the Substring length -1, which throws.
+            ' {"589","546"}. An empty items list gives an empty array.
+            If output = "" Then Return New String() {}
             output = output.Substring(0, output.Length - 1)
             Return output.Split(",")
         End Function

@@ -506,7 +506,7 @@ Partial Public Module modpolarimeter
             ftStatus = commwrite("[H]")
             If ftStatus = FT_STATUS.FT_OK Then
 
-                ' Continue to handle incoming replies until an error or the end of homing is reported
+                ' Continue to handle incoming replies until an error or the end of homing is reported, or a read times out
                 Do
 
                     ' Each read ends at "]" or ">"; homing can take up to 240 s per read.
@@ -527,7 +527,7 @@ Partial Public Module modpolarimeter
 
                     End If
 
-                Loop Until finished
+                Loop Until finished Or timedout
             End If
             ' After the "<h1" marker, reads the rest of that line. Asc uses only the first
             ' character of vbNewLine, so the read stops at CR (13).
@@ -686,7 +686,7 @@ Partial Public Module modpolarimeter
                         finished = True
                     End If
                 End If
-            Loop Until finished
+            Loop Until finished Or timedout
 
             Return (ftStatus = FT_STATUS.FT_OK And Not (timedout))
 

@@ -138,6 +138,7 @@ Partial Public Module modpolarimeter
             digipol.status = classDigiPol.statuses.idle
         End With
 
+        result = ftdi_pol_handle <> 0 And ftdi_rfid_handle <> 0
         Return result
     End Function
 
@@ -206,7 +207,7 @@ Partial Public Module modpolarimeter
 
             fs.Close()
         Catch ex As Exception
-
+            If fs IsNot Nothing Then fs.Close()
         End Try
 
 

@@ -428,7 +428,8 @@ CharSet:=CharSet.Ansi)> _
 
         stopwatch.Start()
 
-        ' An empty string has no element 0, so this throws IndexOutOfRangeException.
+        ' An empty string has no element 0 to pass, so nothing is written.
+        If byteToWrite.Length = 0 Then Return True
         WUSB_WriteData(deviceData, byteToWrite(0), byteToWrite.Length, BytesWrote)
 
         stopwatch.Stop()

@@ -99,7 +99,7 @@ Public Class ControllerTests
 
     <Fact>
     Public Sub TheControllerStartsUpOnTheAdaptorWithTheStoredSerial()
-        initialiseports()
+        Assert.True(initialiseports())
         Assert.NotEqual(0L, ftdi_pol_handle)
         Assert.NotEqual(0L, ftdi_rfid_handle)
         Assert.Equal(classDigiPol.statuses.idle, digipol.status)
@@ -242,6 +242,7 @@ Public Class ControllerTests
         ' Unplugged: the port is gone, its handle is still held.
         D2XX_mod.FT_Close(ftdi_pol_handle)
         Try
+            Assert.NotEqual(D2XX_mod.FT_STATUS.FT_OK, digipol.commwrite("[V]"))
             Assert.False(digipol.FansOffOn(0))
             digipolstartup.startup()
             WaitFor(Function() digipolstartup.status >= classThreadPolStartup.STATUSES.finishedstartup)
