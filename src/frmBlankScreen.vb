@@ -154,6 +154,9 @@ Public Class frmBlankScreen
                 ' is set, not added, to linespacing, so wrapped text lands 20 px below the first
                 ' row.
                 If wrapline Then
+                    ' With no space since the line began, the line breaks at the character past
+                    ' the width instead.
+                    If j < i And linewidth(j) = 0 Then j = i - 1
                     i = j
                     textoffsetx = linewidth(i)
                     textoffsety = linespacing
@@ -377,6 +380,7 @@ Public Class frmBlankScreen
                 MsgBox("Support DLL TX53_RFM340-DLL.DLL has not been found ", MsgBoxStyle.Critical)
                 dontshutdown = True
                 Application.Exit()
+                Exit Sub
             End If
 
             ' Version returning 1 means it was read. Major 2 needs minor 1 or more. Any major
@@ -774,8 +778,10 @@ Public Class frmBlankScreen
                                 ' No name for the RFID module
                                 instrument.ftdirfidserialno = "-"
                                 ftdi_setrfid()
+                                devicesmissing = True
+                            Else
+                                retval = True
                             End If
-                            devicesmissing = True
                         Else
                             resp = msgpopup.showdialogicons("Configure USB serial ports", "Only 1 USB adaptor detected.", "OK", 9, False, False, False, 25, 0, 0, 0, False, False)
                         End If

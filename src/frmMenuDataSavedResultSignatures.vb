@@ -52,6 +52,9 @@ Public Class frmMenuDataSavedResultSignatures
         drawSignatureDetails(e.Graphics, ybegin, tempi.signaturereviewer, lang.names(382), yfontoffset, yoffset, xnameadjust, ftsmallvalues, ftsmallcaptions, ftsmalltitles)
         drawSignatureDetails(e.Graphics, ybegin, tempi.signatureapprover, lang.names(383), yfontoffset, yoffset, xnameadjust, ftsmallvalues, ftsmallcaptions, ftsmalltitles)
         tempi = Nothing
+        ftsmallcaptions.Dispose()
+        ftsmallvalues.Dispose()
+        ftsmalltitles.Dispose()
 
     End Sub
 
@@ -108,6 +111,7 @@ Public Class frmMenuDataSavedResultSignatures
         Dim tempg As Graphics
         tempg = Drawing.Graphics.FromImage(tempbitmap)
         drawiconbutton(tempbitmap, buttonstate, lang.keyrefs(1), 23, True, buttoncolouropt)
+        tempg.Dispose()
         picQuit.Image = tempbitmap
     End Sub
 
@@ -116,6 +120,7 @@ Public Class frmMenuDataSavedResultSignatures
         Dim tempg As Graphics
         tempg = Drawing.Graphics.FromImage(tempbitmap)
         drawiconbutton(tempbitmap, buttonstate, lang.keyrefs(35), 14, True, buttoncolouropt)
+        tempg.Dispose()
         picHome.Image = tempbitmap
     End Sub
 
@@ -149,6 +154,7 @@ Public Class frmMenuDataSavedResultSignatures
             buttonstate = 0
         End If
         drawiconbutton(tempbitmap, buttonstate, lang.names(386), 37, True, buttoncolouropt)
+        tempg.Dispose()
         picSign.Image = tempbitmap
     End Sub
 

@@ -425,6 +425,8 @@ Public Class frmMenuSetupMethodItem
         Dim buttonleft As Bitmap = New Bitmap(picQuit.Width, picQuit.Height)
         Dim g = drawing.Graphics.FromImage(buttonleft)
         drawiconbutton(buttonleft, buttonstate, lang.keyrefs(1), classkeyrefs.enumicons.quit, True, buttoncolouropt)
+        g.Dispose()
+        If picQuit.Image IsNot Nothing Then picQuit.Image.Dispose()
         picQuit.Image = buttonleft
     End Sub
 
@@ -433,6 +435,8 @@ Public Class frmMenuSetupMethodItem
         Dim buttonright As Bitmap = New Bitmap(picHome.Width, picHome.Height)
         Dim g = drawing.Graphics.FromImage(buttonright)
         drawiconbutton(buttonright, buttonstate, lang.keyrefs(35), classkeyrefs.enumicons.home, True, buttoncolouropt)
+        g.Dispose()
+        If picHome.Image IsNot Nothing Then picHome.Image.Dispose()
         picHome.Image = buttonright
     End Sub
 

@@ -113,9 +113,9 @@ Public Class frmMenuSetupMethodItemAdvanced
                     ' and is stepped by 0.5 from where it is.
                     If Int(methodtoedit.multi * 10 + 0.25) Mod 5 > 0 Then
                         If menus.action And classmenu.menuaction.left Then
-                            methodtoedit.multi = Int(methodtoedit.multi)
+                            methodtoedit.multi = Int(methodtoedit.multi * 2) / 2
                         Else
-                            methodtoedit.multi = Int(methodtoedit.multi) + 0.5
+                            methodtoedit.multi = Int(methodtoedit.multi * 2) / 2 + 0.5
                         End If
                     Else
                         If menus.action And classmenu.menuaction.left Then
@@ -370,7 +370,7 @@ Public Class frmMenuSetupMethodItemAdvanced
         bmscrollbar = New Bitmap(picScrollbar.Width, picScrollbar.Height)
         picButDown.Location = New Point(389, 94 + (84 * 6))
         picButDown.Size = New Size(76, 76)
-        picButUp.Tag = -4
+        picButDown.Tag = -4
         Me.Controls.Add(picHeader)
 
         Me.Controls.Add(picMenu0)
@@ -454,12 +454,14 @@ Public Class frmMenuSetupMethodItemAdvanced
         Dim bmQuit As Bitmap = New Bitmap(picQuit.Width, picQuit.Height)
         Dim gr As Graphics = Graphics.FromImage(bmQuit)
         drawiconbutton(bmQuit, buttonstate, lang.keyrefs(1), 23, True, buttoncolouropt)
+        gr.Dispose()
         picQuit.Image = bmQuit
     End Sub
     Private Sub updateHomeButton(ByVal buttonstate As Integer, ByVal picHome As PictureBox)
         Dim bmHome As Bitmap = New Bitmap(picHome.Width, picHome.Height)
         Dim gr As Graphics = Graphics.FromImage(bmHome)
         drawiconbutton(bmHome, buttonstate, lang.keyrefs(35), 14, True, buttoncolouropt)
+        gr.Dispose()
         picHome.Image = bmHome
     End Sub
 

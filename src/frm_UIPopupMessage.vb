@@ -53,9 +53,11 @@ Public Class frm_UIPopupMessage
                     End If
                 Case Keys.Enter
                     ' Enter returns the same code as tapping the highlighted option: 2 ^ curpos
-                    ' gives 1, 2 or 4.
-                    msgpopup.result = 2 ^ curpos
-                    Me.DialogResult = Windows.Forms.DialogResult.OK
+                    ' gives 1, 2 or 4. With no options there is nothing to answer.
+                    If noofoptions > 0 Then
+                        msgpopup.result = 2 ^ curpos
+                        Me.DialogResult = Windows.Forms.DialogResult.OK
+                    End If
                 Case Keys.Left
                     curpos -= 1
                     ' Left and Right wrap around the options that are in use.
@@ -244,6 +246,8 @@ Public Class frm_UIPopupMessage
         Dim bm As New Bitmap(picQuit.Width, picQuit.Height)
         Dim graphic As Graphics = Graphics.FromImage(bm)
         drawiconbutton(bm, buttonstate, lang.keyrefs(1), 23, True, buttoncolouropt)
+        graphic.Dispose()
+        If picQuit.Image IsNot Nothing Then picQuit.Image.Dispose()
         picQuit.Image = bm
     End Sub
 
@@ -251,6 +255,8 @@ Public Class frm_UIPopupMessage
         Dim bm As New Bitmap(picHome.Width, picHome.Height)
         Dim graphic As Graphics = Graphics.FromImage(bm)
         drawiconbutton(bm, buttonstate, lang.keyrefs(35), 14, True, buttoncolouropt)
+        graphic.Dispose()
+        If picHome.Image IsNot Nothing Then picHome.Image.Dispose()
         picHome.Image = bm
     End Sub
 

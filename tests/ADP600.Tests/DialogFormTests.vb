@@ -106,6 +106,27 @@ Public Class DialogFormTests
         ADP600.globals.menus.quittomeasurementdisplay = ADP600.classmenu.enumquittomeasdisplay.none
     End Sub
 
+    ''' <summary>
+    ''' Enter answers the option under the cursor; a popup without options it leaves open.
+    ''' </summary>
+    <Fact>
+    Public Sub EnterLeavesAPopupWithoutOptionsOpen()
+        Dim stayed As Boolean
+        Dim result As Integer
+        WhileOpen(Of ADP600.frm_UIPopupMessage)(
+            Sub() result = ADP600.globals.msgpopup.showdialog("Attention", "Saved.", "", 2),
+            Sub(f)
+                For Each handler As String In New String() {"OnKeyDown", "OnKeyUp"}
+                    GetType(Control).GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {New KeyEventArgs(Keys.Enter)})
+                Next
+                stayed = f.DialogResult = DialogResult.None
+                Screens.Tap(f, "picQuit")
+            End Sub)
+        ADP600.globals.showcursor = False
+        Assert.True(stayed)
+        Assert.Equal(32, result)
+    End Sub
+
     <Fact>
     Public Sub IdleClosesAPopupAsHomeButNotOneWithIconButtons()
         Dim menus As ADP600.classmenu = ADP600.globals.menus

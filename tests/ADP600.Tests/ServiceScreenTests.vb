@@ -118,6 +118,19 @@ Public Class ServiceScreenTests
         Assert.Equal(24.69, result.average.reading, 2)
     End Sub
 
+    ''' <summary>
+    ''' Right on a multiplier between the half steps takes it up to the next half: 2.7 to 3.
+    ''' </summary>
+    <Fact>
+    Public Sub TheMultiplierStepsToTheNextHalf()
+        methodtoedit = New classmethods.classmethod With {.scale = "angular (°a)", .multi = 2.7F}
+        Call New Screens().Answer(Of frmMenuSetupMethodItemAdvanced)(Sub(f)
+                                                                         Touch(f, "picMenu2", 440)
+                                                                         Touch(f, "picQuit")
+                                                                     End Sub).Run(Sub() Screens.Shown(Of frmMenuSetupMethodItemAdvanced).ShowDialog())
+        Assert.Equal(3.0F, methodtoedit.multi)
+    End Sub
+
     <Fact>
     Public Sub TheConcentrationEnteredReachesTheSpecificRotationRead()
         methods.selected = methods.findindex("normal")

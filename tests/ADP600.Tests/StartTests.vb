@@ -128,6 +128,25 @@ Public Class StartTests
     End Sub
 
     ''' <summary>
+    ''' A Reset that finds no controller plugged in does not report itself completed: the missing
+    ''' devices are named again.
+    ''' </summary>
+    <Fact>
+    Public Sub AResetThatFindsNoControllerIsNotReportedCompleted()
+        Dim message As String = ""
+        Plugged("controller")
+        Try
+            Run(Sub(f) f.Close(), , New Screens().Popup(2).Then(Plug("")).Then(Plug("")).Answer(Of ADP600.frm_UIPopupMessage)(Sub(p)
+                                                                                                                                message = ADP600.globals.msgpopup.message
+                                                                                                                                Screens.Tap(p, "picOption0")
+                                                                                                                            End Sub))
+        Finally
+            IO.File.Delete(USB)
+        End Try
+        Assert.StartsWith("The following device(s) could not be found", message)
+    End Sub
+
+    ''' <summary>
     ''' The adaptors named plugged in, with the serials pol and rfid stored for them.
     ''' </summary>
     Private Shared Sub Plugged(ByVal names As String, Optional ByVal pol As String = "", Optional ByVal rfid As String = "")
@@ -148,6 +167,58 @@ Public Class StartTests
                                                                      Screens.Tap(p, "picOption0")
                                                                  End Sub)
     End Function
+
+    ''' <summary>
+    ''' Without the board library on the card the start says so and stops there: no other screen
+    ''' follows the message.
+    ''' </summary>
+    <Fact>
+    Public Sub AMissingBoardLibraryStopsTheStart()
+        Dim shown As New List(Of String)
+        Dim ticks As Integer
+        Board()
+        IO.File.Delete("\SDMemory\ADP600\tx53_rfm340-dll.dll")
+        Dim f As New ADP600.frmBlankScreen
+        Dim tmr As New Timer With {.Interval = 100}
+        AddHandler tmr.Tick, Sub()
+                                 ticks += 1
+                                 For Each p As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible And (x IsNot f Or ticks > 600)).ToList
+                                     shown.Add(p.GetType.Name)
+                                     If p.Modal Then p.DialogResult = DialogResult.Abort Else p.Close()
+                                 Next
+                             End Sub
+        tmr.Start()
+        Try
+            Application.Run(f)
+        Finally
+            tmr.Dispose()
+            f.Dispose()
+            Board()
+            ADP600.modpolarimeter.ftdi_closeserialports(True, True)
+            ADP600.modpolarimeter.dontshutdown = False
+        End Try
+        Assert.True(shown.Count = 1, String.Join(" ", shown))
+    End Sub
+
+    ''' <summary>
+    ''' A standby prompt with no space to break its line at (as some languages write) is laid out
+    ''' instead of hanging the screen.
+    ''' </summary>
+    <Fact>
+    Public Sub AStandbyPromptWithoutSpacesIsLaidOut()
+        Dim prompt As String = ADP600.globals.lang.dialogs(383)
+        ADP600.globals.lang.dialogs(383) = New String("W"c, 25)
+        Try
+            Using f As New ADP600.frmBlankScreen
+                Dim g As Drawing.Graphics = Drawing.Graphics.FromImage(New Drawing.Bitmap(480, 800))
+                Dim draw As New Threading.Thread(Sub() f.drawSnoozeText(g)) With {.IsBackground = True}
+                draw.Start()
+                Assert.True(draw.Join(10000), "the layout never ends")
+            End Using
+        Finally
+            ADP600.globals.lang.dialogs(383) = prompt
+        End Try
+    End Sub
 
     ''' <summary>
     ''' Escape on standby wakes the instrument: the controller start-up runs on the splash screen,
