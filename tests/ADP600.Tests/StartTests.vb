@@ -182,10 +182,11 @@ Public Class StartTests
         Dim tmr As New Timer With {.Interval = 100}
         AddHandler tmr.Tick, Sub()
                                  ticks += 1
-                                 For Each p As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible And (x IsNot f Or ticks > 600)).ToList
+                                 For Each p As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible And x IsNot f).ToList
                                      shown.Add(p.GetType.Name)
                                      If p.Modal Then p.DialogResult = DialogResult.Abort Else p.Close()
                                  Next
+                                 If ticks = 100 Then Application.ExitThread()
                              End Sub
         tmr.Start()
         Try
@@ -213,7 +214,9 @@ Public Class StartTests
                 Dim g As Drawing.Graphics = Drawing.Graphics.FromImage(New Drawing.Bitmap(480, 800))
                 Dim draw As New Threading.Thread(Sub() f.drawSnoozeText(g)) With {.IsBackground = True}
                 draw.Start()
-                Assert.True(draw.Join(10000), "the layout never ends")
+                Dim ended As Boolean = draw.Join(10000)
+                If Not ended Then draw.Abort()
+                Assert.True(ended, "the layout never ends")
             End Using
         Finally
             ADP600.globals.lang.dialogs(383) = prompt
