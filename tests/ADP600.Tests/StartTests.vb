@@ -170,7 +170,7 @@ Public Class StartTests
 
     ''' <summary>
     ''' Without the board library on the card the start says so and stops there: no other screen
-    ''' follows the message.
+    ''' follows the message, and the power-up goes no further (its fonts are not made).
     ''' </summary>
     <Fact>
     Public Sub AMissingBoardLibraryStopsTheStart()
@@ -178,6 +178,7 @@ Public Class StartTests
         Dim ticks As Integer
         Board()
         IO.File.Delete("\SDMemory\ADP600\tx53_rfm340-dll.dll")
+        Dim font As Drawing.Font = ADP600.globals.ftmenubutton
         Dim f As New ADP600.frmBlankScreen
         Dim tmr As New Timer With {.Interval = 100}
         AddHandler tmr.Tick, Sub()
@@ -199,6 +200,7 @@ Public Class StartTests
             ADP600.modpolarimeter.dontshutdown = False
         End Try
         Assert.True(shown.Count = 1, String.Join(" ", shown))
+        Assert.Same(font, ADP600.globals.ftmenubutton)
     End Sub
 
     ''' <summary>
