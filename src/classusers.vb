@@ -716,6 +716,7 @@ Public Class classusers
                     member.name = "engineer"
                     member.actualname = "Engineer"
                     config.Load_Config_Item("users_engineerpin", users.engineerpin, users.engineerpin)
+                    config.Load_Config_Item("users_factorytagids", users.factorytagids, users.factorytagids)
                     member.pin = users.engineerpin
                     member.usertype = "engineer"
 
@@ -827,9 +828,6 @@ Public Class classusers
         End If
         If result Then
             result = config.Load_Config_Item("users_netauthsharedpass", users.netauthsharedpass, users.netauthsharedpass)
-        End If
-        If result Then
-            result = config.Load_Config_Item("users_factorytagids", users.factorytagids, users.factorytagids)
         End If
 
         SQL.DB_Open(False)
