@@ -38,8 +38,7 @@ Partial Public Module modpolarimeter
                             done = True
                         ElseIf datain.Contains("Error") Then
                             done = True
-                            ' An Error reply is reported only through status. The return value
-                            ' reflects link status and timeout alone.
+                            ' An Error reply sets status and makes the return value False.
                             status = statuses.notready
                         End If
                         progress += datain
@@ -60,8 +59,8 @@ Partial Public Module modpolarimeter
                 result = commread(datain, CByte(13), timedout, 240000)
             End If
 
-            ' This is True only if the last read succeeded and did not time out.
-            FindOpticalNull = result = FT_STATUS.FT_OK And timedout = False
+            ' This is True only if the last read succeeded, did not time out and was not an Error.
+            FindOpticalNull = result = FT_STATUS.FT_OK And timedout = False And Not datain.Contains("Error")
 
         End Function
         Public Function commflush() As FT_STATUS

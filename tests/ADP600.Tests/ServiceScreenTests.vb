@@ -326,13 +326,18 @@ Public Class ServiceScreenTests
         Assert.Equal(12.345, result.average.reading, 3)
     End Sub
 
-    <Fact>
-    Public Sub ThePolAndPotAlignmentRunsItsThreeStepsThroughTheController()
+    <Theory>
+    <InlineData("12.345", classThreadPolPotAlign.statuses.finished, "Pot and polariser alignment complete.")>
+    <InlineData("12.345 0.5", classThreadPolPotAlign.statuses.err, "An error occured, please try again.")>
+    Public Sub ThePolAndPotAlignmentRunsItsThreeStepsThroughTheController(ByVal sample As String, ByVal ending As classThreadPolPotAlign.statuses, ByVal expected As String)
         Dim message As String = ""
+        File.WriteAllText("\SDMemory\ADP600\Simulator\sample.txt", sample)
         Call New Screens().Answer(Of frmMenuServiceToolsPolPotalign)(
             Sub(f)
                 For Each waitingfor As classThreadPolPotAlign.statuses In New classThreadPolPotAlign.statuses() {classThreadPolPotAlign.statuses.confirmready, classThreadPolPotAlign.statuses.waitingpotdiscon, classThreadPolPotAlign.statuses.waitingpotcon}
-                    Screens.WaitFor(Function() trdDigiPolPotAlign.status = waitingfor AndAlso Find(f, "picNext").Visible, 120)
+                    ' A sample too dark for the optical null ends the run before the last step.
+                    Screens.WaitFor(Function() (trdDigiPolPotAlign.status = waitingfor AndAlso Find(f, "picNext").Visible) OrElse trdDigiPolPotAlign.status = ending, 120)
+                    If trdDigiPolPotAlign.status = ending Then Exit For
                     Touch(f, "picNext")
                 Next
             End Sub) _
@@ -342,8 +347,8 @@ Public Class ServiceScreenTests
                                           End Sub) _
             .Run(Sub() Screens.Shown(Of frmMenuServiceToolsPolPotalign).ShowDialog())
 
-        Assert.Equal(classThreadPolPotAlign.statuses.finished, trdDigiPolPotAlign.status)
-        Assert.Equal("Pot and polariser alignment complete.", message)
+        Assert.Equal(ending, trdDigiPolPotAlign.status)
+        Assert.Equal(expected, message)
     End Sub
 
     <Fact>
