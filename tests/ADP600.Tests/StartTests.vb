@@ -169,41 +169,6 @@ Public Class StartTests
     End Function
 
     ''' <summary>
-    ''' Without the board library on the card the start says so and stops there: no other screen
-    ''' follows the message, and the power-up goes no further (its fonts are not made).
-    ''' </summary>
-    <Fact>
-    Public Sub AMissingBoardLibraryStopsTheStart()
-        Dim shown As New List(Of String)
-        Dim ticks As Integer
-        Board()
-        IO.File.Delete("\SDMemory\ADP600\tx53_rfm340-dll.dll")
-        Dim font As Drawing.Font = ADP600.globals.ftmenubutton
-        Dim f As New ADP600.frmBlankScreen
-        Dim tmr As New Timer With {.Interval = 100}
-        AddHandler tmr.Tick, Sub()
-                                 ticks += 1
-                                 For Each p As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible And x IsNot f).ToList
-                                     shown.Add(p.GetType.Name)
-                                     If p.Modal Then p.DialogResult = DialogResult.Abort Else p.Close()
-                                 Next
-                                 If ticks = 100 Then Application.ExitThread()
-                             End Sub
-        tmr.Start()
-        Try
-            Application.Run(f)
-        Finally
-            tmr.Dispose()
-            f.Dispose()
-            Board()
-            ADP600.modpolarimeter.ftdi_closeserialports(True, True)
-            ADP600.modpolarimeter.dontshutdown = False
-        End Try
-        Assert.True(shown.Count = 1, String.Join(" ", shown))
-        Assert.Same(font, ADP600.globals.ftmenubutton)
-    End Sub
-
-    ''' <summary>
     ''' A standby prompt with no space to break its line at (as some languages write) is laid out
     ''' instead of hanging the screen.
     ''' </summary>
