@@ -13,11 +13,12 @@ run() {
         # those reports are left out of the output.
         awk '/^X11 Error encountered/ { skip = 1 } !skip { print } skip && /^$/ { skip = 0 }'
 }
-# The whole suite runs in two processes: in one long run the X11 errors of the closed screens
-# piled up until Mono's drawing stalled in the users' screens.
+# The whole suite runs a process for each test class: in one long run the X11 errors of the
+# closed screens piled up until Mono's drawing stalled.
 if [ $# -gt 0 ]; then
     run "$@"
 else
-    run -noclass ADP600.Tests.UsersTests
-    run -class ADP600.Tests.UsersTests
+    for class in $(cd tests/ADP600.Tests && ls *Tests.vb | sed 's/\.vb$//'); do
+        run -class "ADP600.Tests.$class"
+    done
 fi
