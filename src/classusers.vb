@@ -271,7 +271,7 @@ Public Class classusers
         entrycancelled = 0
 
 
-        If users.selectiontype > 0 Then
+        If users.selectiontype > classusers.selectiontypes.pinonly Then
             currentage = Now.Subtract(users.timeloggedin)
             If users.rememberlastuser > 0 And currentage.TotalMinutes <= users.rememberlastuser And users.lastloggedin > 0 Then
                 alphain.text = users.member.Item(users.lastloggedin).name
@@ -965,8 +965,8 @@ Public Class classusers
             pinresetonly = 1
 
             '##################### CFR protection needs auto logoff to be OFF
-            If config.read.recurrence = 1 Then
-                config.read.recurrence = 0
+            If config.read.recurrence = RECURRENCES.repeat Then
+                config.read.recurrence = RECURRENCES.once
                 config.read.save()
             End If
 
@@ -1048,7 +1048,7 @@ Public Class classusers
         Dim n As Byte
         Dim answer As String
         Dim ttl As String = lang.names(59)
-        If selectiontype > 1 Then ttl = lang.names(414)
+        If selectiontype > selectiontypes.userpin Then ttl = lang.names(414)
         If enterpin(pin, userindex, ttl) Then
             If selectiontype = selectiontypes.pinonly Then
                 If duplicatepin(pin, userindex) = 0 Then
@@ -1165,7 +1165,7 @@ Public Class classusers
             retry = False
             Dim firstpin As String = ""
             Do While answer
-                If users.selectiontype <= 1 Then
+                If users.selectiontype <= selectiontypes.userpin Then
                     frm_UIPasswordEntry.title = title
                     frm_UIPasswordEntry.pinlen = users.pinlength
                     frm_UIPasswordEntry.caption = lang.dialogs(123)
@@ -1262,7 +1262,7 @@ Public Class classusers
             'If not quit then confirm the pin
             If entryok Then
 
-                If selectiontype <= 1 Then
+                If selectiontype <= selectiontypes.userpin Then
                     frm_UIPasswordEntry.caption = lang.names(84)
                     frm_UIPasswordEntry.ShowDialog()
                     pin = frm_UIPasswordEntry.enteredpin
@@ -1903,7 +1903,7 @@ Public Class classusers
         Public Function approvalstring() As String
             Dim approvalvals As String = "none,submitter,reviewer,approver"
             Dim splitApprovals() As String = approvalvals.Split(",")
-            If approval <= 3 Then Return splitApprovals(approval)
+            If approval <= enumapprovals.APPROVER Then Return splitApprovals(approval)
             Return "error"
         End Function
 
