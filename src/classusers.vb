@@ -734,9 +734,8 @@ Public Class classusers
                     member.pin = contents(4, n)
                     member.tagid = contents(5, n)
                     member.active = contents(6, n)
-                    Dim sts As String = contents(7, n)
 
-                    prevpins = sts.Split(vbTab)
+                    prevpins = contents(7, n).Split(vbTab)
                     ReDim member.prevpins(15)
                     For index As Integer = 0 To prevpins.Count - 1
 
@@ -1842,7 +1841,7 @@ Public Class classusers
                 If includename Then
                     output += "name='" + SQL.FormatString(name) + "',"
                 End If
-                output += "active=" + Convert.ToByte(active).ToString + ","
+                output += "active=" + active.ToString + ","
                 output += "rights=" + Convert.ToByte(rights).ToString + ","
                 output += "approval=" + Convert.ToByte(approval).ToString
             Else
@@ -1850,7 +1849,7 @@ Public Class classusers
                 If includename Then
                     output += "'" + SQL.FormatString(name) + "',"
                 End If
-                output += Convert.ToByte(active).ToString + ","
+                output += active.ToString + ","
                 output += Convert.ToByte(rights).ToString + ","
                 output += Convert.ToByte(approval).ToString
             End If
