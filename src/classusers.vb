@@ -373,7 +373,7 @@ Public Class classusers
             End If
 
 
-            If loginresult <> enumpasswordentryresult.QuIT Then
+            If loginresult <> enumpasswordentryresult.QUIT Then
 
                 If users.selectiontype = classusers.selectiontypes.pinonly Then
                     userindex = Me.find(password, instrument.cfrenabled)
@@ -1895,7 +1895,7 @@ Public Class classusers
             active = 1
             name = ""
             active = 1
-            approval = classUsers.enumapprovals.subMitter
+            approval = classUsers.enumapprovals.SUBMITTER
             rights = classUsers.enumrights.NONE
         End Sub
 
