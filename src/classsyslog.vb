@@ -607,7 +607,7 @@ Public Class classsyslog
         Dim maxindexstr As String = ""
         Dim itemstrarray() As String
         Dim errorExport As Boolean = False
-        Dim xmlfilestream As System.IO.StreamWriter = Nothing
+        Dim csvfilestream As System.IO.StreamWriter = Nothing
         Dim dirinfo As System.IO.DirectoryInfo
         Dim Event_ExportOK As Boolean = True
         Dim wheretext As String = ""
@@ -647,7 +647,7 @@ Public Class classsyslog
 
                 Try
                     ' path and outputfile are joined directly, so path must end with a separator.
-                    xmlfilestream = New System.IO.StreamWriter(path + outputfile)
+                    csvfilestream = New System.IO.StreamWriter(path + outputfile)
                 Catch ex As Exception
                     errorExport = True
                 End Try
@@ -656,7 +656,7 @@ Public Class classsyslog
             ' write heading line
             If Not errorExport Then
                 Try
-                    xmlfilestream.WriteLine("Index,Date,Time,Type,User,Text,Comment,Exported")
+                    csvfilestream.WriteLine("Index,Date,Time,Type,User,Text,Comment,Exported")
                 Catch ex As Exception
                     errorExport = True
                 End Try
@@ -687,7 +687,7 @@ Public Class classsyslog
                     ' The Index column is the position in this export, starting at 0, not the
                     ' stored index i. Degree signs in text and comment become apostrophes, and the
                     ' date in the comment is rewritten to the current date format.
-                    xmlfilestream.WriteLine(itemindex.ToString + "," + itemdatetime.ToString(globals.config.datetime.currentdateformat()) + "," + itemdatetime.ToString("HH:mm:ss") + ",""" + itemstrarray(1) + """," + """" + itemstrarray(2) + """," + """" + itemstrarray(3).Replace("°", "'") + """," + """" + commentcurrentdate(itemstrarray(4)).Replace("°", "'") + """," + itemstrarray(5))
+                    csvfilestream.WriteLine(itemindex.ToString + "," + itemdatetime.ToString(globals.config.datetime.currentdateformat()) + "," + itemdatetime.ToString("HH:mm:ss") + ",""" + itemstrarray(1) + """," + """" + itemstrarray(2) + """," + """" + itemstrarray(3).Replace("°", "'") + """," + """" + commentcurrentdate(itemstrarray(4)).Replace("°", "'") + """," + itemstrarray(5))
                 Catch ex As Exception
                     errorExport = True
                 End Try
@@ -714,7 +714,7 @@ Public Class classsyslog
             SQL.DB_Open(False, "", "")
 
             Try
-                xmlfilestream.Close()
+                csvfilestream.Close()
             Catch ex As Exception
                 errorExport = True
             End Try
