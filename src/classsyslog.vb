@@ -355,7 +355,7 @@ Public Class classsyslog
         Dim ei, itemindex, itemcount As Long
         Dim dbopen As Boolean = False
         Dim indexstr As String = ""
-        Dim colstr As String = ""
+        Dim wheretext As String = ""
 
         itemindex = 0
 
@@ -380,11 +380,11 @@ Public Class classsyslog
             While (itemindex < itemcount And dbopen = True)
                 globals.drawprogress(picprogress, picboxIcon, globals.lang.names(120), globals.lang.names(418), (itemindex + 1).ToString + globals.lang.names(88) + itemcount.ToString)
                 If filteroptions.order = classconfig.classlogoptions.classfilteroptions.sortorder.oldestfirst Then
-                    colstr = globals.syslog.wheretext(filteroptions) + " and i >= " + ei.ToString
-                    SQL.Get_Text_Generic("min(i)", "syslog", colstr, indexstr)
+                    wheretext = globals.syslog.wheretext(filteroptions) + " and i >= " + ei.ToString
+                    SQL.Get_Text_Generic("min(i)", "syslog", wheretext, indexstr)
                 Else
-                    colstr = "(" + globals.syslog.wheretext(filteroptions) + ") and i <= " + ei.ToString
-                    SQL.Get_Text_Generic("max(i)", "syslog", colstr, indexstr)
+                    wheretext = "(" + globals.syslog.wheretext(filteroptions) + ") and i <= " + ei.ToString
+                    SQL.Get_Text_Generic("max(i)", "syslog", wheretext, indexstr)
                 End If
                 ei = Convert.ToInt64(indexstr)
                 ' Keeps the connection open across iterations; it is closed once after the loop.
