@@ -718,12 +718,10 @@ Module stats
 
             If result = True Then
 
-                Dim value As TimeSpan
-                value = Now.Subtract(wearlastreset)
                 ' Example: 300 in the fullest bin 10 days after the reset gives 30 per day. With
                 ' usagemaxqty at 1500 the estimate is (1500 - 300) / 30 = 40 days from now. CInt
                 ' rounds, so fewer than half a reading per day gives 0.
-                averagewearperday = CInt(maxvalue / value.TotalDays) ' take the average wear over that number of days and extrapolate how many days before we get to say 1500
+                averagewearperday = CInt(maxvalue / Now.Subtract(wearlastreset).TotalDays) ' take the average wear over that number of days and extrapolate how many days before we get to say 1500
                 ' A zero or negative rate returns False and leaves wearexcess unchanged. A reset
                 ' date later than now also gives a negative rate.
                 If averagewearperday > 0 Then
