@@ -72,8 +72,8 @@ Partial Public Module modpolarimeter
         Dim status As D2XX_mod.FT_STATUS
         Dim indexlst() As Integer
         Dim result As Boolean
-        Dim temp0() As Byte
-        Dim temp1 As String
+        Dim serialbytes() As Byte
+        Dim serialno As String
 
 
         ' Close any handles left from an earlier call and zero them, so the setup below only
@@ -99,15 +99,15 @@ Partial Public Module modpolarimeter
                 ' polarimeter or RFID serial held in the instrument settings. A device matching
                 ' neither stays closed, and its handle stays 0.
                 status = D2XX_mod.FT_ListDevices(indexlst(n2), RXstr, D2XX_mod.FT_LIST.FT_LIST_BY_INDEX Or D2XX_mod.FT_OPEN_TYPE.FT_OPEN_BY_SERIAL_NUMBER)
-                temp1 = System.Text.Encoding.ASCII.GetString(RXstr, 0, RXstr.Count - 1)
-                temp0 = System.Text.Encoding.ASCII.GetBytes(temp1)
+                serialno = System.Text.Encoding.ASCII.GetString(RXstr, 0, RXstr.Count - 1)
+                serialbytes = System.Text.Encoding.ASCII.GetBytes(serialno)
                 ' The serial number is taken from the bytes in front of the first zero byte in the
                 ' reply buffer.
-                temp1 = System.Text.Encoding.ASCII.GetString(temp0, 0, Array.IndexOf(temp0, CByte(0)) - 1)
-                If temp1 = instrument.ftdipolserialno Then
+                serialno = System.Text.Encoding.ASCII.GetString(serialbytes, 0, Array.IndexOf(serialbytes, CByte(0)) - 1)
+                If serialno = instrument.ftdipolserialno Then
                     status = D2XX_mod.FT_Open(indexlst(n2), ftdi_pol_handle)
                 End If
-                If temp1 = instrument.ftdirfidserialno Then
+                If serialno = instrument.ftdirfidserialno Then
                     status = D2XX_mod.FT_Open(indexlst(n2), ftdi_rfid_handle)
                 End If
             Next
