@@ -237,17 +237,17 @@ Partial Public Module modpolarimeter
         ' scani is zero-based and is logged one-based.
         st += (digipolmeasure.scani + 1).ToString & ","
         st += digipolmeasure.scann.ToString & ","
-        st += methods.items(CInt(methods.selected)).scale & ","
-        st += methods.items(CInt(methods.selected)).tc & ","
-        st += methods.items(CInt(methods.selected)).wavelength.ToString & ","
-        st += methods.items(CInt(methods.selected)).settemp.ToString & ","
+        st += methods.items(methods.selected).scale & ","
+        st += methods.items(methods.selected).tc & ","
+        st += methods.items(methods.selected).wavelength.ToString & ","
+        st += methods.items(methods.selected).settemp.ToString & ","
         st += sr & ","
         st += scandata.temp(0).ToString("0.00") & ","
         st += scandata.temp(1).ToString("0.00") & ","
         st += digipol.lastfilename & ","
         st += pol.phase.ToString & ","
-        st += optics.newcalib.returncalibwavelen(methods.items(CInt(methods.selected)).wavelength).current_zero_const.ToString & ","
-        st += optics.newcalib.returncalibwavelen(methods.items(CInt(methods.selected)).wavelength).current_span_const.ToString & ","
+        st += optics.newcalib.returncalibwavelen(methods.items(methods.selected).wavelength).current_zero_const.ToString & ","
+        st += optics.newcalib.returncalibwavelen(methods.items(methods.selected).wavelength).current_span_const.ToString & ","
 
         For n As Integer = 0 To 4
             st += scandata.scandata.dataq(n).ToString & ","
@@ -344,7 +344,7 @@ Partial Public Module modpolarimeter
             stage = stages.started
             secs = config.service.lamponwarmupvissecs
             ' Wavelengths below 400 nm use the UV warm-up time instead of the visible one.
-            If methods.items(CInt(methods.selected)).wavelength < 400 Then
+            If methods.items(methods.selected).wavelength < 400 Then
                 secs = config.service.lamponwarmupuvsecs
             End If
             lampremaining = 0
@@ -389,7 +389,7 @@ Partial Public Module modpolarimeter
             End If
 
             If Not cancel Then
-                digipol.filters.searchwavelength(methods.items(CInt(methods.selected)).wavelength, filterindex)
+                digipol.filters.searchwavelength(methods.items(methods.selected).wavelength, filterindex)
                 ' The wheel only moves when the method's wavelength needs a different filter from
                 ' the one selected.
                 If digipol.filters.selected <> filterindex Then
@@ -409,11 +409,11 @@ Partial Public Module modpolarimeter
             End If
 
             If Not cancel Then
-                If methods.items(CInt(methods.selected)).stability.mode = STABILITYMODES.time Then
+                If methods.items(methods.selected).stability.mode = STABILITYMODES.time Then
                     stage = stages.stabilising
                     noofsecs = 0
-                    While noofsecs < methods.items(CInt(methods.selected)).stability.value And Not cancel
-                        count = CInt(CSng(methods.items(CInt(methods.selected)).stability.value) - noofsecs)
+                    While noofsecs < methods.items(methods.selected).stability.value And Not cancel
+                        count = CInt(CSng(methods.items(methods.selected).stability.value) - noofsecs)
                         status = sb.AppendFormat(lang.dialogs(294), count.ToString).ToString
                         ' The builder is emptied after each use so the next AppendFormat does not
                         ' add to old text.
@@ -426,12 +426,12 @@ Partial Public Module modpolarimeter
                         Thread.Sleep(1000)
                         noofsecs += 1
                     End While
-                ElseIf methods.items(CInt(methods.selected)).stability.mode = STABILITYMODES.temp Then
+                ElseIf methods.items(methods.selected).stability.mode = STABILITYMODES.temp Then
                     stage = stages.stabilising
                     count = 0
                     ' Wait stability.noof seconds before the first temperature check.
-                    While count < methods.items(CInt(methods.selected)).stability.noof And Not cancel
-                        noofsecs = CInt(methods.items(CInt(methods.selected)).stability.noof - count)
+                    While count < methods.items(methods.selected).stability.noof And Not cancel
+                        noofsecs = methods.items(methods.selected).stability.noof - count
                         status = sb.AppendFormat(lang.dialogs(295), noofsecs.ToString).ToString
                         sb.Length = 0
 
@@ -449,26 +449,26 @@ Partial Public Module modpolarimeter
                         ' cancelled. There is no timeout.
                         While Not stable And Not cancel
                             count = 0
-                            For n As Integer = 0 To methods.items(CInt(methods.selected)).stability.noof - 1
+                            For n As Integer = 0 To methods.items(methods.selected).stability.noof - 1
                                 ' Stable means each of the first noof probe readings is within
                                 ' stability.value of the set temperature. Example: with set 20,
                                 ' value 0.1 and resoltemp 1, a reading of 20.12 rounds to a
                                 ' difference of 0.12 and fails.
-                                diff = tec.teccontrol.previoustemps(0, n) - CSng(methods.items(CInt(methods.selected)).settemp)
-                                diff = Round(diff, 1 + methods.items(CInt(methods.selected)).resoltemp)
+                                diff = tec.teccontrol.previoustemps(0, n) - methods.items(methods.selected).settemp
+                                diff = Round(diff, 1 + methods.items(methods.selected).resoltemp)
 
-                                If Abs(diff) > methods.items(CInt(methods.selected)).stability.value Then
+                                If Abs(diff) > methods.items(methods.selected).stability.value Then
                                     Exit For
                                 End If
                                 count += 1
                             Next
 
-                            If count = methods.items(CInt(methods.selected)).stability.noof Then
+                            If count = methods.items(methods.selected).stability.noof Then
                                 stable = True
                             End If
 
                             Thread.Sleep(500)
-                            status = sb.AppendFormat(lang.dialogs(296), methods.items(CInt(methods.selected)).stability.value.ToString("0." & New String("0"c, 1 + methods.items(CInt(methods.selected)).resoltemp)), count.ToString, methods.items(CInt(methods.selected)).stability.noof.ToString).ToString
+                            status = sb.AppendFormat(lang.dialogs(296), methods.items(methods.selected).stability.value.ToString("0." & New String("0"c, 1 + methods.items(methods.selected).resoltemp)), count.ToString, methods.items(methods.selected).stability.noof.ToString).ToString
                             sb.Length = 0
                         End While
                     End If
@@ -492,12 +492,12 @@ Partial Public Module modpolarimeter
                 stage = stages.measure
 
                 If stage = stages.measure Then
-                    scans = methods.items(CInt(methods.selected)).scans
+                    scans = methods.items(methods.selected).scans
 
-                    digipol.filters.searchwavelength(methods.items(CInt(methods.selected)).wavelength, filterindex)
+                    digipol.filters.searchwavelength(methods.items(methods.selected).wavelength, filterindex)
                     steps = digipol.filters.items(filterindex).steps
 
-                    If methods.items(CInt(methods.selected)).resol = classDigiPol.RESOLUTIONS.low Then
+                    If methods.items(methods.selected).resol = classDigiPol.RESOLUTIONS.low Then
                         ' Low resolution scans 200 fewer steps than the filter's full step count.
                         steps -= 200
                     End If
@@ -518,7 +518,7 @@ Partial Public Module modpolarimeter
                         ElseIf result.readtype = resultreadtypes.span Then
                             ' The current calibration for this wavelength is backed up before the
                             ' span overwrites it, then saved to the database.
-                            optics.newcalib.returncalibwavelen(methods.items(CInt(methods.selected)).wavelength).backup()
+                            optics.newcalib.returncalibwavelen(methods.items(methods.selected).wavelength).backup()
                             optics.executespan(fullreadthread_SQL_Connection, fullreadthread_SQL_Command, result.loggedinuser)
                             result.recalc(CType(readtype, classresult.readtypes))
 
