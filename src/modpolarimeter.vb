@@ -71,7 +71,6 @@ Partial Public Module modpolarimeter
         Dim RXstr(64) As Byte
         Dim status As D2XX_mod.FT_STATUS
         Dim indexlst() As Integer
-        Dim result As Boolean
         Dim serialbytes() As Byte
         Dim serialno As String
 
@@ -138,8 +137,7 @@ Partial Public Module modpolarimeter
             digipol.status = classDigiPol.statuses.idle
         End With
 
-        result = ftdi_pol_handle <> 0 And ftdi_rfid_handle <> 0
-        Return result
+        Return ftdi_pol_handle <> 0 And ftdi_rfid_handle <> 0
     End Function
 
     Sub recordrawdata(ByVal scanindex As Integer)
