@@ -56,7 +56,7 @@ Partial Public Module modpolarimeter
             ' read.
             If datain.Contains("OK") Then
                 'receive end of scan response
-                result = commread(datain, CByte(13), timedout, 240000)
+                result = commread(datain, CR, timedout, 240000)
             End If
 
             ' This is True only if the last read succeeded, did not time out and was not an Error.

@@ -377,7 +377,7 @@ Partial Public Module modpolarimeter
                 While lampremaining > 0 And Not cancel
                     ' One second is 10,000,000 ticks. For 150 s remaining, the display shows 2
                     ' minutes and 30 seconds.
-                    ts = New TimeSpan(lampremaining * 10000000L)
+                    ts = New TimeSpan(lampremaining * TimeSpan.TicksPerSecond)
                     status = ts.Minutes.ToString & lang.names(348).Substring(1, 1) & " " & ts.Seconds.ToString("00") & lang.names(348).Substring(2, 1)
                     ' cancel is checked once per second, so a cancel takes effect within about a
                     ' second.

@@ -54,7 +54,7 @@ Public Class FtdiTests
 
     Private Shared Function SerialOf(index As Integer) As String
         Dim ser(64) As Byte
-        Assert.Equal(FT_STATUS.FT_OK, FT_ListDevices(index, ser, &H40000001))
+        Assert.Equal(FT_STATUS.FT_OK, FT_ListDevices(index, ser, FT_LIST.FT_LIST_BY_INDEX Or FT_OPEN_TYPE.FT_OPEN_BY_SERIAL_NUMBER))
         Return System.Text.Encoding.ASCII.GetString(ser, 0, Array.IndexOf(ser, CType(0, Byte)))
     End Function
 
