@@ -158,7 +158,7 @@ CharSet:=CharSet.Ansi)> _
     End Sub
 
     ''' <summary>
-    ''' Nothing on a structure zeroes every field, so HandlesOpen starts False. Shown code never
+    ''' Nothing on a structure zeroes every field, so HandlesOpen starts False. The program never
     ''' sets HandlesOpen; it changes only through native calls that receive deviceData by reference.
     ''' </summary>
     Public deviceData As STRUCTDEVICEDATA = Nothing
