@@ -32,7 +32,7 @@ Public Class classmethods
         "tubelength float, range smallint, wavelength int, scans smallint"
 
     Public Function selectedmethod() As classmethod
-        Return items(CInt(selected))
+        Return items(selected)
     End Function
 
     ''' <summary>

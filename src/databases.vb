@@ -104,7 +104,7 @@ Public Module databases
     ''' times come out as text.
     ''' </summary>
     Private Function resultscolumns() As String
-        Dim sample As New classresult(methods.items(CInt(methods.selected)), New Double(6) {})
+        Dim sample As New classresult(methods.items(methods.selected), New Double(6) {})
         For k As Integer = 0 To 9
             sample.source.Add(New classresult.classreading)
         Next

@@ -40,9 +40,9 @@ Public Module optics
     ''' own scale and compensation stay. Saves both.
     ''' </summary>
     Public Sub setupzerospanmethods()
-        Dim sourceindex As Integer = CInt(methods.selected)
+        Dim sourceindex As Integer = methods.selected
         If sourceindex < 0 Or sourceindex >= methods.items.Count Then Exit Sub
-        If methods.items(sourceindex).name = "zero" Or methods.items(sourceindex).name = "span" Then sourceindex = CInt(methods.previousselected)
+        If methods.items(sourceindex).name = "zero" Or methods.items(sourceindex).name = "span" Then sourceindex = methods.previousselected
         If sourceindex < 0 Or sourceindex >= methods.items.Count Then Exit Sub
         Dim source As classmethods.classmethod = methods.items(sourceindex)
         For Each name As String In New String() {"zero", "span"}

@@ -43,7 +43,7 @@ Public Module tec
     Public Sub startstoppeltier()
         Dim settemp As Single = 0
         If methods IsNot Nothing AndAlso methods.items.Count > 0 Then
-            settemp = methods.items(CInt(methods.selected)).settemp
+            settemp = methods.items(methods.selected).settemp
         End If
         teccontrol.setpoint = settemp
         teccontrol.enabled = settemp > 0
@@ -299,10 +299,10 @@ Public Module tec
         Public Sub fill(ByVal control As classteccontrol)
             setpoint = control.setpoint
             enable = If(control.enabled, CByte(1), CByte(0))
-            fanpower = If(control.enabled, Math.Max(0, Math.Min(100, CInt(globals.config.service.fanmaxspeed))), 0)
-            adjust = CSng(globals.config.service.tecadjust)
-            mincontroltemp = CSng(globals.config.service.mincontroltemp)
-            maxcontroltemp = CSng(globals.config.service.maxcontroltemp)
+            fanpower = If(control.enabled, Math.Max(0, Math.Min(100, globals.config.service.fanmaxspeed)), 0)
+            adjust = globals.config.service.tecadjust
+            mincontroltemp = globals.config.service.mincontroltemp
+            maxcontroltemp = globals.config.service.maxcontroltemp
         End Sub
 
         Public Function tobytes() As Byte()
