@@ -168,7 +168,7 @@ Partial Public Module modpolarimeter
                         ' measureparams is reused to hold the single escape byte. It is rebuilt at
                         ' the top of each attempt, so a retry still sends the full command. The
                         ' cancelled flag makes the escape go out only once.
-                        measureparams = New Byte() {27}
+                        measureparams = New Byte() {ESC}
                         FT_Write(ftdi_pol_handle, measureparams, 1, byteswritten)
                         cancelled = True
                     End If
@@ -393,7 +393,7 @@ Partial Public Module modpolarimeter
                     End If
 
                     result.errors = errors
-                    result.saved = 3
+                    result.saved = classresult.resultsavedstates.analysiserror
                     syslog.add(classsyslog.types.analysiserror, users.loggedinuser.name, errors)
                 End If
 
@@ -449,7 +449,7 @@ Partial Public Module modpolarimeter
             Dim estimater As New Stopwatch
             estimater.Start()
 
-            If digipol.readingalgorithm = 1 Then  ' 2nd order polynomial, additional test
+            If digipol.readingalgorithm = classDigiPol.READINGALGORITHM_POLYFIT Then  ' 2nd order polynomial, additional test
 
                 Const terms As Integer = 3
                 Dim x As Integer

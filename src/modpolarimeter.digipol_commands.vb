@@ -125,12 +125,12 @@ Partial Public Module modpolarimeter
                     ' A lone CR is dropped. A CR that follows an LF appends one vbNewLine (CR LF),
                     ' so each LF-CR pair becomes one line break. Other bytes, including the
                     ' brackets, are kept.
-                    If comminbyte(0) <> 10 And comminbyte(0) <> 13 Then
+                    If comminbyte(0) <> LF And comminbyte(0) <> CR Then
                         comminbufold = comminbufold & Chr(comminbyte(0))
                         linestart = False
-                    ElseIf comminbyte(0) = 10 Then
+                    ElseIf comminbyte(0) = LF Then
                         linestart = True
-                    ElseIf comminbyte(0) = 13 And linestart Then
+                    ElseIf comminbyte(0) = CR And linestart Then
                         comminbufold = comminbufold & vbNewLine
                         linestart = False
                     End If
@@ -339,7 +339,7 @@ Partial Public Module modpolarimeter
 
             version = ""
             ' issue the command polariser setting
-            ftStatus = commcommand("[V]", 13, version, timedout, 1000)
+            ftStatus = commcommand("[V]", CR, version, timedout, 1000)
 
             ' process the reply
             If ftStatus = FT_STATUS.FT_OK And Not (timedout) Then
@@ -432,7 +432,7 @@ Partial Public Module modpolarimeter
             Dim timedout As Boolean = False
 
             ' issue the command polariser setting
-            ftStatus = commcommand("[Q]", 13, reply, timedout, 1000)
+            ftStatus = commcommand("[Q]", CR, reply, timedout, 1000)
 
             ' process the reply
             If ftStatus = FT_STATUS.FT_OK And Not (timedout) Then
@@ -593,7 +593,7 @@ Partial Public Module modpolarimeter
             Dim ftStatus As FT_STATUS
             Dim reply As String = ""
             Dim timedout As Boolean = False
-            ftStatus = commcommand("[F" & _on.ToString & "]", 13, reply, timedout, 1000)
+            ftStatus = commcommand("[F" & _on.ToString & "]", CR, reply, timedout, 1000)
             Return ftStatus = FT_STATUS.FT_OK And Not (timedout)
         End Function
 
@@ -607,12 +607,12 @@ Partial Public Module modpolarimeter
             Dim timedout As Boolean = False
             Static oldvalue As Byte = 0
 
-            ftStatus = commcommand("[L" & onn.ToString & "]", 13, reply, timedout, 1000)
+            ftStatus = commcommand("[L" & onn.ToString & "]", CR, reply, timedout, 1000)
             lampstatus = _on
             ' Vital signs are checked only when the value changes to 1, so repeated calls to turn
             ' the lamp on do not recheck it.
             If oldvalue <> _on Then
-                If _on = 1 Then
+                If _on = LAMPSTATUSES.ON Then
                     CheckVitalSigns()
                     ' A lamp failure turns an accepted command into a False result and leaves the
                     ' lamp-on timers untouched.
@@ -646,7 +646,7 @@ Partial Public Module modpolarimeter
             End If
 
 
-            ftStatus = commcommand("[u " & motorphasepol.ToString & " " & motorpulsefilter.ToString & "]", 13, reply, timedout, 5000)
+            ftStatus = commcommand("[u " & motorphasepol.ToString & " " & motorpulsefilter.ToString & "]", CR, reply, timedout, 5000)
             ' A transport success still fails unless the reply contains "[OK]".
             If ftStatus = FT_STATUS.FT_OK AndAlso Not reply.Contains("[OK]") Then
                 ftStatus = FT_STATUS.FT_IO_ERROR
@@ -675,7 +675,7 @@ Partial Public Module modpolarimeter
             ' With the defaults the command is "<M1 300 1 0 0 50 30 100" followed by LF and ">".
             ftStatus = commwrite("<M1 300 " & comminbuf & vbLf & ">")
             Do
-                ftStatus = commread(reply, 13, timedout, 240000)
+                ftStatus = commread(reply, CR, timedout, 240000)
                 bytesheld += 1
                 If reply.Length > 2 Then
                     ' Each "<m" line advances digipolstartup.status; "<t" ends the reading.
@@ -699,7 +699,7 @@ Partial Public Module modpolarimeter
             Dim timedout As Boolean = False
 
             ' issue the command polariser setting
-            ftStatus = commcommand("[p]", 13, reply, timedout, 1000)
+            ftStatus = commcommand("[p]", CR, reply, timedout, 1000)
 
             ' process the reply
             If ftStatus = FT_STATUS.FT_OK And Not (timedout) Then
