@@ -71,9 +71,9 @@ Partial Public Module modpolarimeter
                 ' Mode 1 adds a time in seconds; mode 2 and above add a tolerance and a reading
                 ' count.
                 createXMLInnerTextNode(doc, methodnode, "mode", lang.values(41 + Me.method.stability.mode))
-                If Me.method.stability.mode = 1 Then
+                If Me.method.stability.mode = STABILITYMODES.time Then
                     createXMLInnerTextNode(doc, methodnode, "seconds", Me.method.stability.value.ToString)
-                ElseIf Me.method.stability.mode >= 2 Then
+                ElseIf Me.method.stability.mode >= STABILITYMODES.temp Then
                     createXMLInnerTextNode(doc, methodnode, "tolerance", Me.method.stability.value.ToString)
                     createXMLInnerTextNode(doc, methodnode, "readings", Me.method.stability.noof.ToString)
                 End If
@@ -236,7 +236,7 @@ Partial Public Module modpolarimeter
         End Sub
 
         Public Sub clear()
-            Me.saved = 0
+            Me.saved = resultsavedstates.notsaved
 
             Me.user = "-"
             Me.batch = "-"
@@ -247,7 +247,7 @@ Partial Public Module modpolarimeter
             printresult = True
             ' Printer 4 is the network printer. Its connection is opened first and closed at the
             ' end. The function returns False only when opening fails; otherwise it returns True.
-            If printer = 4 Then
+            If printer = printertypes.network Then
                 If openprinterconnection(printer, printeripaddress) = False Then Return False
             End If
 
@@ -262,7 +262,7 @@ Partial Public Module modpolarimeter
             ' A form feed is sent for every printer type.
             sendformfeedtoprinter(printer)
 
-            If printer = 4 Then closenetworkprinterconnection()
+            If printer = printertypes.network Then closenetworkprinterconnection()
         End Function
 
         ''' <summary>
@@ -356,7 +356,7 @@ Partial Public Module modpolarimeter
                 average.vdate = vd
                 average.datenum = dt
             End If
-            Me.saved = 1
+            Me.saved = resultsavedstates.saved
 
             ' Only measurements are checked against the method limits. Any other read type clears
             ' the limit fields and records its calibration date: zero updates lastzero, and every

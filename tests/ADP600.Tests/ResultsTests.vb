@@ -59,7 +59,7 @@ Public Class ResultsTests
         users.loadfromdatabase()
         UsersTests.Protect(classusers.protectionlevels.low)
         users.logoutuser()
-        config.record.logprinter = 0
+        config.record.logprinter = printertypes.none
         menus.quittomeasurementdisplay = classmenu.enumquittomeasdisplay.none
     End Sub
 
