@@ -275,11 +275,11 @@ Partial Public Module modpolarimeter
             Dim dt As Date
             Dim x As Integer
             Dim dform As Integer
-            Dim reading() As Double
+            Dim temps() As Double
             Dim misc() As Double
             Dim oldmisc() As Double
 
-            ReDim reading(6)
+            ReDim temps(6)
             ReDim misc(6)
             ReDim oldmisc(6)
             ' Time, date and number format are captured before the average is replaced by a new
@@ -303,7 +303,7 @@ Partial Public Module modpolarimeter
             Me.average = New classreading
             average.reading = 0
             For x = 0 To 5
-                reading(x) = 0
+                temps(x) = 0
                 misc(x) = 0
             Next
             For x = 0 To source.Count - 1
@@ -313,9 +313,8 @@ Partial Public Module modpolarimeter
                 average.reading += source(x).reading.ToString(dformToStringFormat(source(x).numformat))
                 For y As Integer = 0 To 5
                     ' Temperatures are likewise rounded to the method's temperature resolution
-                    ' before summing. Despite its name, the reading() array holds temperature sums
-                    ' here.
-                    reading(y) += source(x).temp(y).ToString(method.resoltempstring)
+                    ' before they are summed in temps().
+                    temps(y) += source(x).temp(y).ToString(method.resoltempstring)
                     If recalcmisc Then
                         misc(y) += source(x).misc(y)
                     End If
@@ -325,7 +324,7 @@ Partial Public Module modpolarimeter
             ' source.Count.
             average.reading = average.reading / source.Count
             For x = 0 To 5
-                average.temp(x) = reading(x) / source.Count
+                average.temp(x) = temps(x) / source.Count
                 If recalcmisc Then
                     average.misc(x) = misc(x) / source.Count
                 Else
