@@ -405,7 +405,7 @@ Partial Public Module modpolarimeter
             Dim datapointi As Integer
             Dim actualstart As Integer
             Dim actualstop As Integer
-            Dim parabolicselartiony As Integer
+            Dim searchi As Integer
             Dim highestvalue As Integer
             Dim highvalue As Integer
             Dim distancefromhigh As Integer
@@ -490,8 +490,8 @@ Partial Public Module modpolarimeter
 
             For z = 0 To 1
 
-                Dim velocity As Integer
-                Dim distance As Integer
+                Dim halfwidth As Integer
+                Dim centre As Integer
                 Dim highbound As Integer
                 Dim lowbound As Integer
 
@@ -501,12 +501,12 @@ Partial Public Module modpolarimeter
                     ' With datapointn = 300 and the minimum at 100, the right pass (z = 0) covers
                     ' 120..280 (centre 200, half-width 80) and the left pass covers 10..90 (centre
                     ' 50, half-width 40).
-                    velocity = CInt(lowestvaluef / xi / 2)
-                    distance = CInt(lowestvaluef / 2)
+                    halfwidth = CInt(lowestvaluef / xi / 2)
+                    centre = CInt(lowestvaluef / 2)
                 Else        'z=0
                     direction = scandirections.right
-                    velocity = CInt((datapointn - lowestvaluef) / xi / 2)
-                    distance = lowestvaluef + ((datapointn - lowestvaluef) / 2)
+                    halfwidth = CInt((datapointn - lowestvaluef) / xi / 2)
+                    centre = lowestvaluef + ((datapointn - lowestvaluef) / 2)
                 End If
 
                 resultsphase = New Double() {}
@@ -514,14 +514,14 @@ Partial Public Module modpolarimeter
                 yvalues = 0
                 step1s = direction * -1
 
-                datapointi = distance - (direction * velocity)
-                highbound = distance + velocity
-                lowbound = distance - velocity
+                datapointi = centre - (direction * halfwidth)
+                highbound = centre + halfwidth
+                lowbound = centre - halfwidth
 
                 Do While datapointi >= lowbound And datapointi <= highbound
 
                     beforehigh = testdata(scan, 1, datapointi)
-                    parabolicselartiony = lowestvaluef + step1s
+                    searchi = lowestvaluef + step1s
                     step1 = 0
                     ' 4095 is the "no bracketing pair found" marker; the check after the loop
                     ' relies on it.
@@ -532,17 +532,17 @@ Partial Public Module modpolarimeter
                     ' so that index - 1 is never negative. firststep is never set True, so every
                     ' pair up to the array edge is tested and the pair with the smallest y
                     ' difference wins.
-                    While parabolicselartiony > 0 And parabolicselartiony <= datapointn - 1 And firststep = False
+                    While searchi > 0 And searchi <= datapointn - 1 And firststep = False
 
-                        If (beforehigh >= testdata(scan, 1, parabolicselartiony) And beforehigh <= testdata(scan, 1, parabolicselartiony - 1)) Or (beforehigh >= testdata(scan, 1, parabolicselartiony - 1) And beforehigh <= testdata(scan, 1, parabolicselartiony)) Then
-                            distancefromhigh = Math.Abs(testdata(scan, 1, parabolicselartiony) - testdata(scan, 1, parabolicselartiony - 1))
+                        If (beforehigh >= testdata(scan, 1, searchi) And beforehigh <= testdata(scan, 1, searchi - 1)) Or (beforehigh >= testdata(scan, 1, searchi - 1) And beforehigh <= testdata(scan, 1, searchi)) Then
+                            distancefromhigh = Math.Abs(testdata(scan, 1, searchi) - testdata(scan, 1, searchi - 1))
                             If distancefromhigh < lowhigh Then
-                                step2 = parabolicselartiony
+                                step2 = searchi
                                 lowhigh = distancefromhigh
                             End If
                         End If
 
-                        parabolicselartiony = parabolicselartiony + step1s
+                        searchi = searchi + step1s
 
 
                     End While
