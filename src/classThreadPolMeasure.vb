@@ -101,7 +101,7 @@ Partial Public Module modpolarimeter
             Dim gotstring As String = ""
             Dim waittimer As New Stopwatch
             Dim lasterror As String = ""
-            Dim seperator() As String = {}
+            Dim fields() As String = {}
             Dim eseperator() As String = {}
             Dim newreading As New classresult.classreading
             Dim cancelled As Boolean = False
@@ -227,11 +227,11 @@ Partial Public Module modpolarimeter
                                     replychar = gotstring.Substring(0, 1)
                                     gotstring = gotstring.Substring(1)
                                     If gotstring.Length > 2 AndAlso gotstring.Substring(0, 1) = " " Then gotstring = gotstring.Substring(1)
-                                    ' seperator is only replaced when the remaining text contains
+                                    ' fields is only replaced when the remaining text contains
                                     ' a space; otherwise it keeps the fields of the previous
                                     ' frame.
                                     If gotstring.Contains(" ") Then
-                                        seperator = gotstring.Split(" "c)
+                                        fields = gotstring.Split(" "c)
                                     End If
                                 Else
                                     replychar = Nothing
@@ -252,13 +252,13 @@ Partial Public Module modpolarimeter
                                                 ' A field that will not convert skips the rest of
                                                 ' this frame, and datapointcount is not advanced for
                                                 ' it.
-                                                datapoints(scani, 0, datapointcount) = CInt(seperator(0))
+                                                datapoints(scani, 0, datapointcount) = CInt(fields(0))
                                             Catch ex As Exception
                                                 Continue Do
                                             End Try
 
                                             Try
-                                                datapoints(scani, 1, datapointcount) = CInt(seperator(1))
+                                                datapoints(scani, 1, datapointcount) = CInt(fields(1))
                                             Catch ex As Exception
                                                 Continue Do
 
@@ -269,8 +269,8 @@ Partial Public Module modpolarimeter
 
                                     Case "m"
 
-                                        datam(scani, 0) = CInt(seperator(0))
-                                        datam(scani, 1) = CInt(seperator(1))
+                                        datam(scani, 0) = CInt(fields(0))
+                                        datam(scani, 1) = CInt(fields(1))
 
                                         newreading = New classresult.classreading(newrip.eqconsts)
                                         newreading.workings.newdata()
@@ -314,8 +314,8 @@ Partial Public Module modpolarimeter
 
                                     Case "t"
 
-                                        datat(0) = CInt(seperator(0))
-                                        datat(1) = CInt(seperator(1))
+                                        datat(0) = CInt(fields(0))
+                                        datat(1) = CInt(fields(1))
 
                                         ' Reads two further bytes after the t frame before the
                                         ' result is decided.
