@@ -280,10 +280,10 @@ Partial Module modpolarimeter
         Public Function load() As Integer
             ' Holds at most 11 rows and 4 columns of the table.
             Dim selstring(0 To 3, 0 To 10) As String
-            Dim actualcoeffs As Integer = 0
+            Dim columncount As Integer = 0
             Dim rowcount As Integer = 0
             Dim check As Boolean = SQL.DB_Open(True, "\SDMemory\ADP600\Databases\sensor.sdf", "YOUR_DATABASE_PASSWORD")    'open database (as write accessable)
-            Dim result As Integer = SQL.Get_Table("multiwavelinearisation", selstring, actualcoeffs, rowcount, "i", "i,wavelength,data", "")                   'get contents of table
+            Dim result As Integer = SQL.Get_Table("multiwavelinearisation", selstring, columncount, rowcount, "i", "i,wavelength,data", "")                   'get contents of table
             If result Then
 
                 For i = 0 To rowcount - 1
@@ -316,7 +316,7 @@ Partial Module modpolarimeter
 
         Public Function save() As Integer
             Dim selstring(0 To 3, 0 To 10) As String
-            Dim actualcoeffs As Integer = 0
+            Dim columncount As Integer = 0
             Dim rowcount As Integer = 0
 
             Dim check As Boolean = SQL.DB_Open(True, "\SDMemory\ADP600\Databases\sensor.sdf", "YOUR_DATABASE_PASSWORD")    'open database (as write accessable)

@@ -223,16 +223,16 @@ Partial Public Module modpolarimeter
 
             Const MAXARRAYSIZE As Integer = 2000
             Dim datearray(1, MAXARRAYSIZE) As String
-            Dim datesdp As Integer
+            Dim columns As Integer
             Dim i As Integer
             Dim success As Boolean
             Dim records As Integer
             Dim onlydate() As String
 
             'only one year displayed on res screen
-            datesdp = 0 : records = 0
+            columns = 0 : records = 0
             DB_Open(True, "\SDMemory\ADP600\Databases\results.sdf", "DB_PASSWORD_PLACEHOLDER")
-            success = SQL.Get_Table("results", datearray, datesdp, records, "", "DISTINCT date", "")
+            success = SQL.Get_Table("results", datearray, columns, records, "", "DISTINCT date", "")
             DB_Open(False, "", "")            'done with database close it
 
             ' The cap is applied before sorting, so it keeps the first 366 rows the query
