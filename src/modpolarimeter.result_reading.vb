@@ -312,7 +312,7 @@ Partial Public Module modpolarimeter
                 '' FROM BEFORE IT WAS FORMATTED.
                 ''''''''''''''''''''''''
 
-                Dim temp8, temp9, tempf, tempt As Single
+                Dim temp8, tempf, tempt As Single
                 Dim nopiv As Integer
                 Dim sindex() As Integer
 
@@ -437,8 +437,7 @@ Partial Public Module modpolarimeter
                             ' The third constant of the selected scale feeds both misc(1) and the
                             ' reading.
                             sutc = scales.items(scales.findindex(methodselected.scale, True)).consts(2)
-                            temp9 = eqconsts(3)
-                            tempf = temp9 / 100
+                            tempf = eqconsts(3) / 100
                             nopiv = 0
                             tempt = tempf
                             temp8 = sepoly(5) + sepoly(0) * tempt
@@ -528,7 +527,7 @@ Partial Public Module modpolarimeter
 
                 Dim wavelen As Double
                 Dim konstant1, konstant2, konstant3, konstant4, lambda, wavelensq As Double
-                Dim A_Z_Rev, A_Z_Correction_Factor, CrangeVal, answer As Double
+                Dim A_Z_Rev, A_Z_Correction_Factor, CrangeVal As Double
 
                 wavelen = digipol.filters.wavelensingle(intWavelength)
 
@@ -553,9 +552,7 @@ Partial Public Module modpolarimeter
                 ' it carries only single precision.
                 A_Z_Correction_Factor = 100 / A_Z_Rev
 
-                answer = A_Z_Correction_Factor
-
-                AtoZ = CSng(answer)
+                AtoZ = CSng(A_Z_Correction_Factor)
 
             End Function
 
