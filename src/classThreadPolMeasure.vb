@@ -101,7 +101,7 @@ Partial Public Module modpolarimeter
             Dim gotstring As String = ""
             Dim waittimer As New Stopwatch
             Dim lasterror As String = ""
-            Dim seperator() As String = {}
+            Dim fields() As String = {}
             Dim eseperator() As String = {}
             Dim newreading As New classresult.classreading
             Dim cancelled As Boolean = False
@@ -168,7 +168,7 @@ Partial Public Module modpolarimeter
                         ' measureparams is reused to hold the single escape byte. It is rebuilt at
                         ' the top of each attempt, so a retry still sends the full command. The
                         ' cancelled flag makes the escape go out only once.
-                        measureparams = New Byte() {27}
+                        measureparams = New Byte() {ESC}
                         FT_Write(ftdi_pol_handle, measureparams, 1, byteswritten)
                         cancelled = True
                     End If
@@ -227,11 +227,11 @@ Partial Public Module modpolarimeter
                                     replychar = gotstring.Substring(0, 1)
                                     gotstring = gotstring.Substring(1)
                                     If gotstring.Length > 2 AndAlso gotstring.Substring(0, 1) = " " Then gotstring = gotstring.Substring(1)
-                                    ' seperator is only replaced when the remaining text contains
+                                    ' fields is only replaced when the remaining text contains
                                     ' a space; otherwise it keeps the fields of the previous
                                     ' frame.
                                     If gotstring.Contains(" ") Then
-                                        seperator = gotstring.Split(" "c)
+                                        fields = gotstring.Split(" "c)
                                     End If
                                 Else
                                     replychar = Nothing
@@ -252,13 +252,13 @@ Partial Public Module modpolarimeter
                                                 ' A field that will not convert skips the rest of
                                                 ' this frame, and datapointcount is not advanced for
                                                 ' it.
-                                                datapoints(scani, 0, datapointcount) = CInt(seperator(0))
+                                                datapoints(scani, 0, datapointcount) = CInt(fields(0))
                                             Catch ex As Exception
                                                 Continue Do
                                             End Try
 
                                             Try
-                                                datapoints(scani, 1, datapointcount) = CInt(seperator(1))
+                                                datapoints(scani, 1, datapointcount) = CInt(fields(1))
                                             Catch ex As Exception
                                                 Continue Do
 
@@ -269,8 +269,8 @@ Partial Public Module modpolarimeter
 
                                     Case "m"
 
-                                        datam(scani, 0) = CInt(seperator(0))
-                                        datam(scani, 1) = CInt(seperator(1))
+                                        datam(scani, 0) = CInt(fields(0))
+                                        datam(scani, 1) = CInt(fields(1))
 
                                         newreading = New classresult.classreading(newrip.eqconsts)
                                         newreading.workings.newdata()
@@ -314,8 +314,8 @@ Partial Public Module modpolarimeter
 
                                     Case "t"
 
-                                        datat(0) = CInt(seperator(0))
-                                        datat(1) = CInt(seperator(1))
+                                        datat(0) = CInt(fields(0))
+                                        datat(1) = CInt(fields(1))
 
                                         ' Reads two further bytes after the t frame before the
                                         ' result is decided.
@@ -393,7 +393,7 @@ Partial Public Module modpolarimeter
                     End If
 
                     result.errors = errors
-                    result.saved = 3
+                    result.saved = classresult.resultsavedstates.analysiserror
                     syslog.add(classsyslog.types.analysiserror, users.loggedinuser.name, errors)
                 End If
 
@@ -405,7 +405,7 @@ Partial Public Module modpolarimeter
             Dim datapointi As Integer
             Dim actualstart As Integer
             Dim actualstop As Integer
-            Dim parabolicselartiony As Integer
+            Dim searchi As Integer
             Dim highestvalue As Integer
             Dim highvalue As Integer
             Dim distancefromhigh As Integer
@@ -449,7 +449,7 @@ Partial Public Module modpolarimeter
             Dim estimater As New Stopwatch
             estimater.Start()
 
-            If digipol.readingalgorithm = 1 Then  ' 2nd order polynomial, additional test
+            If digipol.readingalgorithm = classDigiPol.READINGALGORITHM_POLYFIT Then  ' 2nd order polynomial, additional test
 
                 Const terms As Integer = 3
                 Dim x As Integer
@@ -490,8 +490,8 @@ Partial Public Module modpolarimeter
 
             For z = 0 To 1
 
-                Dim velocity As Integer
-                Dim distance As Integer
+                Dim halfwidth As Integer
+                Dim centre As Integer
                 Dim highbound As Integer
                 Dim lowbound As Integer
 
@@ -501,12 +501,12 @@ Partial Public Module modpolarimeter
                     ' With datapointn = 300 and the minimum at 100, the right pass (z = 0) covers
                     ' 120..280 (centre 200, half-width 80) and the left pass covers 10..90 (centre
                     ' 50, half-width 40).
-                    velocity = CInt(lowestvaluef / xi / 2)
-                    distance = CInt(lowestvaluef / 2)
+                    halfwidth = CInt(lowestvaluef / xi / 2)
+                    centre = CInt(lowestvaluef / 2)
                 Else        'z=0
                     direction = scandirections.right
-                    velocity = CInt((datapointn - lowestvaluef) / xi / 2)
-                    distance = lowestvaluef + ((datapointn - lowestvaluef) / 2)
+                    halfwidth = CInt((datapointn - lowestvaluef) / xi / 2)
+                    centre = lowestvaluef + ((datapointn - lowestvaluef) / 2)
                 End If
 
                 resultsphase = New Double() {}
@@ -514,14 +514,14 @@ Partial Public Module modpolarimeter
                 yvalues = 0
                 step1s = direction * -1
 
-                datapointi = distance - (direction * velocity)
-                highbound = distance + velocity
-                lowbound = distance - velocity
+                datapointi = centre - (direction * halfwidth)
+                highbound = centre + halfwidth
+                lowbound = centre - halfwidth
 
                 Do While datapointi >= lowbound And datapointi <= highbound
 
                     beforehigh = testdata(scan, 1, datapointi)
-                    parabolicselartiony = lowestvaluef + step1s
+                    searchi = lowestvaluef + step1s
                     step1 = 0
                     ' 4095 is the "no bracketing pair found" marker; the check after the loop
                     ' relies on it.
@@ -532,17 +532,17 @@ Partial Public Module modpolarimeter
                     ' so that index - 1 is never negative. firststep is never set True, so every
                     ' pair up to the array edge is tested and the pair with the smallest y
                     ' difference wins.
-                    While parabolicselartiony > 0 And parabolicselartiony <= datapointn - 1 And firststep = False
+                    While searchi > 0 And searchi <= datapointn - 1 And firststep = False
 
-                        If (beforehigh >= testdata(scan, 1, parabolicselartiony) And beforehigh <= testdata(scan, 1, parabolicselartiony - 1)) Or (beforehigh >= testdata(scan, 1, parabolicselartiony - 1) And beforehigh <= testdata(scan, 1, parabolicselartiony)) Then
-                            distancefromhigh = Math.Abs(testdata(scan, 1, parabolicselartiony) - testdata(scan, 1, parabolicselartiony - 1))
+                        If (beforehigh >= testdata(scan, 1, searchi) And beforehigh <= testdata(scan, 1, searchi - 1)) Or (beforehigh >= testdata(scan, 1, searchi - 1) And beforehigh <= testdata(scan, 1, searchi)) Then
+                            distancefromhigh = Math.Abs(testdata(scan, 1, searchi) - testdata(scan, 1, searchi - 1))
                             If distancefromhigh < lowhigh Then
-                                step2 = parabolicselartiony
+                                step2 = searchi
                                 lowhigh = distancefromhigh
                             End If
                         End If
 
-                        parabolicselartiony = parabolicselartiony + step1s
+                        searchi = searchi + step1s
 
 
                     End While

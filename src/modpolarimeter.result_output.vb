@@ -71,9 +71,9 @@ Partial Public Module modpolarimeter
                 ' Mode 1 adds a time in seconds; mode 2 and above add a tolerance and a reading
                 ' count.
                 createXMLInnerTextNode(doc, methodnode, "mode", lang.values(41 + Me.method.stability.mode))
-                If Me.method.stability.mode = 1 Then
+                If Me.method.stability.mode = STABILITYMODES.time Then
                     createXMLInnerTextNode(doc, methodnode, "seconds", Me.method.stability.value.ToString)
-                ElseIf Me.method.stability.mode >= 2 Then
+                ElseIf Me.method.stability.mode >= STABILITYMODES.temp Then
                     createXMLInnerTextNode(doc, methodnode, "tolerance", Me.method.stability.value.ToString)
                     createXMLInnerTextNode(doc, methodnode, "readings", Me.method.stability.noof.ToString)
                 End If
@@ -236,7 +236,7 @@ Partial Public Module modpolarimeter
         End Sub
 
         Public Sub clear()
-            Me.saved = 0
+            Me.saved = resultsavedstates.notsaved
 
             Me.user = "-"
             Me.batch = "-"
@@ -247,7 +247,7 @@ Partial Public Module modpolarimeter
             printresult = True
             ' Printer 4 is the network printer. Its connection is opened first and closed at the
             ' end. The function returns False only when opening fails; otherwise it returns True.
-            If printer = 4 Then
+            If printer = printertypes.network Then
                 If openprinterconnection(printer, printeripaddress) = False Then Return False
             End If
 
@@ -262,7 +262,7 @@ Partial Public Module modpolarimeter
             ' A form feed is sent for every printer type.
             sendformfeedtoprinter(printer)
 
-            If printer = 4 Then closenetworkprinterconnection()
+            If printer = printertypes.network Then closenetworkprinterconnection()
         End Function
 
         ''' <summary>
@@ -275,11 +275,11 @@ Partial Public Module modpolarimeter
             Dim dt As Date
             Dim x As Integer
             Dim dform As Integer
-            Dim reading() As Double
+            Dim temps() As Double
             Dim misc() As Double
             Dim oldmisc() As Double
 
-            ReDim reading(6)
+            ReDim temps(6)
             ReDim misc(6)
             ReDim oldmisc(6)
             ' Time, date and number format are captured before the average is replaced by a new
@@ -303,7 +303,7 @@ Partial Public Module modpolarimeter
             Me.average = New classreading
             average.reading = 0
             For x = 0 To 5
-                reading(x) = 0
+                temps(x) = 0
                 misc(x) = 0
             Next
             For x = 0 To source.Count - 1
@@ -313,9 +313,8 @@ Partial Public Module modpolarimeter
                 average.reading += source(x).reading.ToString(dformToStringFormat(source(x).numformat))
                 For y As Integer = 0 To 5
                     ' Temperatures are likewise rounded to the method's temperature resolution
-                    ' before summing. Despite its name, the reading() array holds temperature sums
-                    ' here.
-                    reading(y) += source(x).temp(y).ToString(method.resoltempstring)
+                    ' before they are summed in temps().
+                    temps(y) += source(x).temp(y).ToString(method.resoltempstring)
                     If recalcmisc Then
                         misc(y) += source(x).misc(y)
                     End If
@@ -325,7 +324,7 @@ Partial Public Module modpolarimeter
             ' source.Count.
             average.reading = average.reading / source.Count
             For x = 0 To 5
-                average.temp(x) = reading(x) / source.Count
+                average.temp(x) = temps(x) / source.Count
                 If recalcmisc Then
                     average.misc(x) = misc(x) / source.Count
                 Else
@@ -356,7 +355,7 @@ Partial Public Module modpolarimeter
                 average.vdate = vd
                 average.datenum = dt
             End If
-            Me.saved = 1
+            Me.saved = resultsavedstates.saved
 
             ' Only measurements are checked against the method limits. Any other read type clears
             ' the limit fields and records its calibration date: zero updates lastzero, and every
