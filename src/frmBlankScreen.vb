@@ -234,7 +234,7 @@ Public Class frmBlankScreen
         Dim bgcolour As Color
         Dim warning As Boolean = maintenance.serviceinspection.overdue
         ' "Soon" means due within 14 days.
-        Dim ontheknocker As Boolean = maintenance.serviceinspection.soon(New TimeSpan(14, 0, 0, 0))
+        Dim duesoon As Boolean = maintenance.serviceinspection.soon(New TimeSpan(14, 0, 0, 0))
         Dim maintinfo As String
         Dim maintinfoicon As Rectangle
         Dim ft As Font
@@ -249,7 +249,7 @@ Public Class frmBlankScreen
         ' Only 0 or 1 is set here. The buffer holds 73 px per entry.
         maintinfodisplayed = 0
 
-        If (warning = True) Or (ontheknocker = True) Then
+        If (warning = True) Or (duesoon = True) Then
             maintinfodisplayed += 1
         End If
 
@@ -261,7 +261,7 @@ Public Class frmBlankScreen
             End If
             'draw info onto the buffer
             Dim gmaint As Graphics = Graphics.FromImage(bmmaint)
-            If (warning = True) Or (ontheknocker = True) Then
+            If (warning = True) Or (duesoon = True) Then
                 'render out the information
                 If warning = True Then
                     maintinfo = lang.names(297) & " " & lang.names(299)
@@ -335,11 +335,11 @@ Public Class frmBlankScreen
                 End If
             Loop Until digipolshutdown.completed = True
         Else
-            Dim strip As String = "n/a"
+            Dim ipstr As String = "n/a"
             If EthernetConnected() Then
-                strip = GetIPv4Address()
+                ipstr = GetIPv4Address()
             End If
-            DrawPopupMessage(g, "Application Shutdown - IP Address: " & strip, ftmenuvalue, "", True, True, False, True, -1)
+            DrawPopupMessage(g, "Application Shutdown - IP Address: " & ipstr, ftmenuvalue, "", True, True, False, True, -1)
             Threading.Thread.Sleep(200)
         End If
         digipol.FansOffOn(0)
@@ -416,8 +416,8 @@ Public Class frmBlankScreen
 
             initialising = True
 
-            Dim bitmapptr As Integer
-            Dim spanret As Integer
+            Dim ctlvalue As Integer
+            Dim fpgaresult As Integer
 
             'set the user info used for network access
             NTLMSetUserInfo("developer", "<password>")
@@ -447,7 +447,7 @@ Public Class frmBlankScreen
                 uiobjectsloaded = True
             End If
 
-            spanret = FPGA_Control(0, 1, bitmapptr)
+            fpgaresult = FPGA_Control(0, 1, ctlvalue)
 
             CollectHardwareDetails()
 
