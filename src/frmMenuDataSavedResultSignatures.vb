@@ -10,7 +10,7 @@ Public Class frmMenuDataSavedResultSignatures
     ''' <summary>
     ''' Stop both timers so neither can tick into a form that is closing.
     ''' </summary>
-    Private Sub frmMenuToolsSavedResult_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
+    Private Sub frmMenuDataSavedResultSignatures_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         timerUpdateHeader.Enabled = False
         timerIdleExit.Enabled = False
     End Sub
@@ -19,7 +19,7 @@ Public Class frmMenuDataSavedResultSignatures
     ''' Draw the header once now; otherwise it stays blank until the first tick one second after the
     ''' timer is enabled.
     ''' </summary>
-    Private Sub frmMenuToolsSavedResult_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub frmMenuDataSavedResultSignatures_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Me.BackColor = mainbackcolour
         picSeparator.BackColor = separatorcolor
         updateQuit(1, picQuit)
@@ -31,7 +31,7 @@ Public Class frmMenuDataSavedResultSignatures
         menus.setupIdleExit(timerIdleExit, 0)
     End Sub
 
-    Private Sub frmMenuToolsSavedResult_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
+    Private Sub frmMenuDataSavedResultSignatures_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
         Dim ybegin, yoffset, xpos1, yfontoffset, xnameadjust As Integer
         Dim ftsmallcaptions, ftsmallvalues, ftsmalltitles As Drawing.Font
         Dim tempstring As String = ""
@@ -58,7 +58,7 @@ Public Class frmMenuDataSavedResultSignatures
 
     End Sub
 
-    Private Sub frmMenuToolsSyslogOptionsEvent_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
+    Private Sub frmMenuDataSavedResultSignatures_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         showcursor = True
         timerIdleExit.Enabled = False
         ' The keys mirror the touch buttons: Shift+Escape is Home, Escape is Quit and Space is
@@ -79,7 +79,7 @@ Public Class frmMenuDataSavedResultSignatures
         End If
     End Sub
 
-    Private Sub frmMenuToolsSyslogOptionsEvent_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyUp
+    Private Sub frmMenuDataSavedResultSignatures_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyUp
         menus.kickIdleExit(timerIdleExit)
         Select Case e.KeyCode
             Case Keys.Escape
@@ -167,8 +167,8 @@ Public Class frmMenuDataSavedResultSignatures
         ' Keep the idle timer off while the modal login, confirm and text dialogs are open, so the
         ' form cannot close under them.
         timerIdleExit.Enabled = (False)
-        Dim tempbool As Byte = 0
-        Dim tempbool2 As Byte
+        Dim confirmanswer As Byte = 0
+        Dim passfail As Byte
         Dim logged As Integer
         Dim tempstring As String
         Dim templevel As modpolarimeter.classresult.classsignature.signresult
@@ -196,20 +196,20 @@ Public Class frmMenuDataSavedResultSignatures
                     End If
 
                     If tempstring <> "" Then
-                        tempbool = msgpopup.showdialogicons(lang.names(384), tempstring, lang.keyrefsmuli(New Integer() {18, 19}), 7, False, False, False, 25, 26, 0, 0, False, False)
+                        confirmanswer = msgpopup.showdialogicons(lang.names(384), tempstring, lang.keyrefsmuli(New Integer() {18, 19}), 7, False, False, False, 25, 26, 0, 0, False, False)
                     Else
                         ' With no warning to confirm, act as if the user chose the first key.
-                        tempbool = 1
+                        confirmanswer = 1
                     End If
 
-                    If tempbool = 1 Then
-                        tempbool2 = msgpopup.showdialogicons(lang.names(384), lang.dialogsnext(613, 1), lang.keyrefsmuli(New Integer() {50, 51}), 4, False, False, False, 25, 26, 0, 0, False, False)
+                    If confirmanswer = 1 Then
+                        passfail = msgpopup.showdialogicons(lang.names(384), lang.dialogsnext(613, 1), lang.keyrefsmuli(New Integer() {50, 51}), 4, False, False, False, 25, 26, 0, 0, False, False)
                         ' 1 means pass and 2 means fail. Any other answer cancels without saving
                         ' anything.
-                        If tempbool2 = 1 Or tempbool2 = 2 Then
-                            If tempbool2 = 1 Then
+                        If passfail = 1 Or passfail = 2 Then
+                            If passfail = 1 Then
                                 templevel = modpolarimeter.classresult.classsignature.signresult.pass
-                            ElseIf tempbool2 = 2 Then
+                            ElseIf passfail = 2 Then
                                 templevel = modpolarimeter.classresult.classsignature.signresult.fail
                             Else
                                 templevel = modpolarimeter.classresult.classsignature.signresult.notsigned
