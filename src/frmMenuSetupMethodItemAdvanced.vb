@@ -774,7 +774,7 @@ Public Class frmMenuSetupMethodItemAdvanced
     '
     Sub setlimits()
         Dim menunumber As Integer
-        Dim ofrange As Boolean
+        Dim newlimit As Boolean
         Dim limit As classmethods.classmethod.classlimits.classlimititem
 
         ' The list is shown again after each edit until it returns quit, which also happens after
@@ -796,7 +796,7 @@ Public Class frmMenuSetupMethodItemAdvanced
             alist.showoptdialog("", "", False, False)
 
             If (alist.action = classalist.actionresult.selected And alist.curpos >= 0) Or alist.action = classalist.actionresult.optA Then
-                ofrange = False
+                newlimit = False
                 If alist.action = classalist.actionresult.optA Then
                     ' A new limit is added with lower and upper at 0 before it is edited, so it
                     ' already exists in the list during editing.
@@ -806,7 +806,7 @@ Public Class frmMenuSetupMethodItemAdvanced
                     limit.upper = 0
                     methodtoedit.limits.items.Add(limit)
                     menunumber = methodtoedit.limits.items.Count - 1
-                    ofrange = True
+                    newlimit = True
                 Else
                     menunumber = alist.curpos
                 End If
@@ -814,7 +814,7 @@ Public Class frmMenuSetupMethodItemAdvanced
                 frmMenuSetupMethodItemAdvancedLimit.ShowDialog()
                 ' If an idle exit interrupts a newly added limit while lower is still not below
                 ' upper, that limit is marked for deletion and is not kept.
-                If (menus.quittomeasurementdisplay And classmenu.enumquittomeasdisplay.idleexit) And ofrange Then
+                If (menus.quittomeasurementdisplay And classmenu.enumquittomeasdisplay.idleexit) And newlimit Then
                     If methodtoedit.limits.items(menunumber).lower >= methodtoedit.limits.items(menunumber).upper Then
                         frmMenuSetupMethodItemAdvancedLimit.limittoeditdelete = True
                     End If
