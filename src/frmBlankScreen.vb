@@ -440,8 +440,7 @@ Public Class frmBlankScreen
             If uiobjectsloaded = False Then
                 setupbmbuttonsblank()
 
-                Dim tempg As Graphics = Me.CreateGraphics
-                setupmenuicons(tempg)
+                setupmenuicons(Me.CreateGraphics)
                 init7segbitmaps()
                 createpeltiericons()
                 uiobjectsloaded = True
@@ -569,7 +568,7 @@ Public Class frmBlankScreen
             If ledcycle >= 255 - LEDSTEP Then
                 direction = DIRDOWN
             Else
-                ledcycle += CByte(LEDSTEP)
+                ledcycle += LEDSTEP
             End If
         Else
             If ledcycle <= 0 Then
@@ -623,7 +622,6 @@ Public Class frmBlankScreen
                 timerSnoozing.Enabled = True
             End If
         ElseIf exiting >= 1 Then
-            Dim opacity As Integer = (exiting / 30) * 1600
             picBlackoutCurtain.Width = (exiting / 30) * 480
             exiting += 1
         End If
