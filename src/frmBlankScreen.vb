@@ -106,8 +106,8 @@ Public Class frmBlankScreen
         Dim c As Color
         Dim i As Integer
         For i = 0 To bubbles.Count - 1
-            ' Green fades from 255 at size 0 to 0 at size 50. The 50 must match BUBBLEMAXSIZE.
-            c = Color.FromArgb(0, 255 - ((bubbles(i).size / 50) * 255), 0)
+            ' Green fades from 255 at size 0 to 0 at BUBBLEMAXSIZE.
+            c = Color.FromArgb(0, 255 - ((bubbles(i).size / BUBBLEMAXSIZE) * 255), 0)
             g.DrawEllipse(New Pen(c), bubbles(i).x - bubbles(i).size \ 2, bubbles(i).y - bubbles(i).size \ 2, bubbles(i).size, bubbles(i).size)
         Next i
     End Sub
@@ -446,7 +446,7 @@ Public Class frmBlankScreen
                 uiobjectsloaded = True
             End If
 
-            fpgaresult = FPGA_Control(0, 1, ctlvalue)
+            fpgaresult = FPGA_Control(FPGA_CONTROL_WRITE, FPGA_CONTROL_REG_CTL, ctlvalue)
 
             CollectHardwareDetails()
 
