@@ -368,9 +368,9 @@ Public Class frmMeasurementDisplay
         drawbutton(picService, pressed, "Service", 0, Not reading)
         drawbutton(picResults, pressed, lang.names(13), 0, Not reading)
         If reading Then
-            drawbutton(picQuit, pressed, "Cancel", 23, True)
+            drawbutton(picQuit, pressed, "Cancel", classkeyrefs.enumicons.quit, True)
         Else
-            drawbutton(picQuit, pressed, lang.keyrefs(1), 23, True)
+            drawbutton(picQuit, pressed, lang.keyrefs(1), classkeyrefs.enumicons.quit, True)
         End If
     End Sub
 

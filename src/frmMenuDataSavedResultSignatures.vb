@@ -110,7 +110,7 @@ Public Class frmMenuDataSavedResultSignatures
         Dim tempbitmap As New Bitmap(picQuit.Width, picQuit.Height)
         Dim tempg As Graphics
         tempg = Drawing.Graphics.FromImage(tempbitmap)
-        drawiconbutton(tempbitmap, buttonstate, lang.keyrefs(1), 23, True, buttoncolouropt)
+        drawiconbutton(tempbitmap, buttonstate, lang.keyrefs(1), classkeyrefs.enumicons.quit, True, buttoncolouropt)
         tempg.Dispose()
         picQuit.Image = tempbitmap
     End Sub
@@ -119,7 +119,7 @@ Public Class frmMenuDataSavedResultSignatures
         Dim tempbitmap As New Bitmap(picHome.Width, picHome.Height)
         Dim tempg As Graphics
         tempg = Drawing.Graphics.FromImage(tempbitmap)
-        drawiconbutton(tempbitmap, buttonstate, lang.keyrefs(35), 14, True, buttoncolouropt)
+        drawiconbutton(tempbitmap, buttonstate, lang.keyrefs(35), classkeyrefs.enumicons.home, True, buttoncolouropt)
         tempg.Dispose()
         picHome.Image = tempbitmap
     End Sub

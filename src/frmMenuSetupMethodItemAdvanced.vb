@@ -453,14 +453,14 @@ Public Class frmMenuSetupMethodItemAdvanced
     Private Sub updateQuitButton(ByVal buttonstate As Integer, ByVal picQuit As PictureBox)
         Dim bmQuit As Bitmap = New Bitmap(picQuit.Width, picQuit.Height)
         Dim gr As Graphics = Graphics.FromImage(bmQuit)
-        drawiconbutton(bmQuit, buttonstate, lang.keyrefs(1), 23, True, buttoncolouropt)
+        drawiconbutton(bmQuit, buttonstate, lang.keyrefs(1), classkeyrefs.enumicons.quit, True, buttoncolouropt)
         gr.Dispose()
         picQuit.Image = bmQuit
     End Sub
     Private Sub updateHomeButton(ByVal buttonstate As Integer, ByVal picHome As PictureBox)
         Dim bmHome As Bitmap = New Bitmap(picHome.Width, picHome.Height)
         Dim gr As Graphics = Graphics.FromImage(bmHome)
-        drawiconbutton(bmHome, buttonstate, lang.keyrefs(35), 14, True, buttoncolouropt)
+        drawiconbutton(bmHome, buttonstate, lang.keyrefs(35), classkeyrefs.enumicons.home, True, buttoncolouropt)
         gr.Dispose()
         picHome.Image = bmHome
     End Sub

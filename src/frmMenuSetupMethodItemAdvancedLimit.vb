@@ -162,13 +162,13 @@ Public Class frmMenuSetupMethodItemAdvancedLimit
 
     Private Sub updateQuitButton(ByVal buttonstate As Integer)
         Dim bm As New Bitmap(picQuit.Width, picQuit.Height)
-        drawiconbutton(bm, buttonstate, lang.keyrefs(1), 23, True, buttoncolouropt)
+        drawiconbutton(bm, buttonstate, lang.keyrefs(1), classkeyrefs.enumicons.quit, True, buttoncolouropt)
         picQuit.Image = bm
     End Sub
 
     Private Sub updateHomeButton(ByVal buttonstate As Integer)
         Dim bm As New Bitmap(picHome.Width, picHome.Height)
-        drawiconbutton(bm, buttonstate, lang.keyrefs(35), 14, True, buttoncolouropt)
+        drawiconbutton(bm, buttonstate, lang.keyrefs(35), classkeyrefs.enumicons.home, True, buttoncolouropt)
         picHome.Image = bm
     End Sub
 

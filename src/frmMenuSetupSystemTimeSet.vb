@@ -23,7 +23,7 @@ Public Class frmMenuSetupSystemTimeSet
         setminute = current.Minute
 
         drawvalues()
-        drawbutton(picQuit, 1, lang.keyrefs(1), 23)
+        drawbutton(picQuit, 1, lang.keyrefs(1), classkeyrefs.enumicons.quit)
         drawbutton(picSet, 1, "Set", 0)
         timerUpdateHeader_Tick(sender, e)
         timerUpdateHeader.Interval = 1000
@@ -91,7 +91,7 @@ Public Class frmMenuSetupSystemTimeSet
 
     Private Sub buttons_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picDay.MouseDown, picMonth.MouseDown, picYear.MouseDown, picHour.MouseDown, picMinute.MouseDown, picQuit.MouseDown, picSet.MouseDown
         If sender Is picQuit Then
-            drawbutton(picQuit, 2, lang.keyrefs(1), 23)
+            drawbutton(picQuit, 2, lang.keyrefs(1), classkeyrefs.enumicons.quit)
         ElseIf sender Is picSet Then
             drawbutton(picSet, 2, "Set", 0)
         End If
