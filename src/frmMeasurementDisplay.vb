@@ -10,7 +10,7 @@ Public Class frmMeasurementDisplay
 
     Private WithEvents timerUpdateHeader As New Timer
     Private WithEvents timerUpdateRead As New Timer
-    Private headerbitmap As New Bitmap(480, 78)
+    Private headerbitmap As New Bitmap(480, HEADERHEIGHT)
 
     ''' <summary>
     ''' True from starting a read until the display has taken in how it ended.

@@ -18,7 +18,7 @@ Public Class frmMenuSetupMethodItem
     Private WithEvents timerIdleExit As New Timer
     Private picMenuItems As New List(Of PictureBox)
     Private backupmenus As New classmenu ' used to store the menu settings when entering a menu so it can restore the settings when exiting back to that menu
-    Private headerbitmap As New Bitmap(480, 78) ' holds the image for the header
+    Private headerbitmap As New Bitmap(480, HEADERHEIGHT) ' holds the image for the header
 
     ''' <summary>
     ''' Runs whatever menus.action asks for. Both timers stop first, so neither ticks while a

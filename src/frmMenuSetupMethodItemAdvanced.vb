@@ -20,7 +20,7 @@ Public Class frmMenuSetupMethodItemAdvanced
     ''' <summary>
     ''' Same size as picHeader, so the bitmap fills it.
     ''' </summary>
-    Private headerbitmap As New Bitmap(480, 78)
+    Private headerbitmap As New Bitmap(480, HEADERHEIGHT)
 
     Private Sub MenuActions()  'Ability to pass a specific action to the menu action handler.
         'disable timers during menu action.

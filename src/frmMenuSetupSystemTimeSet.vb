@@ -8,7 +8,7 @@ Public Class frmMenuSetupSystemTimeSet
 
     Private Const TITLE As String = "Set Date and Time"
     Private WithEvents timerUpdateHeader As New Timer
-    Private headerbitmap As New Bitmap(480, 78)
+    Private headerbitmap As New Bitmap(480, HEADERHEIGHT)
     Private setday, setmonth, setyear, sethour, setminute As Integer
 
     Private Sub frmMenuSetupSystemTimeSet_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load

@@ -10,7 +10,7 @@ Public Class frmPowerUpLoading
     Private Const NOOFSTEPS As Integer = 13
     Private stepno As Integer
     Private failures As New List(Of String)
-    Private headerbitmap As New Bitmap(480, 78)
+    Private headerbitmap As New Bitmap(480, HEADERHEIGHT)
 
     Private Sub frmPowerUpLoading_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Me.BackColor = mainbackcolour

@@ -7,7 +7,7 @@
 Public Class frmSplashScreen
 
     Private WithEvents timerStartup As New Timer
-    Private headerbitmap As New Bitmap(480, 78)
+    Private headerbitmap As New Bitmap(480, HEADERHEIGHT)
 
     ''' <summary>
     ''' Indexed by classThreadPolStartup.STATUSES, so the order must match that enum.

@@ -8,7 +8,7 @@ Public Class frmUnlockScreen
 
     Private Const TITLE As String = "Startup Lock"
     Private WithEvents timerUpdateHeader As New Timer
-    Private headerbitmap As New Bitmap(480, 78)
+    Private headerbitmap As New Bitmap(480, HEADERHEIGHT)
     Private unlocked As Boolean = False
 
     Private Sub frmUnlockScreen_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
