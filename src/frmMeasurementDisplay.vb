@@ -10,7 +10,7 @@ Public Class frmMeasurementDisplay
 
     Private WithEvents timerUpdateHeader As New Timer
     Private WithEvents timerUpdateRead As New Timer
-    Private headerbitmap As New Bitmap(480, 78)
+    Private headerbitmap As New Bitmap(480, HEADERHEIGHT)
 
     ''' <summary>
     ''' True from starting a read until the display has taken in how it ended.
@@ -368,9 +368,9 @@ Public Class frmMeasurementDisplay
         drawbutton(picService, pressed, "Service", 0, Not reading)
         drawbutton(picResults, pressed, lang.names(13), 0, Not reading)
         If reading Then
-            drawbutton(picQuit, pressed, "Cancel", 23, True)
+            drawbutton(picQuit, pressed, "Cancel", classkeyrefs.enumicons.quit, True)
         Else
-            drawbutton(picQuit, pressed, lang.keyrefs(1), 23, True)
+            drawbutton(picQuit, pressed, lang.keyrefs(1), classkeyrefs.enumicons.quit, True)
         End If
     End Sub
 
