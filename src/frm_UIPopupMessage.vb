@@ -244,18 +244,14 @@ Public Class frm_UIPopupMessage
 
     Private Sub updateQuit(ByVal buttonstate As Integer, ByVal picQuit As PictureBox)
         Dim bm As New Bitmap(picQuit.Width, picQuit.Height)
-        Dim graphic As Graphics = Graphics.FromImage(bm)
         drawiconbutton(bm, buttonstate, lang.keyrefs(1), classkeyrefs.enumicons.quit, True, buttoncolouropt)
-        graphic.Dispose()
         If picQuit.Image IsNot Nothing Then picQuit.Image.Dispose()
         picQuit.Image = bm
     End Sub
 
     Private Sub updateHome(ByVal buttonstate As Integer, ByVal picHome As PictureBox)
         Dim bm As New Bitmap(picHome.Width, picHome.Height)
-        Dim graphic As Graphics = Graphics.FromImage(bm)
         drawiconbutton(bm, buttonstate, lang.keyrefs(35), classkeyrefs.enumicons.home, True, buttoncolouropt)
-        graphic.Dispose()
         If picHome.Image IsNot Nothing Then picHome.Image.Dispose()
         picHome.Image = bm
     End Sub
