@@ -33,14 +33,14 @@ Public Class CustomDialog
         ' worked out from Me.Width.
         frm.Size = Screen.PrimaryScreen.WorkingArea.Size
 
-        Dim miniMsg As Label = New Label
-        miniMsg.Left = 30
-        miniMsg.Top = 30
-        miniMsg.Width = Me.Width - 46 - 73
-        miniMsg.Height = 30
-        miniMsg.Text = title
-        miniMsg.Font = globals.CreateFont(globals.stdwestfontface, globals.stdfontsize, LogFontWeight.Bold, LogFontQuality.ClearType)
-        Me.Controls.Add(miniMsg)
+        Dim titleLbl As Label = New Label
+        titleLbl.Left = 30
+        titleLbl.Top = 30
+        titleLbl.Width = Me.Width - 46 - 73
+        titleLbl.Height = 30
+        titleLbl.Text = title
+        titleLbl.Font = globals.CreateFont(globals.stdwestfontface, globals.stdfontsize, LogFontWeight.Bold, LogFontQuality.ClearType)
+        Me.Controls.Add(titleLbl)
 
         Dim MsgLbl As Label = New Label
         ' 119 = icon left 30 + icon width 73 + 16 gap, so the message sits right of the icon.
