@@ -27,11 +27,10 @@ Public Class CustomDialog
         ControlBox = False
         Me.FormBorderStyle = FormBorderStyle.None
 
-        Dim frm As Form = Me
-        frm.Location = New Point(0, 0)
+        Me.Location = New Point(0, 0)
         ' The form size must be set before this point, because the label widths below are
         ' worked out from Me.Width.
-        frm.Size = Screen.PrimaryScreen.WorkingArea.Size
+        Me.Size = Screen.PrimaryScreen.WorkingArea.Size
 
         Dim titleLbl As Label = New Label
         titleLbl.Left = 30
@@ -95,7 +94,7 @@ Public Class CustomDialog
         verLbl.Width = OK.Left - 30 - 16
         verLbl.Height = 30
         Dim asminfo As String = System.Reflection.Assembly.GetExecutingAssembly.GetName.FullName
-        Dim bits() As String = asminfo.ToString.Split(New Char() {","c})
+        Dim bits() As String = asminfo.Split(New Char() {","c})
         verLbl.Text = "Application=" & bits(0) & vbCrLf & bits(1).TrimStart(New Char() {" "c})
         ' About two-thirds size, rounded by CInt: 12 gives 8.
         verLbl.Font = globals.CreateFont(globals.stdwestfontface, CInt(globals.stdfontsize * 0.66), LogFontWeight.Normal, LogFontQuality.ClearType)
