@@ -27,20 +27,19 @@ Public Class CustomDialog
         ControlBox = False
         Me.FormBorderStyle = FormBorderStyle.None
 
-        Dim frm As Form = Me
-        frm.Location = New Point(0, 0)
+        Me.Location = New Point(0, 0)
         ' The form size must be set before this point, because the label widths below are
         ' worked out from Me.Width.
-        frm.Size = Screen.PrimaryScreen.WorkingArea.Size
+        Me.Size = Screen.PrimaryScreen.WorkingArea.Size
 
-        Dim miniMsg As Label = New Label
-        miniMsg.Left = 30
-        miniMsg.Top = 30
-        miniMsg.Width = Me.Width - 46 - 73
-        miniMsg.Height = 30
-        miniMsg.Text = title
-        miniMsg.Font = globals.CreateFont(globals.stdwestfontface, globals.stdfontsize, LogFontWeight.Bold, LogFontQuality.ClearType)
-        Me.Controls.Add(miniMsg)
+        Dim titleLbl As Label = New Label
+        titleLbl.Left = 30
+        titleLbl.Top = 30
+        titleLbl.Width = Me.Width - 46 - 73
+        titleLbl.Height = 30
+        titleLbl.Text = title
+        titleLbl.Font = globals.CreateFont(globals.stdwestfontface, globals.stdfontsize, LogFontWeight.Bold, LogFontQuality.ClearType)
+        Me.Controls.Add(titleLbl)
 
         Dim MsgLbl As Label = New Label
         ' 119 = icon left 30 + icon width 73 + 16 gap, so the message sits right of the icon.
@@ -95,7 +94,7 @@ Public Class CustomDialog
         verLbl.Width = OK.Left - 30 - 16
         verLbl.Height = 30
         Dim asminfo As String = System.Reflection.Assembly.GetExecutingAssembly.GetName.FullName
-        Dim bits() As String = asminfo.ToString.Split(New Char() {","c})
+        Dim bits() As String = asminfo.Split(New Char() {","c})
         verLbl.Text = "Application=" & bits(0) & vbCrLf & bits(1).TrimStart(New Char() {" "c})
         ' About two-thirds size, rounded by CInt: 12 gives 8.
         verLbl.Font = globals.CreateFont(globals.stdwestfontface, CInt(globals.stdfontsize * 0.66), LogFontWeight.Normal, LogFontQuality.ClearType)
