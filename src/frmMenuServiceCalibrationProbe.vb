@@ -15,7 +15,7 @@ Public Class frmMenuServiceCalibrationProbe
         timerUpdateData.Enabled = False
         timerUpdateHeader.Enabled = False
     End Sub
-    Private Sub frmMenuHelp_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
+    Private Sub frmMenuServiceCalibrationProbe_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         ' Escape acts like the Quit button and Shift+Escape like Home. KeyDown draws the pressed
         ' state and KeyUp closes the form.
         Dim mouseargs As New System.Windows.Forms.MouseEventArgs(System.Windows.Forms.MouseButtons.Left, 0, 0, 0, 0)
@@ -29,7 +29,7 @@ Public Class frmMenuServiceCalibrationProbe
                 End If
         End Select
     End Sub
-    Private Sub frmMenuHelp_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyUp
+    Private Sub frmMenuServiceCalibrationProbe_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyUp
         Dim mouseargs As New System.Windows.Forms.MouseEventArgs(System.Windows.Forms.MouseButtons.Left, 0, 0, 0, 0)
         Select Case e.KeyCode
             Case Keys.Escape
@@ -40,7 +40,7 @@ Public Class frmMenuServiceCalibrationProbe
                 End If
         End Select
     End Sub
-    Private Sub frmMenuHelp_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmMenuServiceCalibrationProbe_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim ccg As Graphics = Me.CreateGraphics
         Me.BackColor = mainbackcolour
         Me.picSeparator.BackColor = separatorcolor

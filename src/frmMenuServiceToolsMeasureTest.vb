@@ -18,11 +18,11 @@ Public Class frmMenuServiceToolsMeasureTest
     ''' </summary>
     Private Const DRIFTTESTTOL As Double = 0.0007
 
-    Private Sub frmMenuServiceToolsPolalign_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
+    Private Sub frmMenuServiceToolsMeasureTest_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         timerUpdateHeader.Enabled = False
     End Sub
 
-    Private Sub frmMenuCalibrationReport_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
+    Private Sub frmMenuServiceToolsMeasureTest_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
 
         ' Escape drives the Quit button's press and release handlers, so the key behaves like a
         ' tap.
@@ -36,7 +36,7 @@ Public Class frmMenuServiceToolsMeasureTest
 
     End Sub
 
-    Private Sub frmMenuCalibrationReport_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyUp
+    Private Sub frmMenuServiceToolsMeasureTest_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyUp
         Dim eventargs As New MouseEventArgs(Windows.Forms.MouseButtons.Left, 0, 0, 0, 0)
 
         Select Case e.KeyCode
@@ -195,7 +195,7 @@ Public Class frmMenuServiceToolsMeasureTest
 
 #Region "Summary Display"
 
-    Private Sub frmMenuServiceToolsPolalign_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
+    Private Sub frmMenuServiceToolsMeasureTest_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
         Using fullbmp As Bitmap = updatevalues(DRIFTTESTTOL)
             e.Graphics.DrawImage(fullbmp, 0, 94)
         End Using

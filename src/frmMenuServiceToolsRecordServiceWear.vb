@@ -15,7 +15,7 @@ Public Class frmMenuServiceToolsRecordserviceWear
         timerUpdateHeader.Enabled = False
     End Sub
 
-    Private Sub frmMenuCalibrationReport_KeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
+    Private Sub frmMenuServiceToolsWear_KeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         Dim Args As New MouseEventArgs(MouseButtons.Left, 0, 0, 0, 0)
 
         showcursor = True
