@@ -133,7 +133,7 @@ Public Class frmMenuServiceCalibrationProbe
         Dim fontsize As Integer = 7
         Dim gridrange As Single
         Dim gridvalue As Single
-        Dim gridxvalue As Integer
+        Dim column As Integer
         Dim gridypixel As Integer
         Dim gridpen As Pen
         Dim precision As String = "0.0"
@@ -193,15 +193,15 @@ Public Class frmMenuServiceCalibrationProbe
             ' match the label colours for probe, ext amb, TAim, TCont and THot.
             For z = 0 To 4
                 Select Case z
-                    Case 0 : gridxvalue = 0
-                    Case 1 : gridxvalue = 1
-                    Case 2 : gridxvalue = 7
-                    Case 3 : gridxvalue = 5
-                    Case 4 : gridxvalue = 6
+                    Case 0 : column = 0
+                    Case 1 : column = 1
+                    Case 2 : column = 7
+                    Case 3 : column = 5
+                    Case 4 : column = 6
                 End Select
                 ' Values far outside ymin..ymax, or a zero range, give pixel rows too large for
                 ' CInt. The catch pins those points to row 0, the top edge.
-                ty(z) = picChartProbe.Height - ((teccontrol.previoustemps(gridxvalue, x) - ymin) / (ymax - ymin)) * picChartProbe.Height
+                ty(z) = picChartProbe.Height - ((teccontrol.previoustemps(column, x) - ymin) / (ymax - ymin)) * picChartProbe.Height
                 Try
                     iline(z) = CInt(ty(z))
                 Catch Exception As System.Exception
@@ -381,13 +381,13 @@ Public Class frmMenuServiceCalibrationProbe
         ' The list is built by splitting on commas, so a comma in the formatted constant would add
         ' an extra entry. Entry 0 edits and the other entry calibrates.
         Dim buttonlist() As String = CStr("Edit Constant - " & tempconsts.scalefactor(selected).ToString() & ",Calibrate").Split(","c)
-        Dim listbox As Byte
+        Dim choice As Byte
         Dim buttonfirsttime As Boolean = True
-        listbox = 0
+        choice = 0
         timerUpdateData.Enabled = False
-        alist.autolistfromarray(listbox, probenames(selected) & " Probe", buttonlist, False, False)
+        alist.autolistfromarray(choice, probenames(selected) & " Probe", buttonlist, False, False)
         If alist.action = classalist.actionresult.selected Then
-            If listbox = 0 Then
+            If choice = 0 Then
                 editprobe(selected)
             Else
                 calibrateprobe(selected)
