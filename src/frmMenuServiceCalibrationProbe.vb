@@ -380,7 +380,7 @@ Public Class frmMenuServiceCalibrationProbe
     Public Sub constbuttonpressed(selected As Byte)
         ' The list is built by splitting on commas, so a comma in the formatted constant would add
         ' an extra entry. Entry 0 edits and the other entry calibrates.
-        Dim buttonlist() As String = CStr("Edit Constant - " & tempconsts.scalefactor(selected).ToString() & ",Calibrate").Split(","c)
+        Dim buttonlist() As String = ("Edit Constant - " & tempconsts.scalefactor(selected).ToString() & ",Calibrate").Split(","c)
         Dim choice As Byte
         Dim buttonfirsttime As Boolean = True
         choice = 0

@@ -266,8 +266,7 @@ Public Class frmMenuServiceToolsRecordserviceWear
                 barpoints(0) = New Point(pt.X + ix * 2, pt.Y + siz.Height - bh)
                 barpoints(1) = New Point(pt.X + ix * 2 + 2, pt.Y + siz.Height - bh)
                 endpoint = New Point(pt.X + ix * 2 + 2, pt.Y + siz.Height)
-                Dim tx() As Point = {startpoint, barpoints(0), barpoints(1), endpoint}
-                barpoly = tx
+                barpoly = New Point() {startpoint, barpoints(0), barpoints(1), endpoint}
                 graph.DrawLines(bp, barpoly)
             End If
 
