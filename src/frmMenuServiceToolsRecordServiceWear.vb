@@ -100,8 +100,8 @@ Public Class frmMenuServiceToolsRecordserviceWear
         updateQuit(2, picQuit)
     End Sub
     Private Sub picQuit_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picQuit.MouseUp
-        ' Setting DialogResult closes the modal form and returns 1 to the caller.
-        Me.DialogResult = 1
+        ' Setting DialogResult closes the modal form and returns OK to the caller.
+        Me.DialogResult = Windows.Forms.DialogResult.OK
     End Sub
     Private Sub picHome_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picHome.MouseDown
         updateHome(2, picHome)
@@ -110,7 +110,7 @@ Public Class frmMenuServiceToolsRecordserviceWear
         ' Or adds the home flag without clearing flags already set, so the menus above can also
         ' unwind to the measurement display.
         menus.quittomeasurementdisplay = menus.quittomeasurementdisplay Or classmenu.enumquittomeasdisplay.homepress
-        Me.DialogResult = 1
+        Me.DialogResult = Windows.Forms.DialogResult.OK
     End Sub
 
     Private Sub picResetUsage_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picResetUsage.MouseDown
