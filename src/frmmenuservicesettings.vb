@@ -1085,11 +1085,11 @@ Public Class frmMenuServiceSettings
 
         ' With uncalibrated filters, the packing setup continues only when the answer is 2. Any
         ' other answer returns before anything is changed.
-        If setup = 1 AndAlso Not optics.newcalib.allcalibrated AndAlso globals.msgpopup.showdialogicons(globals.lang.dialogs(9), "Not all the filter have been calibrated!", "Cancel,Ignore", 9, True, False, False, 0, 0, 0, 0, False, False) <> 2 Then
+        If setup = PRESETSETUP_PACKING AndAlso Not optics.newcalib.allcalibrated AndAlso globals.msgpopup.showdialogicons(globals.lang.dialogs(9), "Not all the filter have been calibrated!", "Cancel,Ignore", 9, True, False, False, 0, 0, 0, 0, False, False) <> 2 Then
             Exit Sub
         End If
         ' pre-calibration
-        If setup = 0 Then
+        If setup = PRESETSETUP_PRECALIB Then
             globals.config.service.autocalib = 0
             globals.config.service.setupwizard = 0
             'set default angular scale
@@ -1099,7 +1099,7 @@ Public Class frmMenuServiceSettings
             'remove services manager 
             globals.users.member(2).pin = "000"
             globals.config.service.activesyncenabled = 1
-        ElseIf setup = 1 Then
+        ElseIf setup = PRESETSETUP_PACKING Then
             'pack condenser
             globals.config.service.autocalib = 1
             globals.config.service.setupwizard = 1
@@ -1133,7 +1133,7 @@ Public Class frmMenuServiceSettings
         globals.methods.items(0).save(False)
         globals.users.member(2).save(False)
 
-        If setup = 1 Then
+        If setup = PRESETSETUP_PACKING Then
             globals.statsreadings.resetbins()
             inspchecksheet()
 
