@@ -712,7 +712,7 @@ Public Class frmMenuServiceSettings
         globals.showcursor = True
 
         Select Case e.KeyCode
-            Case 27 ' escape key
+            Case Keys.Escape
                 If e.Shift Then
                     picMenuItems_MouseDown(Me.picHome, New System.Windows.Forms.MouseEventArgs(Windows.Forms.MouseButtons.Left, 0, 0, 0, 0))
                 Else
@@ -798,14 +798,14 @@ Public Class frmMenuServiceSettings
 
         ' Keypad press up/down to change menu
         Select Case e.KeyCode
-            Case 27 ' escape key
+            Case Keys.Escape
                 If e.Shift Then
                     picMenuItems_Click(Me.picHome, Nothing)
                 Else
                     picMenuItems_Click(Me.picQuit, Nothing)
                 End If
 
-            Case 13 ' enter key
+            Case Keys.Enter
                 ' Flag bit 4 blocks enter and digit actions on an item. The left and right keys
                 ' also need flag bit 2.
                 If (globals.menus.item(globals.menus.curpos).flags And 4) = 0 Then
@@ -813,26 +813,26 @@ Public Class frmMenuServiceSettings
                     MenuActions()
                 End If
 
-            Case 37 ' left arrow
+            Case Keys.Left
                 If (globals.menus.item(globals.menus.curpos).flags And 2) <> 0 And (globals.menus.item(globals.menus.curpos).flags And 4) = 0 Then
                     globals.menus.action = classmenu.menuaction.left
                     MenuActions()
                     globals.menus.drawbuttons(Me.picQuit, Me.picHome, Me.picMenuItems, globals.menus.toppos)
                 End If
 
-            Case 39 ' right arrow
+            Case Keys.Right
                 If (globals.menus.item(globals.menus.curpos).flags And 2) <> 0 And (globals.menus.item(globals.menus.curpos).flags And 4) = 0 Then
                     globals.menus.action = classmenu.menuaction.right
                     MenuActions()
                     globals.menus.drawbuttons(Me.picQuit, Me.picHome, Me.picMenuItems, globals.menus.toppos)
                 End If
 
-            Case 40 ' down button
+            Case Keys.Down
                 globals.menus.Menu_Down()
                 globals.menus.drawbuttons(Me.picQuit, Me.picHome, Me.picMenuItems, globals.menus.toppos)
                 updateScrollbar(1)
 
-            Case 38 ' up button
+            Case Keys.Up
                 globals.menus.Menu_Up()
                 globals.menus.drawbuttons(Me.picQuit, Me.picHome, Me.picMenuItems, globals.menus.toppos)
                 updateScrollbar(1)
