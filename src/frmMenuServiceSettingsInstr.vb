@@ -222,7 +222,7 @@ Public Class frmMenuServiceSettingsInstr
     Private Sub picMenuItems_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picQuit.MouseDown, picHome.MouseDown, picMenu0.MouseDown, picMenu1.MouseDown, picMenu2.MouseDown, picMenu3.MouseDown, picMenu4.MouseDown, picMenu5.MouseDown, picMenu6.MouseDown
         Dim id As Integer = globals.menus.buttonid(sender)
         noclickevent = False
-        If id >= 0 And id <> 99 Then
+        If id >= 0 And id <> classmenu.NOITEM Then
             ' A touch on the value area acts at once (valuetouched sets the position and the
             ' action); the Click that follows is then ignored.
             If globals.menus.valuetouched(e.X, e.Y, sender, id) Then
@@ -239,7 +239,7 @@ Public Class frmMenuServiceSettingsInstr
 
     Private Sub picMenuItems_MouseUp(ByVal sender As Object, ByVal e As System.EventArgs) Handles picQuit.MouseUp, picHome.MouseUp, picMenu0.MouseUp, picMenu1.MouseUp, picMenu2.MouseUp, picMenu3.MouseUp, picMenu4.MouseUp, picMenu5.MouseUp, picMenu6.MouseUp
         Dim id As Integer = globals.menus.buttonid(sender)
-        If id >= 0 And id <> 99 Then
+        If id >= 0 And id <> classmenu.NOITEM Then
             globals.menus.picMenuUpDown(sender, 1)
         ElseIf id = -1 Then
             updateQuitButton(1)
@@ -256,7 +256,7 @@ Public Class frmMenuServiceSettingsInstr
         ElseIf id = -2 Then
             globals.menus.action = classmenu.menuaction.quit
             globals.menus.quittomeasurementdisplay = globals.menus.quittomeasurementdisplay Or classmenu.enumquittomeasdisplay.homepress
-        ElseIf id <> 99 Then
+        ElseIf id <> classmenu.NOITEM Then
             globals.menus.curpos = id
             globals.menus.action = classmenu.menuaction.selected
         Else

@@ -628,7 +628,7 @@ Public Class frmMenuServiceSettings
         noclickevent = False
 
         ' Id 99 is treated as "no item" here and in the MouseUp and Click handlers.
-        If id >= 0 And id <> 99 Then
+        If id >= 0 And id <> classmenu.NOITEM Then
             ' Touching the value area of a row runs its action straight away on MouseDown.
             ' noclickevent then keeps the following Click from running it a second time.
             If globals.menus.valuetouched(e.X, e.Y, sender, id) Then
@@ -650,7 +650,7 @@ Public Class frmMenuServiceSettings
         id = globals.menus.buttonid(sender)
 
         timerButtonHeld.Enabled = False
-        If id >= 0 And id <> 99 Then
+        If id >= 0 And id <> classmenu.NOITEM Then
             globals.menus.picMenuUpDown(sender, 1)
         ElseIf id = -1 Then
             updateQuitButton(1, Me.picQuit)
@@ -673,7 +673,7 @@ Public Class frmMenuServiceSettings
                 ' Any nonzero value counts as true in the quit checks, so 255 requests a return to
                 ' the measurement display.
                 globals.menus.quittomeasurementdisplay = CType(255, classmenu.enumquittomeasdisplay)
-            ElseIf id <> 99 Then
+            ElseIf id <> classmenu.NOITEM Then
                 globals.menus.curpos = id
                 globals.menus.action = classmenu.menuaction.selected
             Else
@@ -681,7 +681,7 @@ Public Class frmMenuServiceSettings
                 globals.menus.action = classmenu.menuaction.none
             End If
             ' For id 99, the action is reset to none and MenuActions is not run.
-            If id <> 99 Then Me.MenuActions()
+            If id <> classmenu.NOITEM Then Me.MenuActions()
         End If
 
     End Sub
@@ -808,20 +808,20 @@ Public Class frmMenuServiceSettings
             Case Keys.Enter
                 ' Flag bit 4 blocks enter and digit actions on an item. The left and right keys
                 ' also need flag bit 2.
-                If (globals.menus.item(globals.menus.curpos).flags And 4) = 0 Then
+                If (globals.menus.item(globals.menus.curpos).flags And classmenu.FLAG_DISABLED) = 0 Then
                     globals.menus.action = classmenu.menuaction.selected
                     MenuActions()
                 End If
 
             Case Keys.Left
-                If (globals.menus.item(globals.menus.curpos).flags And 2) <> 0 And (globals.menus.item(globals.menus.curpos).flags And 4) = 0 Then
+                If (globals.menus.item(globals.menus.curpos).flags And classmenu.FLAG_LEFTRIGHT) <> 0 And (globals.menus.item(globals.menus.curpos).flags And classmenu.FLAG_DISABLED) = 0 Then
                     globals.menus.action = classmenu.menuaction.left
                     MenuActions()
                     globals.menus.drawbuttons(Me.picQuit, Me.picHome, Me.picMenuItems, globals.menus.toppos)
                 End If
 
             Case Keys.Right
-                If (globals.menus.item(globals.menus.curpos).flags And 2) <> 0 And (globals.menus.item(globals.menus.curpos).flags And 4) = 0 Then
+                If (globals.menus.item(globals.menus.curpos).flags And classmenu.FLAG_LEFTRIGHT) <> 0 And (globals.menus.item(globals.menus.curpos).flags And classmenu.FLAG_DISABLED) = 0 Then
                     globals.menus.action = classmenu.menuaction.right
                     MenuActions()
                     globals.menus.drawbuttons(Me.picQuit, Me.picHome, Me.picMenuItems, globals.menus.toppos)
