@@ -15,7 +15,7 @@ Public Class frmMenuServiceToolsRecordserviceWear
         timerUpdateHeader.Enabled = False
     End Sub
 
-    Private Sub frmMenuCalibrationReport_KeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
+    Private Sub frmMenuServiceToolsWear_KeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         Dim Args As New MouseEventArgs(MouseButtons.Left, 0, 0, 0, 0)
 
         showcursor = True
@@ -100,8 +100,8 @@ Public Class frmMenuServiceToolsRecordserviceWear
         updateQuit(2, picQuit)
     End Sub
     Private Sub picQuit_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picQuit.MouseUp
-        ' Setting DialogResult closes the modal form and returns 1 to the caller.
-        Me.DialogResult = 1
+        ' Setting DialogResult closes the modal form and returns OK to the caller.
+        Me.DialogResult = Windows.Forms.DialogResult.OK
     End Sub
     Private Sub picHome_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picHome.MouseDown
         updateHome(2, picHome)
@@ -110,7 +110,7 @@ Public Class frmMenuServiceToolsRecordserviceWear
         ' Or adds the home flag without clearing flags already set, so the menus above can also
         ' unwind to the measurement display.
         menus.quittomeasurementdisplay = menus.quittomeasurementdisplay Or classmenu.enumquittomeasdisplay.homepress
-        Me.DialogResult = 1
+        Me.DialogResult = Windows.Forms.DialogResult.OK
     End Sub
 
     Private Sub picResetUsage_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picResetUsage.MouseDown
@@ -266,8 +266,7 @@ Public Class frmMenuServiceToolsRecordserviceWear
                 barpoints(0) = New Point(pt.X + ix * 2, pt.Y + siz.Height - bh)
                 barpoints(1) = New Point(pt.X + ix * 2 + 2, pt.Y + siz.Height - bh)
                 endpoint = New Point(pt.X + ix * 2 + 2, pt.Y + siz.Height)
-                Dim tx() As Point = {startpoint, barpoints(0), barpoints(1), endpoint}
-                barpoly = tx
+                barpoly = New Point() {startpoint, barpoints(0), barpoints(1), endpoint}
                 graph.DrawLines(bp, barpoly)
             End If
 

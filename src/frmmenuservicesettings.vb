@@ -628,7 +628,7 @@ Public Class frmMenuServiceSettings
         noclickevent = False
 
         ' Id 99 is treated as "no item" here and in the MouseUp and Click handlers.
-        If id >= 0 And id <> 99 Then
+        If id >= 0 And id <> classmenu.NOITEM Then
             ' Touching the value area of a row runs its action straight away on MouseDown.
             ' noclickevent then keeps the following Click from running it a second time.
             If globals.menus.valuetouched(e.X, e.Y, sender, id) Then
@@ -650,7 +650,7 @@ Public Class frmMenuServiceSettings
         id = globals.menus.buttonid(sender)
 
         timerButtonHeld.Enabled = False
-        If id >= 0 And id <> 99 Then
+        If id >= 0 And id <> classmenu.NOITEM Then
             globals.menus.picMenuUpDown(sender, 1)
         ElseIf id = -1 Then
             updateQuitButton(1, Me.picQuit)
@@ -673,7 +673,7 @@ Public Class frmMenuServiceSettings
                 ' Any nonzero value counts as true in the quit checks, so 255 requests a return to
                 ' the measurement display.
                 globals.menus.quittomeasurementdisplay = CType(255, classmenu.enumquittomeasdisplay)
-            ElseIf id <> 99 Then
+            ElseIf id <> classmenu.NOITEM Then
                 globals.menus.curpos = id
                 globals.menus.action = classmenu.menuaction.selected
             Else
@@ -681,7 +681,7 @@ Public Class frmMenuServiceSettings
                 globals.menus.action = classmenu.menuaction.none
             End If
             ' For id 99, the action is reset to none and MenuActions is not run.
-            If id <> 99 Then Me.MenuActions()
+            If id <> classmenu.NOITEM Then Me.MenuActions()
         End If
 
     End Sub
@@ -712,7 +712,7 @@ Public Class frmMenuServiceSettings
         globals.showcursor = True
 
         Select Case e.KeyCode
-            Case 27 ' escape key
+            Case Keys.Escape
                 If e.Shift Then
                     picMenuItems_MouseDown(Me.picHome, New System.Windows.Forms.MouseEventArgs(Windows.Forms.MouseButtons.Left, 0, 0, 0, 0))
                 Else
@@ -798,41 +798,41 @@ Public Class frmMenuServiceSettings
 
         ' Keypad press up/down to change menu
         Select Case e.KeyCode
-            Case 27 ' escape key
+            Case Keys.Escape
                 If e.Shift Then
                     picMenuItems_Click(Me.picHome, Nothing)
                 Else
                     picMenuItems_Click(Me.picQuit, Nothing)
                 End If
 
-            Case 13 ' enter key
+            Case Keys.Enter
                 ' Flag bit 4 blocks enter and digit actions on an item. The left and right keys
                 ' also need flag bit 2.
-                If (globals.menus.item(globals.menus.curpos).flags And 4) = 0 Then
+                If (globals.menus.item(globals.menus.curpos).flags And classmenu.FLAG_DISABLED) = 0 Then
                     globals.menus.action = classmenu.menuaction.selected
                     MenuActions()
                 End If
 
-            Case 37 ' left arrow
-                If (globals.menus.item(globals.menus.curpos).flags And 2) <> 0 And (globals.menus.item(globals.menus.curpos).flags And 4) = 0 Then
+            Case Keys.Left
+                If (globals.menus.item(globals.menus.curpos).flags And classmenu.FLAG_LEFTRIGHT) <> 0 And (globals.menus.item(globals.menus.curpos).flags And classmenu.FLAG_DISABLED) = 0 Then
                     globals.menus.action = classmenu.menuaction.left
                     MenuActions()
                     globals.menus.drawbuttons(Me.picQuit, Me.picHome, Me.picMenuItems, globals.menus.toppos)
                 End If
 
-            Case 39 ' right arrow
-                If (globals.menus.item(globals.menus.curpos).flags And 2) <> 0 And (globals.menus.item(globals.menus.curpos).flags And 4) = 0 Then
+            Case Keys.Right
+                If (globals.menus.item(globals.menus.curpos).flags And classmenu.FLAG_LEFTRIGHT) <> 0 And (globals.menus.item(globals.menus.curpos).flags And classmenu.FLAG_DISABLED) = 0 Then
                     globals.menus.action = classmenu.menuaction.right
                     MenuActions()
                     globals.menus.drawbuttons(Me.picQuit, Me.picHome, Me.picMenuItems, globals.menus.toppos)
                 End If
 
-            Case 40 ' down button
+            Case Keys.Down
                 globals.menus.Menu_Down()
                 globals.menus.drawbuttons(Me.picQuit, Me.picHome, Me.picMenuItems, globals.menus.toppos)
                 updateScrollbar(1)
 
-            Case 38 ' up button
+            Case Keys.Up
                 globals.menus.Menu_Up()
                 globals.menus.drawbuttons(Me.picQuit, Me.picHome, Me.picMenuItems, globals.menus.toppos)
                 updateScrollbar(1)
@@ -1085,11 +1085,11 @@ Public Class frmMenuServiceSettings
 
         ' With uncalibrated filters, the packing setup continues only when the answer is 2. Any
         ' other answer returns before anything is changed.
-        If setup = 1 AndAlso Not optics.newcalib.allcalibrated AndAlso globals.msgpopup.showdialogicons(globals.lang.dialogs(9), "Not all the filter have been calibrated!", "Cancel,Ignore", 9, True, False, False, 0, 0, 0, 0, False, False) <> 2 Then
+        If setup = PRESETSETUP_PACKING AndAlso Not optics.newcalib.allcalibrated AndAlso globals.msgpopup.showdialogicons(globals.lang.dialogs(9), "Not all the filter have been calibrated!", "Cancel,Ignore", 9, True, False, False, 0, 0, 0, 0, False, False) <> 2 Then
             Exit Sub
         End If
         ' pre-calibration
-        If setup = 0 Then
+        If setup = PRESETSETUP_PRECALIB Then
             globals.config.service.autocalib = 0
             globals.config.service.setupwizard = 0
             'set default angular scale
@@ -1099,7 +1099,7 @@ Public Class frmMenuServiceSettings
             'remove services manager 
             globals.users.member(2).pin = "000"
             globals.config.service.activesyncenabled = 1
-        ElseIf setup = 1 Then
+        ElseIf setup = PRESETSETUP_PACKING Then
             'pack condenser
             globals.config.service.autocalib = 1
             globals.config.service.setupwizard = 1
@@ -1133,7 +1133,7 @@ Public Class frmMenuServiceSettings
         globals.methods.items(0).save(False)
         globals.users.member(2).save(False)
 
-        If setup = 1 Then
+        If setup = PRESETSETUP_PACKING Then
             globals.statsreadings.resetbins()
             inspchecksheet()
 
