@@ -15,7 +15,7 @@ Public Class frmMenuMaintenanceService
 
     Private Const TITLE As String = "Maintenance"
     Private WithEvents timerUpdateHeader As New Timer
-    Private headerbitmap As New Bitmap(480, 78)
+    Private headerbitmap As New Bitmap(480, HEADERHEIGHT)
 
     Private Sub frmMenuMaintenanceService_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Me.BackColor = mainbackcolour

@@ -8,7 +8,7 @@ Public Class frmMenuServiceSettingsInstr
     Private WithEvents timerUpdateHeader As New Timer
     Private picMenuItems As New List(Of PictureBox)
     Private backupmenus As New classmenu
-    Private headerbitmap As New Bitmap(480, 78)
+    Private headerbitmap As New Bitmap(480, HEADERHEIGHT)
     Private noclickevent As Boolean
     Private lastkeydownobject As Object = Nothing
     ''' <summary>

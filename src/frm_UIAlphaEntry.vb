@@ -10,7 +10,7 @@
 ''' shownetworkicon shows the network state beside the caption. The keyboard works too.
 ''' </summary>
 Public Class frm_UIAlphaEntry
-    Private headerbitmap As New Bitmap(480, 78)
+    Private headerbitmap As New Bitmap(480, HEADERHEIGHT)
     Private keypics As New List(Of PictureBox)
     Private Shared ReadOnly charrows() As String = {"1234567890", "qwertyuiop", "asdfghjkl'", "zxcvbnm,.-", "_@/\:*?""()"}
     Private entry As String = ""

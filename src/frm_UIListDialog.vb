@@ -8,7 +8,7 @@
 ''' </summary>
 Public Class frm_UIListDialog
     Private picItems As New List(Of PictureBox)
-    Private headerbitmap As New Bitmap(480, 78)
+    Private headerbitmap As New Bitmap(480, HEADERHEIGHT)
     Private toppos As Integer
     ''' <summary>
     ''' Rows in use: 7, or 6 when the option buttons take the last one.

@@ -6,7 +6,7 @@
 ''' exit close without it. The keyboard works too: digits, ".", "-", Backspace, Enter, Escape.
 ''' </summary>
 Public Class frm_UINumberEntry
-    Private headerbitmap As New Bitmap(480, 78)
+    Private headerbitmap As New Bitmap(480, HEADERHEIGHT)
     Private keypics As New List(Of PictureBox)
     ''' <summary>
     ''' Key texts in keypad order; "back" and "ok" are the two command keys.

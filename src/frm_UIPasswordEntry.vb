@@ -19,7 +19,7 @@ Public Class frm_UIPasswordEntry
 
     Public Const MAXPINLEN As Integer = 8
 
-    Private headerbitmap As New Bitmap(480, 78)
+    Private headerbitmap As New Bitmap(480, HEADERHEIGHT)
     Private keypics As New List(Of PictureBox)
     Private ReadOnly keytexts() As String = {"1", "2", "3", "4", "5", "6", "7", "8", "9", "back", "0", "ok"}
     Private pin As String = ""

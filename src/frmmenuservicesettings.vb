@@ -32,7 +32,7 @@ Public Class frmMenuServiceSettings
     ''' <summary>
     ''' One header bitmap is drawn into on every tick instead of allocating a new one.
     ''' </summary>
-    Private headerbitmap As New Bitmap(480, 78)
+    Private headerbitmap As New Bitmap(480, HEADERHEIGHT)
 
     Private Sub MenuActions()
 
