@@ -94,8 +94,8 @@ Public Class frmMenuMaintenanceService
         drawbutton(picMeasureTest, pressed, "Measurement Tester", 0)
         drawbutton(picPolPotAlign, pressed, "Pol + Pot Alignment", 0)
         drawbutton(picUsage, pressed, "Instrument Usage", 0)
-        drawbutton(picQuit, pressed, lang.keyrefs(1), 23)
-        drawbutton(picHome, pressed, lang.keyrefs(35), 14)
+        drawbutton(picQuit, pressed, lang.keyrefs(1), classkeyrefs.enumicons.quit)
+        drawbutton(picHome, pressed, lang.keyrefs(35), classkeyrefs.enumicons.home)
     End Sub
 
     Private Sub drawbutton(ByVal pic As PictureBox, ByVal pressed As PictureBox, ByVal caption As String, ByVal icon As Integer)

@@ -68,7 +68,7 @@ Public Class frmMenuServiceCalibrationProbe
     Private Sub updateQuit(ByVal buttonstate As Integer, ByVal picQuit As System.Windows.Forms.PictureBox)
         Dim bmp As New Bitmap(picQuit.Width, picQuit.Height)
         Dim ccg As Graphics = Graphics.FromImage(bmp)
-        drawiconbutton(bmp, buttonstate, lang.keyrefs(1), 23, True, buttoncolouropt)
+        drawiconbutton(bmp, buttonstate, lang.keyrefs(1), classkeyrefs.enumicons.quit, True, buttoncolouropt)
         ccg.Dispose()
         If picQuit.Image IsNot Nothing Then picQuit.Image.Dispose()
         picQuit.Image = bmp
@@ -77,7 +77,7 @@ Public Class frmMenuServiceCalibrationProbe
     Private Sub updateHome(ByVal buttonstate As Integer, ByVal picHome As System.Windows.Forms.PictureBox)
         Dim bmp As New Bitmap(picHome.Width, picHome.Height)
         Dim ccg As Graphics = Graphics.FromImage(bmp)
-        drawiconbutton(bmp, buttonstate, lang.keyrefs(35), 14, True, buttoncolouropt)
+        drawiconbutton(bmp, buttonstate, lang.keyrefs(35), classkeyrefs.enumicons.home, True, buttoncolouropt)
         ccg.Dispose()
         If picHome.Image IsNot Nothing Then picHome.Image.Dispose()
         picHome.Image = bmp

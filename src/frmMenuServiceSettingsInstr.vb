@@ -205,13 +205,13 @@ Public Class frmMenuServiceSettingsInstr
 
     Private Sub updateQuitButton(ByVal buttonstate As Integer)
         Dim bm As New Bitmap(picQuit.Width, picQuit.Height)
-        drawiconbutton(bm, buttonstate, globals.lang.keyrefs(1), 23, True, globals.buttoncolouropt)
+        drawiconbutton(bm, buttonstate, globals.lang.keyrefs(1), classkeyrefs.enumicons.quit, True, globals.buttoncolouropt)
         picQuit.Image = bm
     End Sub
 
     Private Sub updateHomeButton(ByVal buttonstate As Integer)
         Dim bm As New Bitmap(picHome.Width, picHome.Height)
-        drawiconbutton(bm, buttonstate, globals.lang.keyrefs(35), 14, True, globals.buttoncolouropt)
+        drawiconbutton(bm, buttonstate, globals.lang.keyrefs(35), classkeyrefs.enumicons.home, True, globals.buttoncolouropt)
         picHome.Image = bm
     End Sub
 

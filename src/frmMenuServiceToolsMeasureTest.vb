@@ -148,7 +148,7 @@ Public Class frmMenuServiceToolsMeasureTest
         Dim gbuff As Graphics
         gbuff = Graphics.FromImage(pbuff) 'create and associate a graphics object to the bitmap
 
-        drawiconbutton(pbuff, buttonstate, lang.keyrefs(1), 23, True, globals.buttoncolouropt)
+        drawiconbutton(pbuff, buttonstate, lang.keyrefs(1), classkeyrefs.enumicons.quit, True, globals.buttoncolouropt)
         picQuit.Image = pbuff
     End Sub
 
@@ -157,7 +157,7 @@ Public Class frmMenuServiceToolsMeasureTest
         Dim gbuff As Graphics
         gbuff = Graphics.FromImage(pbuff) 'create and associate a graphics object to the bitmap
 
-        drawiconbutton(pbuff, buttonstate, lang.keyrefs(35), 14, True, globals.buttoncolouropt)
+        drawiconbutton(pbuff, buttonstate, lang.keyrefs(35), classkeyrefs.enumicons.home, True, globals.buttoncolouropt)
         picHome.Image = pbuff
     End Sub
 

@@ -106,7 +106,7 @@ Public Class frmMenuServiceToolsPolPotalign
         Dim iconbitmap As New Bitmap(picQuit.Width, picQuit.Height)
         Dim icongraphics As Graphics = Graphics.FromImage(iconbitmap)
 
-        drawiconbutton(iconbitmap, buttonstate, lang.keyrefs(1), 23, True, buttoncolouropt)
+        drawiconbutton(iconbitmap, buttonstate, lang.keyrefs(1), classkeyrefs.enumicons.quit, True, buttoncolouropt)
         icongraphics.Dispose()
         If picQuit.Image IsNot Nothing Then picQuit.Image.Dispose()
         picQuit.Image = iconbitmap
@@ -116,7 +116,7 @@ Public Class frmMenuServiceToolsPolPotalign
         Dim iconbitmap As New Bitmap(picHome.Width, picHome.Height)
         Dim icongraphics As Graphics = Graphics.FromImage(iconbitmap)
 
-        drawiconbutton(iconbitmap, buttonstate, lang.keyrefs(35), 14, True, buttoncolouropt)
+        drawiconbutton(iconbitmap, buttonstate, lang.keyrefs(35), classkeyrefs.enumicons.home, True, buttoncolouropt)
         icongraphics.Dispose()
         If picHome.Image IsNot Nothing Then picHome.Image.Dispose()
         picHome.Image = iconbitmap
