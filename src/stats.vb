@@ -149,7 +149,7 @@ Module stats
         Dim myCmd As New SqlCeCommand
         Dim sqlFileName As String
         Dim sqlConnectionString As String
-        Dim bError As Boolean = True
+        Dim bOK As Boolean = True
         Dim myData As SqlCeDataReader = Nothing
         Dim myRow(9, 4) As String
         Dim i, j, irow, ifield As Integer
@@ -160,7 +160,7 @@ Module stats
         sqlConnectionString = "data source = " & sqlFileName & ";Password=" & STATSDBPASSWORD & ";"
 
         ' initialize db vars
-        bError = True
+        bOK = True
         i = 0
         j = 0
         irow = 0
@@ -178,13 +178,12 @@ Module stats
         Try
             myData = myCmd.ExecuteReader()
         Catch ex As Exception
-            ' bError stays True only while the query succeeds. False skips the read and the check,
-            ' so the function returns False.
-            bError = False
+            ' A failed query skips the read and the check, so the function returns False.
+            bOK = False
         End Try
 
         ' get results
-        If (bError = True) Then
+        If (bOK = True) Then
             Do While (myData.Read())
                 i = 0
                 Do While (i < myData.FieldCount)
@@ -198,7 +197,7 @@ Module stats
         ' close db
         myConn.Close()
 
-        If (bError = True) Then
+        If (bOK = True) Then
             j = 0
             Do Until (j > 4)
                 ' Column 2 of each schema row holds the table name. Only the first five rows are
@@ -463,11 +462,11 @@ Module stats
         ''' </summary>
         ''' <remarks></remarks>
         Public Function resetbins() As Boolean
-            Dim bError As Boolean = True
+            Dim bOK As Boolean = True
 
             'first add to the lifetime table
-            bError = addtolifetimetable()
-            If bError = True Then
+            bOK = addtolifetimetable()
+            If bOK = True Then
                 ' open db
                 If sqlConnection.State = ConnectionState.Closed Then
                     sqlConnection.Open()
@@ -479,14 +478,14 @@ Module stats
                 Try
                     sqlCommand.ExecuteNonQuery()
                 Catch ex As Exception
-                    bError = False
+                    bOK = False
                 End Try
                 ' close db
                 If sqlConnection.State = ConnectionState.Open Then
                     sqlConnection.Close()
                 End If
             End If
-            If bError = True Then
+            If bOK = True Then
                 ' clear the last reset of wear to now
                 globals.usagetimers.wearlastreset = Now.ToString
                 ' save writes nothing if the shared stats connection is already open.
@@ -495,7 +494,7 @@ Module stats
                 binschanged = True 'this ensures that if reset, it thinks the data has changed.
             End If
 
-            Return bError
+            Return bOK
 
         End Function
 
@@ -596,7 +595,7 @@ Module stats
         Private Function returnBins(ByVal tablename As String, ByRef bindata() As Int32) As Boolean
 
             Dim sValue As String = ""
-            Dim bError As Boolean = True
+            Dim bOK As Boolean = True
             Dim myData As SqlCeDataReader = Nothing
             ' Room for 3 columns by 184 rows, so the table read must not be larger. The readings
             ' tables are built with 2 columns and 183 rows.
@@ -604,7 +603,7 @@ Module stats
             Dim i, j, irow, ifield As Integer
 
             ' initialize db vars
-            bError = True
+            bOK = True
             i = 0
             j = 0
             irow = 0
@@ -615,11 +614,11 @@ Module stats
                 Try
                     sqlConnection.Open()
                 Catch ex As Exception
-                    bError = False
+                    bOK = False
                 End Try
             End If
 
-            If (bError = True) Then
+            If (bOK = True) Then
                 sqlCommand.Connection = sqlConnection
 
                 ' read all rows of the table
@@ -628,12 +627,12 @@ Module stats
                 Try
                     myData = sqlCommand.ExecuteReader()
                 Catch ex As Exception
-                    bError = False
+                    bOK = False
                 End Try
             End If
 
             ' get results
-            If (bError = True) Then
+            If (bOK = True) Then
                 Do While (myData.Read())
                     i = 0
                     Do While (i < myData.FieldCount)
@@ -646,7 +645,7 @@ Module stats
 
             'trim inadvertant overrange values out of the data, if they exist
             'redim to 182 readings
-            If (bError = True) Then
+            If (bOK = True) Then
                 '=====================================
                 'reorgonse the data manually
                 ReDim bindata(181)
@@ -668,10 +667,10 @@ Module stats
             Try
                 sqlConnection.Close()
             Catch ex As Exception
-                bError = False
+                bOK = False
             End Try
 
-            Return bError
+            Return bOK
 
         End Function
 
@@ -769,14 +768,14 @@ Module stats
         Private Function updatelifetimebins(ByRef bindata() As Int32) As Boolean
 
             Dim sValue As String = ""
-            Dim bError As Boolean = True
+            Dim bOK As Boolean = True
             Dim myData As SqlCeDataReader = Nothing
             Dim myRow(2, 183) As String
             Dim i, j, irow, ifield As Integer
             Dim strParam As String = ""
 
             ' initialize db vars
-            bError = True
+            bOK = True
             i = 0
             j = 0
             irow = 0
@@ -796,7 +795,7 @@ Module stats
                 Try
                     sqlCommand.ExecuteNonQuery()
                 Catch ex As Exception
-                    bError = False
+                    bOK = False
                     ' Rows already written keep their new totals when a later one fails.
                     Exit For
                 End Try
@@ -805,7 +804,7 @@ Module stats
 
             sqlConnection.Close()
 
-            Return bError
+            Return bOK
 
         End Function
 
@@ -818,32 +817,32 @@ Module stats
 
             Dim bindata(183) As Integer
             Dim bindatalife(183) As Integer
-            Dim bError As Boolean = True
+            Dim bOK As Boolean = True
             Dim i As Integer
 
             ' A file without a lifetime table gets one here before the totals are read.
             If doeslifetimereadingtableexist() = False Then
-                bError = createlifetimereadingtable()
+                bOK = createlifetimereadingtable()
             End If
 
-            If bError = True Then
-                bError = returnLifeTimeReadingBins(bindatalife)
+            If bOK = True Then
+                bOK = returnLifeTimeReadingBins(bindatalife)
             End If
-            If bError = True Then
-                bError = returnReadingBins(bindata)
+            If bOK = True Then
+                bOK = returnReadingBins(bindata)
             End If
-            If bError = True Then
+            If bOK = True Then
                 '=====================================
                 'add the bins to the lifetime bins
                 For i = 0 To bindatalife.Length - 1
                     bindatalife(i) += bindata(i)
                 Next
             End If
-            If bError = True Then
-                bError = updatelifetimebins(bindatalife)
+            If bOK = True Then
+                bOK = updatelifetimebins(bindatalife)
             End If
 
-            Return bError
+            Return bOK
 
         End Function
 
