@@ -490,7 +490,7 @@ Public Class frmMenuSetupMethodItem
         ' If touching a value already ran an action on the press, noclickevent stops the following
         ' Click from running a second one.
         noclickevent = False
-        If id >= 0 And id <> 99 Then
+        If id >= 0 And id <> classmenu.NOITEM Then
             If menus.valuetouched(e.X, e.Y, sender, id) Then
                 MenuActions()
                 noclickevent = True
@@ -510,7 +510,7 @@ Public Class frmMenuSetupMethodItem
 
         ' After a delete, menu items are not redrawn and the idle timer is not restarted. Quit and
         ' home also leave it off, since their click exits.
-        If id >= 0 And id <> 99 And Not deletemethod Then
+        If id >= 0 And id <> classmenu.NOITEM And Not deletemethod Then
             menus.picMenuUpDown(sender, 1)
             menus.kickIdleExit(timerIdleExit)
         ElseIf id = -1 Then
@@ -531,7 +531,7 @@ Public Class frmMenuSetupMethodItem
             menus.action = classmenu.menuaction.quit
             ' Home adds its flag to any already set, then exits like quit.
             menus.quittomeasurementdisplay = menus.quittomeasurementdisplay Or classmenu.enumquittomeasdisplay.homepress
-        ElseIf id <> 99 Then
+        ElseIf id <> classmenu.NOITEM Then
             menus.curpos = id
             menus.action = classmenu.menuaction.selected
         Else
@@ -539,7 +539,7 @@ Public Class frmMenuSetupMethodItem
             menus.curpos = 0
             menus.action = classmenu.menuaction.none
         End If
-        If id <> 99 Then MenuActions()
+        If id <> classmenu.NOITEM Then MenuActions()
     End Sub
 
     ' draws the title / header of the form
@@ -602,21 +602,21 @@ Public Class frmMenuSetupMethodItem
                 End If
 
             Case Keys.Enter ' OK or tick
-                If (menus.item(menus.curpos).flags And 4) = 0 Then ' not disabled
+                If (menus.item(menus.curpos).flags And classmenu.FLAG_DISABLED) = 0 Then ' not disabled
                     menus.action = classmenu.menuaction.selected
                     MenuActions()
                 End If
 
             Case Keys.Left
                 ' Left/Right work only on items with bit 2 set and bit 4 (disabled) clear.
-                If (menus.item(menus.curpos).flags And 2) <> 0 And Not ((menus.item(menus.curpos).flags And 4) <> 0) Then
+                If (menus.item(menus.curpos).flags And classmenu.FLAG_LEFTRIGHT) <> 0 And Not ((menus.item(menus.curpos).flags And classmenu.FLAG_DISABLED) <> 0) Then
                     menus.action = classmenu.menuaction.left
                     MenuActions()
                     menus.drawbuttons(picQuit, picHome, picMenuItems, 0)
                 End If
 
             Case Keys.Right
-                If (menus.item(menus.curpos).flags And 2) <> 0 And Not ((menus.item(menus.curpos).flags And 4) <> 0) Then
+                If (menus.item(menus.curpos).flags And classmenu.FLAG_LEFTRIGHT) <> 0 And Not ((menus.item(menus.curpos).flags And classmenu.FLAG_DISABLED) <> 0) Then
                     menus.action = classmenu.menuaction.right
                     MenuActions()
                     menus.drawbuttons(picQuit, picHome, picMenuItems, 0)
@@ -631,7 +631,7 @@ Public Class frmMenuSetupMethodItem
                 menus.drawbuttons(picQuit, picHome, picMenuItems, 0)
 
             Case Keys.D0, Keys.D1, Keys.D2, Keys.D3, Keys.D4, Keys.D5, Keys.D6, Keys.D7, Keys.D8, Keys.D9 ' Numbers "0" to "9"
-                If e.KeyCode - Keys.D0 <= menus.count And Not ((menus.item(menus.curpos).flags And 4) <> 0) Then
+                If e.KeyCode - Keys.D0 <= menus.count And Not ((menus.item(menus.curpos).flags And classmenu.FLAG_DISABLED) <> 0) Then
                     MenuActions()
                 End If
 

@@ -205,7 +205,7 @@ Public Class frmMenuSetupMethodItemAdvanced
                 .item(4).setup(lang.names(27), 3, "", 0)
                 .count = 5
                 If methodtoedit.name = "span" Then
-                    .item(3).flags = 4  'Disabled flag.
+                    .item(3).flags = classmenu.FLAG_DISABLED
                 End If
             Else
                 .item(2).setup(lang.names(175), 3, "", 0)
@@ -224,7 +224,7 @@ Public Class frmMenuSetupMethodItemAdvanced
             End If
         End With
         If methodcurveid = 100 And methodtoedit.name = "span" Then
-            menus.item(3).flags = 4  'Disabled flag.
+            menus.item(3).flags = classmenu.FLAG_DISABLED
         End If
         UpdateMenuValues()
     End Sub
@@ -480,7 +480,7 @@ Public Class frmMenuSetupMethodItemAdvanced
         Dim buttonid As Integer = menus.buttonid(sender)
         menus.kickIdleExit(timerIdleExit)
         noclickevent = False
-        If buttonid >= 0 And buttonid <> 99 Then
+        If buttonid >= 0 And buttonid <> classmenu.NOITEM Then
             If menus.valuetouched(e.X, e.Y, sender, buttonid) Then
                 MenuActions()
                 noclickevent = True
@@ -495,7 +495,7 @@ Public Class frmMenuSetupMethodItemAdvanced
     Private Sub picMenuItems_MouseUp(ByVal sender As Object, ByVal e As System.EventArgs) Handles picQuit.MouseUp, picMenu0.MouseUp, picMenu1.MouseUp, picMenu2.MouseUp, picMenu3.MouseUp, picMenu4.MouseUp, picMenu5.MouseUp, picMenu6.MouseUp, picHome.MouseUp
         Dim buttonid As Integer = menus.buttonid(sender)
         timerIdleExit.Enabled = False
-        If buttonid >= 0 And buttonid <> 99 Then
+        If buttonid >= 0 And buttonid <> classmenu.NOITEM Then
             menus.picMenuUpDown(sender, 1)
             menus.kickIdleExit(timerIdleExit)
         ElseIf buttonid = -1 Then
@@ -514,14 +514,14 @@ Public Class frmMenuSetupMethodItemAdvanced
         ElseIf buttonid = -2 Then
             menus.action = classmenu.menuaction.quit
             menus.quittomeasurementdisplay = menus.quittomeasurementdisplay Or classmenu.enumquittomeasdisplay.homepress
-        ElseIf buttonid <> 99 Then
+        ElseIf buttonid <> classmenu.NOITEM Then
             menus.curpos = buttonid
             menus.action = classmenu.menuaction.selected
         Else
             menus.curpos = 0
             menus.action = classmenu.menuaction.none
         End If
-        If buttonid <> 99 Then MenuActions()
+        If buttonid <> classmenu.NOITEM Then MenuActions()
     End Sub
     Private Sub timerUpdateHeader_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles timerUpdateHeader.Tick
         drawHeader(headerbitmap, menus.title, False, False)
@@ -572,18 +572,18 @@ Public Class frmMenuSetupMethodItemAdvanced
             Case System.Windows.Forms.Keys.Enter
                 ' Enter does nothing on an item with the 4 bit set. Left and right also need the 2
                 ' bit.
-                If (menus.item(menus.curpos).flags And 4) = 0 Then
+                If (menus.item(menus.curpos).flags And classmenu.FLAG_DISABLED) = 0 Then
                     menus.action = classmenu.menuaction.selected
                     MenuActions()
                 End If
             Case System.Windows.Forms.Keys.Left
-                If (menus.item(menus.curpos).flags And 2) <> 0 And Not ((menus.item(menus.curpos).flags And 4) <> 0) Then
+                If (menus.item(menus.curpos).flags And classmenu.FLAG_LEFTRIGHT) <> 0 And Not ((menus.item(menus.curpos).flags And classmenu.FLAG_DISABLED) <> 0) Then
                     menus.action = classmenu.menuaction.left
                     MenuActions()
                     menus.drawbuttons(picQuit, picHome, picMenuItems, menus.toppos)
                 End If
             Case System.Windows.Forms.Keys.Right
-                If (menus.item(menus.curpos).flags And 2) <> 0 And Not ((menus.item(menus.curpos).flags And 4) <> 0) Then
+                If (menus.item(menus.curpos).flags And classmenu.FLAG_LEFTRIGHT) <> 0 And Not ((menus.item(menus.curpos).flags And classmenu.FLAG_DISABLED) <> 0) Then
                     menus.action = classmenu.menuaction.right
                     MenuActions()
                     menus.drawbuttons(picQuit, picHome, picMenuItems, menus.toppos)
@@ -599,7 +599,7 @@ Public Class frmMenuSetupMethodItemAdvanced
             Case System.Windows.Forms.Keys.D0 To System.Windows.Forms.Keys.D9
                 ' curpos was set by the digit in KeyDown, so the disabled check applies to that
                 ' item.
-                If e.KeyCode - 48 <= menus.count And Not ((menus.item(menus.curpos).flags And 4) <> 0) Then
+                If e.KeyCode - 48 <= menus.count And Not ((menus.item(menus.curpos).flags And classmenu.FLAG_DISABLED) <> 0) Then
                     MenuActions()
                 End If
         End Select

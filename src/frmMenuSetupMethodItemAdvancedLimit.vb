@@ -180,7 +180,7 @@ Public Class frmMenuSetupMethodItemAdvancedLimit
         Dim id As Integer = menus.buttonid(sender)
         menus.kickIdleExit(timerIdleExit)
         noclickevent = False
-        If id >= 0 And id <> 99 Then
+        If id >= 0 And id <> classmenu.NOITEM Then
             ' A touch on the value area (or its arrows) acts at once; valuetouched sets the
             ' position and the action, and the Click that follows is then ignored.
             If menus.valuetouched(e.X, e.Y, sender, id) Then
@@ -197,7 +197,7 @@ Public Class frmMenuSetupMethodItemAdvancedLimit
 
     Private Sub picMenuItems_MouseUp(ByVal sender As Object, ByVal e As System.EventArgs) Handles picQuit.MouseUp, picHome.MouseUp, picMenu0.MouseUp, picMenu1.MouseUp, picMenu2.MouseUp, picMenu3.MouseUp
         Dim id As Integer = menus.buttonid(sender)
-        If id >= 0 And id <> 99 Then
+        If id >= 0 And id <> classmenu.NOITEM Then
             menus.picMenuUpDown(sender, 1)
         ElseIf id = -1 Then
             updateQuitButton(1)
@@ -215,7 +215,7 @@ Public Class frmMenuSetupMethodItemAdvancedLimit
         ElseIf id = -2 Then
             menus.action = classmenu.menuaction.quit
             menus.quittomeasurementdisplay = menus.quittomeasurementdisplay Or classmenu.enumquittomeasdisplay.homepress
-        ElseIf id <> 99 Then
+        ElseIf id <> classmenu.NOITEM Then
             menus.curpos = id
             menus.action = classmenu.menuaction.selected
         Else
@@ -262,7 +262,7 @@ Public Class frmMenuSetupMethodItemAdvancedLimit
                     MenuActions()
                 End If
             Case Keys.Left, Keys.Right
-                If (menus.item(menus.curpos).flags And 2) <> 0 Then
+                If (menus.item(menus.curpos).flags And classmenu.FLAG_LEFTRIGHT) <> 0 Then
                     If e.KeyCode = Keys.Left Then
                         menus.action = classmenu.menuaction.left
                     Else

@@ -839,7 +839,7 @@ Public Class frmMenuServiceSettings
 
             Case 48 To 57 ' 1 to 9 (also used as a hidden menu access code to access calibration setup screen)
                 ' This runs the selection queued by KeyDown, unless KeyDown set noclickevent.
-                If (e.KeyCode - 48) <= globals.menus.count And (globals.menus.item(globals.menus.curpos).flags And 4) = 0 Then
+                If (e.KeyCode - 48) <= globals.menus.count And (globals.menus.item(globals.menus.curpos).flags And classmenu.FLAG_DISABLED) = 0 Then
                     If noclickevent = False Then
                         timerButtonHeld.Enabled = False
                         MenuActions()
