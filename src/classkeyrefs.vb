@@ -1,6 +1,6 @@
 ''' <summary>
-''' Icon numbers of the button icons that drawiconbutton draws. The numbers are the ones the forms
-''' also pass as literals (23 quit, 14 home, 25 tick, 26 cross, ...), so both ways give the same
+''' Icon numbers of the button icons that drawiconbutton draws. The numbers are the ones the
+''' popups also take as literals (25 tick, 26 cross, 27 retry, 6 reset), so both ways give the same
 ''' icon.
 ''' </summary>
 Public Class classkeyrefs

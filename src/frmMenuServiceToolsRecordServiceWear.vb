@@ -71,7 +71,7 @@ Public Class frmMenuServiceToolsRecordserviceWear
         Dim g As Graphics
         b = New Bitmap(picQuit.Width, picQuit.Height)
         g = Graphics.FromImage(b)
-        drawiconbutton(b, buttonstate, lang.keyrefs(1), 23, True, buttoncolouropt)
+        drawiconbutton(b, buttonstate, lang.keyrefs(1), classkeyrefs.enumicons.quit, True, buttoncolouropt)
         picQuit.Image = b
 
     End Sub
@@ -81,7 +81,7 @@ Public Class frmMenuServiceToolsRecordserviceWear
         Dim g As Graphics
         b = New Bitmap(picHome.Width, picHome.Height)
         g = Graphics.FromImage(b)
-        drawiconbutton(b, buttonstate, lang.keyrefs(35), 14, True, buttoncolouropt)
+        drawiconbutton(b, buttonstate, lang.keyrefs(35), classkeyrefs.enumicons.home, True, buttoncolouropt)
         picHome.Image = b
     End Sub
 

@@ -120,13 +120,13 @@ Public Class frmMenuSetupUsersCFRReview
 
     Private Sub updateQuit(ByVal buttonstate As Integer)
         Dim tempbitmap As New Bitmap(picQuit.Width, picQuit.Height)
-        drawiconbutton(tempbitmap, buttonstate, lang.keyrefs(1), 23, True, buttoncolouropt)
+        drawiconbutton(tempbitmap, buttonstate, lang.keyrefs(1), classkeyrefs.enumicons.quit, True, buttoncolouropt)
         picQuit.Image = tempbitmap
     End Sub
 
     Private Sub updateHome(ByVal buttonstate As Integer)
         Dim tempbitmap As New Bitmap(picHome.Width, picHome.Height)
-        drawiconbutton(tempbitmap, buttonstate, lang.keyrefs(35), 14, True, buttoncolouropt)
+        drawiconbutton(tempbitmap, buttonstate, lang.keyrefs(35), classkeyrefs.enumicons.home, True, buttoncolouropt)
         picHome.Image = tempbitmap
     End Sub
 

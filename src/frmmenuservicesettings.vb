@@ -592,7 +592,7 @@ Public Class frmMenuServiceSettings
 
         Dim BMQuitButt As New Bitmap(picQuit.Width, picQuit.Height)
         Dim graphQuitButt As Drawing.Graphics = Drawing.Graphics.FromImage(BMQuitButt)
-        drawiconbutton(BMQuitButt, buttonstate, globals.lang.keyrefs(1), 23, True, globals.buttoncolouropt)
+        drawiconbutton(BMQuitButt, buttonstate, globals.lang.keyrefs(1), classkeyrefs.enumicons.quit, True, globals.buttoncolouropt)
         picQuit.Image = BMQuitButt
 
     End Sub
@@ -601,7 +601,7 @@ Public Class frmMenuServiceSettings
 
         Dim BMHomeButt As New Bitmap(picHome.Width, picHome.Height)
         Dim graphQuitButt As Drawing.Graphics = Drawing.Graphics.FromImage(BMHomeButt)
-        drawiconbutton(BMHomeButt, buttonstate, globals.lang.keyrefs(35), 14, True, globals.buttoncolouropt)
+        drawiconbutton(BMHomeButt, buttonstate, globals.lang.keyrefs(35), classkeyrefs.enumicons.home, True, globals.buttoncolouropt)
         picHome.Image = BMHomeButt
 
     End Sub
