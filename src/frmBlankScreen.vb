@@ -303,7 +303,8 @@ Public Class frmBlankScreen
 
     ''' <summary>
     ''' Blocks until the measurement display closes. Afterwards it shuts the controller down, or
-    ''' only shows the IP address when the application is exiting, then turns fans and lamp off.
+    ''' only shows the IP address when the application is exiting, then turns fans and lamp off
+    ''' and, when exiting, ends the application.
     ''' </summary>
     Private Sub startupinstrument()
         digipol.FansOffOn(1)
@@ -351,6 +352,7 @@ Public Class frmBlankScreen
         ' Drops taps queued while the dialogs and shutdown ran, so they do not start a swipe on
         ' the standby screen.
         FlushMouseMessages()
+        If dontshutdown Then Application.Exit()
     End Sub
 
     Private Sub frmBlankScreen_KeyUp(ByVal sender As Object, _
@@ -688,6 +690,7 @@ Public Class frmBlankScreen
             If exiting = 0 Then
                 frmMenuMaintenanceService.standbymode = True
                 frmMenuMaintenanceService.ShowDialog()
+                If dontshutdown Then Application.Exit()
                 bubbles.Clear()
             End If
         End If

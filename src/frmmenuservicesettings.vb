@@ -1158,8 +1158,9 @@ Public Class frmMenuServiceSettings
 
             colourandconnect.telnetservicestop()
 
-            ' Answering 1 hides the menu slots, draws a shutdown message and exits the
-            ' application. Any other answer leaves the form open.
+            ' Answering 1 hides the menu slots, draws a shutdown message and closes every open
+            ' dialog; the standby screen then exits the application. Any other answer leaves the
+            ' form open.
             If globals.msgpopup.showdialog(globals.lang.dialogs(9), "Please perform an external backup of this instrument after pressing OK?", globals.lang.keyrefsmuli(New Integer() {16, 17}), 1, False, False, False, False, False, True, False, False) = 1 Then
                 Me.Refresh()
                 picMenu0.Visible = False
@@ -1171,7 +1172,11 @@ Public Class frmMenuServiceSettings
                 picMenu6.Visible = False
                 DrawPopupMessage(Me.CreateGraphics(), "Application shutdown.", ftmenubutton, "", True, False, False, True, -1)
                 dontshutdown = True
-                Application.Exit()
+                ' Not Application.Exit: under Mono it ends the innermost loop alone, and it
+                ' disposes the standby screen that still draws the IP address.
+                For i As Integer = Application.OpenForms.Count - 1 To 0 Step -1
+                    If Application.OpenForms(i).Modal Then Application.OpenForms(i).DialogResult = DialogResult.Cancel
+                Next
             End If
         End If
 

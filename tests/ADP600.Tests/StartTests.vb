@@ -288,6 +288,46 @@ Public Class StartTests
     End Sub
 
     ''' <summary>
+    ''' OK on the last prompt of the packing preset, opened from the measurement display, ends
+    ''' the program: every dialog closes, the start form switches the controller's fans and lamp
+    ''' off and stops the usage timer as it leaves, and then its message loop ends. An exit asked
+    ''' for while a dialog is still open is refused here, as its loop would be left waiting.
+    ''' </summary>
+    <Fact>
+    Public Sub OKAfterThePackingPresetEndsTheProgram()
+        Dim woken, exitinadialog As Boolean
+        If IO.Directory.Exists("\SDMemory\ADP600\Databases\factory") Then IO.Directory.Delete("\SDMemory\ADP600\Databases\factory", True)
+        ' No users: the start makes the starting ones.
+        ADP600.SQL.DB_Open()
+        ADP600.SQL.Delete_All("users")
+        ADP600.SQL.DB_Open(False)
+        ' Past the uncalibrated filters, every check passed, then the initials and the result.
+        Dim answers As Screens = New Screens().Answer(Of ADP600.frmMeasurementDisplay)(Sub(m) Screens.Tap(m, "picService")) _
+            .Answer(Of ADP600.frmMenuMaintenanceService)(Sub(m) Screens.Tap(m, "picSettings")).Pin("000") _
+            .Answer(Of ADP600.frmMenuServiceSettings)(Sub(s) s.setpresetsetup(1)).Popup(1)
+        For n As Integer = 1 To ADP600.globals.inspectioncheckitems.Length
+            answers.Popup(0)
+        Next
+        answers.Text("JD").Answer(Of ADP600.frm_UIPopupMessage)(Sub(p) Screens.Tap(p, "picQuit")).Popup(0)
+        Try
+            Assert.Equal(0, Run(Sub(f)
+                                    If woken Then Exit Sub
+                                    woken = True
+                                    AddHandler f.FormClosing, Sub(sender, e)
+                                                                  If e.CloseReason <> CloseReason.ApplicationExitCall Then Exit Sub
+                                                                  e.Cancel = Application.OpenForms.Cast(Of Form).Any(Function(x) x.Modal)
+                                                                  exitinadialog = exitinadialog Or e.Cancel
+                                                              End Sub
+                                    GetType(Control).GetMethod("OnKeyUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {New KeyEventArgs(Keys.Escape)})
+                                End Sub, , answers))
+            Assert.False(exitinadialog, "the exit was asked for with a dialog open")
+            Assert.False(ADP600.globals.usagetimers.timerusage.Enabled)
+        Finally
+            ADP600.modpolarimeter.dontshutdown = False
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' The support-tool check at the start: a backdoor.key on the stick that does not decrypt
     ''' lets the start go on; a tool without its .sig, or with a .sig that is not its signature,
     ''' is refused.
